@@ -50,7 +50,7 @@ namespace VelsaLia.FormMaster
                     cFormControlInfo.ListItems.Clear();
                     foreach (DataRow dr in dt.Rows)
                     {
-                        cFormControlInfo.ListItems.Add(new FMListItem(dr[cFormControlInfo.FillListItemText].ToString(), dr[cFormControlInfo.FillListItemValue].ToString(), System.Convert.ToBoolean(dr["Category"].ToString())));
+                        cFormControlInfo.ListItems.Add(new FMListItem(dr[cFormControlInfo.FillListItemText].ToString(), dr[cFormControlInfo.FillListItemValue].ToString(), dr["Category"].ToString()));
                     }
                     
                     li = cFormControlInfo.ListItems.Cast<FMListItem>().Where(i => i.Category == category).Select(i => i.ListItem).ToList();

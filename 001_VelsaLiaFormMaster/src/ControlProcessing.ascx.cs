@@ -490,7 +490,7 @@ namespace VelsaLia.FormMaster
                                     var frCtl = new FormFieldRulesController();
                                     var frInfoCollection = frCtl.GetByForm(objFormCtl.FormInfo.FormID);
 
-                                    FormFieldRulesInfo curRule = frInfoCollection.Where(r => r.FieldName == cascadeParent.ID).SingleOrDefault(); //must be parent field.
+                                    FormFieldRulesInfo curRule = frInfoCollection.Where(r => r.SourceField == cascadeParent.ID).SingleOrDefault(); //must be parent field.
 
                                     if (curRule != null)
                                     {

@@ -386,7 +386,7 @@ namespace VelsaLia.FormMaster
             XDocument xTableDoc = XDocument.Parse(objFormInfo.CurrentPage.PageData);
 
             controlList = xTableDoc.Root.Elements("Controls").Elements("Control").
-                Where(c => string.Equals(System.Convert.ToInt32(c.Attributes("SectionType").First().Value), SerializableLayout.SectionType.Container));
+                Where(c => c.AttributeExists("SectionType") && System.Convert.ToInt32(c.Attributes("SectionType").First().Value) == (int)SerializableLayout.SectionType.Container);
             if (controlList.Count() > 0)
             {
                 blnRslt = false;

@@ -7,6 +7,7 @@ using DotNetNuke.Entities.Modules;
 using DotNetNuke.Framework;
 using DotNetNuke.Services.Localization;
 using VelsaLia.FormMaster.Business;
+using ButtonType = VelsaLia.FormMaster.Business.ButtonType;
 using DotNetNuke.UI.Utilities;
 using DotNetNuke.Entities.Modules.Actions;
 using DotNetNuke.Common.Utilities;
@@ -588,6 +589,187 @@ namespace VelsaLia.FormMaster
             chkUseTitle.Checked = this.objFormInfo.CurrentPage.UseTitle;
             pnlDesign.Visible = true;
             pnlField.Visible = false;
+        }
+
+        /// <summary>
+        /// Shows the field panel for the cell being edited: fills it from the stored field (the inverse of
+        /// FillFormControlInfo) unless the panel has just been changed (bFormChange), and shows the rows
+        /// the field's type uses (SetFields).
+        /// </summary>
+        private void BindControlForm()
+        {
+            FormControlInfo objFormControlInfo = GetFormControlInfo(oCtlLoc.Row.ToString(), oCtlLoc.Col.ToString());
+            if (objFormControlInfo == null)
+            {
+                objFormControlInfo = new FormControlInfo { Type = ControlType.TextBox, Enabled = true, CssClass = "NormalTextBox", TableRow = oCtlLoc.Row.ToString(), TableCol = oCtlLoc.Col.ToString() };
+            }
+            if (bFormChange)
+            {
+                objFormControlInfo.Type = int.Parse(lstType.SelectedValue).ToEnum<ControlType>();
+            }
+            _objFormControlInfo = objFormControlInfo;
+            tAry = objFormCtl.GetTableMatrix(objFormInfo, objFormInfo.CurrentPage.PageNum);
+
+            pnlDesign.Visible = false;
+            pnlField.Visible = true;
+
+            // lists filled from the host
+            if (lstAutoFillFieldFrom.Items.Count == 0 || lstQueryTokens.Items.Count == 0)
+            {
+                bool fillAutoFill = lstAutoFillFieldFrom.Items.Count == 0;
+                lstQueryTokens.Items.Clear();
+                foreach (DotNetNuke.Entities.Profile.ProfilePropertyDefinition objPD in objFormCtl.GetProfileProperties())
+                {
+                    if (fillAutoFill)
+                    {
+                        lstAutoFillFieldFrom.Items.Add(new ListItem(objPD.PropertyCategory + ": " + objPD.PropertyName, string.IsNullOrEmpty(objPD.PropertyValue) ? objPD.PropertyName : objPD.PropertyValue));
+                    }
+                    lstQueryTokens.Items.Add(new ListItem(objPD.PropertyCategory + ": " + objPD.PropertyName, "#" + objPD.PropertyName + "#"));
+                }
+                foreach (string token in new[] { "UserID", "UserName", "FullName", "DisplayName" })
+                {
+                    lstQueryTokens.Items.Add(new ListItem(Localization.GetString(token, Utility.GetSharedResourceFile()), "#" + token + "#"));
+                }
+                lstQueryTokens.Items.Add(new ListItem(Localization.GetString("URLToken", Utility.GetSharedResourceFile()), "#URL:YOURURLPARAMNAME#"));
+                lstQueryTokens.Items.Add(new ListItem(Localization.GetString("SessionToken", Utility.GetSharedResourceFile()), "#SESSION:YOURSESSIONPARAMNAME#"));
+            }
+            if (lstServerVariables.Items.Count == 0)
+            {
+                foreach (string key in Request.ServerVariables.AllKeys)
+                {
+                    lstServerVariables.Items.Add(new ListItem(key, key));
+                }
+            }
+            if (lstCountries.Items.Count == 0)
+            {
+                foreach (DotNetNuke.Common.Lists.ListEntryInfo oEntry in new DotNetNuke.Common.Lists.ListController().GetListEntryInfoCollection("Country"))
+                {
+                    lstCountries.Items.Add(new ListItem(oEntry.Text, oEntry.Value));
+                }
+            }
+            string parentControlID = bFormChange ? lstCascadeParent.SelectedValue : objFormControlInfo.ParentControlID;
+            lstCascadeParent.DataSource = GetAvailableParentListControls(objFormControlInfo);
+            lstCascadeParent.DataBind();
+            SelectListValue(lstCascadeParent, parentControlID);
+
+            if (!bFormChange)
+            {
+                SelectListValue(lstType, ((int)objFormControlInfo.Type).ToString());
+                chkControlDisabled.Checked = !objFormControlInfo.Enabled;
+                txtLabel.Text = objFormControlInfo.Label;
+                txtFieldName.Text = objFormControlInfo.FieldName;
+                txtLabelCssClass.Text = objFormControlInfo.LabelCssClass;
+                txtCssClass.Text = objFormControlInfo.CssClass;
+                chkHideLabel.Checked = objFormControlInfo.HideLabel;
+                txtWidth.Text = objFormControlInfo.Width;
+                txtHeight.Text = objFormControlInfo.Height;
+                txtConnection.Text = objFormControlInfo.ConnectionString;
+                txtFieldQuery.Text = objFormControlInfo.FieldQuery;
+                txtCascadingFieldQuery.Text = objFormControlInfo.CascadingFieldQuery;
+                txtFillListItemText.Text = objFormControlInfo.FillListItemText;
+                txtFillListItemValue.Text = objFormControlInfo.FillListItemValue;
+                chkAttachFile.Checked = objFormControlInfo.AttachFile;
+                chkExcludeLink.Checked = objFormControlInfo.ExcludeLink;
+                txtARToken.Text = objFormControlInfo.ARToken;
+                chkExcludeField.Checked = objFormControlInfo.ExcludeField;
+                chkWrapHard.Checked = objFormControlInfo.WrapHard;
+                chkUseCalendar.Checked = objFormControlInfo.UseCalendar;
+                chkAllowMarkup.Checked = objFormControlInfo.AllowMarkup;
+                chkEncryptField.Checked = objFormControlInfo.EncryptField;
+                chkShowOnOwnRow.Checked = objFormControlInfo.ShowOnOwnRow;
+                txtFormula.Text = objFormControlInfo.Formula;
+                chkCascadingList.Checked = objFormControlInfo.CascadingList;
+                txtPromptText.Text = objFormControlInfo.PromptText;
+                txtNotFoundText.Text = objFormControlInfo.NotFoundText;
+                txtSelectText.Text = objFormControlInfo.SelectText;
+
+                SelectListValue(lstAutoFillType, ((int)objFormControlInfo.AutoFillType).ToString());
+                SelectListValue(lstAutoFillFieldFrom, objFormControlInfo.AutoFillFrom);
+                SelectListValue(lstServerVariables, objFormControlInfo.AutoFillFrom);
+                txtAutoFillFieldParam.Text = objFormControlInfo.AutoFillFrom;
+                SelectListValue(lstSendValueBy, ((int)objFormControlInfo.SendValueBy).ToString());
+                txtSendValueByName.Text = objFormControlInfo.SendValueByName;
+                txtCookieExpires.Text = objFormControlInfo.CookieExpires.ToString();
+                SelectListValue(lstLabelAlign, ((int)objFormControlInfo.LabelAlign).ToString());
+                SelectListValue(lstControlAlign, ((int)objFormControlInfo.ControlAlign).ToString());
+                SelectListValue(lstListItemToSave, ((int)objFormControlInfo.ListItemToSave).ToString());
+
+                chkChecked.Checked = objFormControlInfo.Checked;
+                txtDefaultText.Text = objFormControlInfo.Text;
+                htmlEditor.Text = objFormControlInfo.Type == ControlType.Label ? objFormControlInfo.Text : string.Empty;
+                SelectListValue(lstRepeatDirection, ((int)objFormControlInfo.RepeatDirection).ToString());
+                SelectListValue(lstRepeatColumns, objFormControlInfo.RepeatColumns);
+                SelectListValue(lstTextMode, ((int)objFormControlInfo.TextMode).ToString());
+                txtRows.Text = objFormControlInfo.Rows;
+                txtColumns.Text = objFormControlInfo.Columns;
+                txtMaxLength.Text = objFormControlInfo.MaxLength;
+                txtPlaceholder.Text = objFormControlInfo.Placeholder;
+                txtMaxFileSize.Text = objFormControlInfo.MaxFileSize.ToString();
+                chkStoreInDB.Checked = objFormControlInfo.StoreInDB;
+                chkHideFileExtensions.Checked = objFormControlInfo.HideFileExtensions;
+                chkHideMaxSize.Checked = objFormControlInfo.HideMaxSize;
+                foreach (ListItem item in chkLstFileTypes.Items)
+                {
+                    item.Selected = objFormControlInfo.FileTypes.Split(',').Contains(item.Value);
+                }
+                SelectListValue(lstButtonType, ((int)objFormControlInfo.ButtonType).ToString());
+                ctlImage.Url = string.IsNullOrEmpty(objFormControlInfo.ButtonImage) ? string.Empty : "FileID=" + objFormControlInfo.ButtonImage;
+            }
+
+            // rows the field's type uses
+            editFields = FormController.Fields.None;
+            SetFields(objFormControlInfo);
+            ControlType type = objFormControlInfo.Type;
+            tblTextBoxOptions.Visible = dshTextBoxOptions.Visible = trTextBox.Visible = editFields.HasFlag(FormController.Fields.TextBox);
+            trTextMode.Visible = editFields.HasFlag(FormController.Fields.TextMode);
+            trColumns.Visible = editFields.HasFlag(FormController.Fields.Columns);
+            txtRows.Visible = rvRows.Visible = editFields.HasFlag(FormController.Fields.Rows);
+            txtMaxLength.Visible = rvMaxLength.Visible = editFields.HasFlag(FormController.Fields.MaxLength);
+            trChecked.Visible = editFields.HasFlag(FormController.Fields.Checked);
+            trListItems.Visible = trListOptions.Visible = trListItemToSave.Visible = editFields.HasFlag(FormController.Fields.ListItems);
+            trAutoFillStates.Visible = trAutoFillCountries.Visible = trAutoFillDisplayValue.Visible = editFields.HasFlag(FormController.Fields.ListItems);
+            trCascadingDropdown.Visible = trCascadingDropdown2.Visible = trCascadingQuery.Visible = type == ControlType.DropDownList;
+            lblCascadingParentMsg.Visible = objFormControlInfo.IsParentList;
+            trRepeatDirection.Visible = editFields.HasFlag(FormController.Fields.RepeatDirection);
+            trRepeatColumns.Visible = editFields.HasFlag(FormController.Fields.RepeatColumns);
+            trValidators.Visible = editFields.HasFlag(FormController.Fields.Validators);
+            lblRegExpMsg.Visible = editFields.HasFlag(FormController.Fields.RegEx);
+            trHtmlEditor.Visible = editFields.HasFlag(FormController.Fields.HtmlEditor);
+            uploadSettings.Visible = editFields.HasFlag(FormController.Fields.FileUpload);
+            lblUploadTypeWizardMsg.Visible = type == ControlType.FileUpload && objFormCtl.Pages.Count > 1;
+            trSubmitButton.Visible = editFields.HasFlag(FormController.Fields.SubmitButton);
+            tblSendByOptions.Visible = editFields.HasFlag(FormController.Fields.SendValueBy);
+            dshQueryOptions.Visible = trFillListItems.Visible = canEditQuery && editFields.HasFlag(FormController.Fields.FieldQuery);
+            trListTextValuePair.Visible = editFields.HasFlag(FormController.Fields.FillListItem);
+            trFormula.Visible = type == ControlType.TextBox || type == ControlType.HiddenField;
+            autoFillOptions.Visible = trAutoFill.Visible = editFields.HasFlag(FormController.Fields.AutoFillField);
+            lstAutoFillType_SelectedIndexChanged(this, EventArgs.Empty);
+            if (!trAutoFill.Visible)
+            {
+                trAutoFillFrom.Visible = trAutoFillParam.Visible = trDefaultText.Visible = false;
+            }
+            trButtonImage.Visible = false;
+            if (trSubmitButton.Visible)
+            {
+                lstButtonType_SelectedIndexChanged(this, EventArgs.Empty);
+            }
+            chkCascadingList_CheckedChanged(this, EventArgs.Empty);
+            if (trFormula.Visible)
+            {
+                FormPageInfo objCurrentPage = objFormInfo.CurrentPage;
+                CreateCalxWizard();
+                objFormInfo.CurrentPage = objCurrentPage;
+            }
+
+            dgListItems.DataSource = objFormControlInfo.ListItems;
+            dgListItems.DataBind();
+            dgValidators.DataSource = objFormControlInfo.Validators;
+            dgValidators.DataBind();
+        }
+
+        private static void SelectListValue(ListControl list, string value)
+        {
+            list.SelectedIndex = list.Items.IndexOf(list.Items.FindByValue(value));
         }
 
         #endregion

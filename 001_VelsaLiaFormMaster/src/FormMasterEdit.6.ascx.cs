@@ -155,7 +155,7 @@ namespace VelsaLia.FormMaster
                 }
                 else
                 {
-                    objControl = objFormCtl.GetFormControl(objFormControlInfo, true);
+                    objControl = (WebControl)objFormCtl.GetFormControl(objFormControlInfo, true);
 
                     
                     objControl.Attributes.Add("data-id", objFormControlInfo.CalcId);

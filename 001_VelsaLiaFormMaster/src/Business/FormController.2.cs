@@ -288,7 +288,7 @@ namespace VelsaLia.FormMaster.Business
                 else
                 {
                     //Create the Control
-                    webControl = GetFormControl(objFormControlInfo, false);
+                    webControl = (WebControl)GetFormControl(objFormControlInfo, false);
                     //Assign Control Attributes
                     webControl.Enabled = objFormControlInfo.Enabled;
                     webControl.CssClass = class_Name;
@@ -828,6 +828,23 @@ namespace VelsaLia.FormMaster.Business
             oOutsideDiv.Controls.Add(controlDiv);
 
             return oOutsideDiv;
+        }
+
+        /// <summary>
+        /// The table-cell twin of AddCellControlsRwd: builds the field the same way, puts it into the control
+        /// cell and, when the label has a cell of its own, moves the label there.
+        /// </summary>
+        private void AddCellControls(FormControlInfo objFormControlInfo, TableCell labelCell, TableCell controlCell, string row, string col, int moduleId, Control phForm)
+        {
+            HtmlGenericControl controlDiv = new HtmlGenericControl("div");
+            Panel cellPanel = AddCellControlsRwd(objFormControlInfo, new Panel(), controlDiv, row, col, moduleId, phForm);
+            Label lbl = controlDiv.Controls.OfType<Label>().FirstOrDefault();
+            if (labelCell != null && lbl != null)
+            {
+                controlDiv.Controls.Remove(lbl);
+                labelCell.Controls.Add(lbl);
+            }
+            controlCell.Controls.Add(cellPanel);
         }
 
         private void AddCaptchaRwd(FormInfo oFormInfo, Table oTable)

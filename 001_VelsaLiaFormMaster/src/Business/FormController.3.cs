@@ -318,6 +318,31 @@ namespace VelsaLia.FormMaster.Business
             return fci;
         }
 
+        /// <summary>The field with this control ID on any page of the form, or null.</summary>
+        public FormControlInfo GetFormControlInfo(string controlId)
+        {
+            return GetFormControlInfo(Pages, xDoc => GetControlElement(xDoc, controlId));
+        }
+
+        /// <summary>The field in this row and column of the form's current page (of any page, first match, when useCurrentPage is false), or null.</summary>
+        public FormControlInfo GetFormControlInfo(FormInfo oFormInfo, string row, string col, bool useCurrentPage)
+        {
+            return GetFormControlInfo(useCurrentPage ? new List<FormPageInfo> { oFormInfo.CurrentPage } : Pages, xDoc => GetControlElement(xDoc, row, col));
+        }
+
+        private FormControlInfo GetFormControlInfo(IEnumerable<FormPageInfo> pages, Func<XDocument, XElement> findControl)
+        {
+            foreach (FormPageInfo page in pages)
+            {
+                XElement ctl = findControl(XDocument.Parse(page.PageData));
+                if (ctl != null)
+                {
+                    return GetFormControlInfo(ctl);
+                }
+            }
+            return null;
+        }
+
         #endregion
         #region Control Creation Methods
         public Control GetFormControl(FormControlInfo oFormControlInfo, bool isDesignTime = false)

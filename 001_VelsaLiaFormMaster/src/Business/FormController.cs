@@ -39,8 +39,8 @@ namespace VelsaLia.FormMaster.Business
         private Dictionary<string, List<string>> _pageScripts;
         private List<BaseValidator> _disabledValidators;
         private List<WebControl> _buttons;
-        private bool _optionFlag1;
-        private bool _optionFlag2;
+        private bool bx;
+        private bool bz;
 
         public void CreateFormRwd(int moduleId, Control phForm, bool isEditMode)
         {

@@ -29,7 +29,8 @@ namespace DotNetNuke.Framework
 
         private static Type CreateType(string typeName)
         {
-            return HostingEnvironment.IsHosted ? BuildManager.GetType(typeName, true, true) : Type.GetType(typeName, true, true);
+            Type type = Type.GetType(typeName, !HostingEnvironment.IsHosted, true);
+            return type ?? BuildManager.GetType(typeName, true, true);
         }
     }
 }

@@ -1,6 +1,5 @@
 // Stand-in for the CMS host's API: module messages. A message is shown at the top of the module control
 // it is given to, as <div class="dnnFormMessage dnnFormSuccess|dnnFormWarning|dnnFormValidationSummary">.
-using System.Web;
 using System.Web.UI;
 using System.Web.UI.WebControls;
 using DotNetNuke.Entities.Modules;

@@ -1,0 +1,1 @@
+<%@ WebHandler Language="C#" CodeBehind="FieldRuleHandler.ashx.cs" Class="VelsaLia.FormMaster.FieldRuleHandler" %>

@@ -1,0 +1,1 @@
+<%@ WebHandler Language="C#" CodeBehind="FormHandler.ashx.cs" Class="VelsaLia.FormMaster.FormHandler" %>
