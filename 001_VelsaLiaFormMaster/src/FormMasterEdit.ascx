@@ -55,6 +55,7 @@
 <tr><td><dnn:LabelControl ID="lblHtmlEditor" runat="server" ControlName="htmlEditor" resourcekey="lblHtmlEditor" /></td><td><dnn:TextEditor ID="htmlEditor" runat="server" /></td></tr>
 </table></div>
 <div id="tblTextBoxOptions" runat="server">
+<dnn:LabelControl ID="dshTextBoxOptions" runat="server" resourcekey="dshTextBoxOptions" />
 <div id="trTextMode" runat="server"><table>
 <tr><td><dnn:LabelControl ID="lblControlTextMode" runat="server" ControlName="lstTextMode" resourcekey="lblControlTextMode" /></td><td><asp:DropDownList ID="lstTextMode" runat="server"><asp:ListItem Value="0">Single line</asp:ListItem><asp:ListItem Value="1">Multi line</asp:ListItem><asp:ListItem Value="2">Password</asp:ListItem></asp:DropDownList></td></tr>
 </table></div>
@@ -77,6 +78,7 @@
 <tr><td><dnn:LabelControl ID="lblExcludeLink" runat="server" ControlName="chkExcludeLink" resourcekey="lblExcludeLink" /></td><td><asp:CheckBox ID="chkExcludeLink" runat="server" /></td></tr>
 <tr><td><dnn:LabelControl ID="lblStoreInDB" runat="server" ControlName="chkStoreInDB" resourcekey="lblStoreInDB" /></td><td><asp:CheckBox ID="chkStoreInDB" runat="server" /></td></tr>
 <tr><td><dnn:LabelControl ID="lblHideFileExtensions" runat="server" ControlName="chkHideFileExtensions" resourcekey="lblHideFileExtensions" /></td><td><asp:CheckBox ID="chkHideFileExtensions" runat="server" /></td></tr>
+<tr><td></td><td><asp:Label ID="lblUploadTypeWizardMsg" runat="server" resourcekey="LabelUploadTypeWizardMsg" /></td></tr>
 <tr><td><dnn:LabelControl ID="lblFileTypes" runat="server" ControlName="chkLstFileTypes" resourcekey="lblFileTypes" /></td><td><asp:CheckBoxList ID="chkLstFileTypes" runat="server" RepeatColumns="7"><asp:ListItem>pdf</asp:ListItem><asp:ListItem>doc</asp:ListItem><asp:ListItem>docx</asp:ListItem><asp:ListItem>xls</asp:ListItem><asp:ListItem>xlsx</asp:ListItem><asp:ListItem>txt</asp:ListItem><asp:ListItem>csv</asp:ListItem><asp:ListItem>rtf</asp:ListItem><asp:ListItem>jpg</asp:ListItem><asp:ListItem>jpeg</asp:ListItem><asp:ListItem>gif</asp:ListItem><asp:ListItem>png</asp:ListItem><asp:ListItem>zip</asp:ListItem></asp:CheckBoxList></td></tr>
 </table></div>
 <div id="trSubmitButton" runat="server"><table>
@@ -98,10 +100,13 @@
 <tr><td><dnn:LabelControl ID="lblAutoFillFieldParam" runat="server" ControlName="txtAutoFillFieldParam" resourcekey="lblAutoFillFieldParam" /></td><td><asp:TextBox ID="txtAutoFillFieldParam" runat="server" /></td></tr>
 </table></div>
 </div>
+<div id="dshQueryOptions" runat="server"><asp:Label runat="server" resourcekey="dshQueryOptions" /></div>
 <table>
-<tr id="trFillListItems" runat="server"><td><dnn:LabelControl ID="lblConnection" runat="server" ControlName="txtConnection" resourcekey="lblConnection" /></td><td><asp:TextBox ID="txtConnection" runat="server" Columns="50" /></td></tr>
+<tr id="trFillListItems" runat="server"><td colspan="2"><table>
+<tr><td><dnn:LabelControl ID="lblConnection" runat="server" ControlName="txtConnection" resourcekey="lblConnection" /></td><td><asp:TextBox ID="txtConnection" runat="server" Columns="50" /></td></tr>
 <tr><td><dnn:LabelControl ID="lblQuery" runat="server" ControlName="txtFieldQuery" resourcekey="lblQuery" /></td><td><asp:TextBox ID="txtFieldQuery" runat="server" TextMode="MultiLine" Rows="5" Columns="50" /><asp:LinkButton ID="cmdTestQuery" runat="server" resourcekey="cmdTestQuery" OnClick="cmdTestQuery_Click" CausesValidation="false" /></td></tr>
 <tr><td><dnn:LabelControl ID="lblQueryTokens" runat="server" ControlName="lstQueryTokens" resourcekey="lblQueryTokens" /></td><td><asp:DropDownList ID="lstQueryTokens" runat="server" /><asp:LinkButton ID="cmdInsertQueryToken" runat="server" resourcekey="cmdInsertQueryToken" CausesValidation="false" /></td></tr>
+</table></td></tr>
 </table>
 <div id="trCascadingQuery" runat="server"><table>
 <tr><td><dnn:LabelControl ID="lblCascadingQuery" runat="server" ControlName="txtCascadingFieldQuery" resourcekey="lblCascadingQuery" /></td><td><asp:TextBox ID="txtCascadingFieldQuery" runat="server" TextMode="MultiLine" Rows="5" Columns="50" /><asp:LinkButton ID="cmdTestCascadingQuery" runat="server" resourcekey="cmdTestCascadingQuery" OnClick="cmdTestCascadingQuery_Click" CausesValidation="false" /></td></tr>
@@ -137,7 +142,7 @@
 </table></div>
 </div>
 <div id="trCascadingDropdown" runat="server"><table>
-<tr><td><dnn:LabelControl ID="lblCascadingList" runat="server" ControlName="chkCascadingList" resourcekey="lblCascadingList" /></td><td><asp:CheckBox ID="chkCascadingList" runat="server" AutoPostBack="true" OnCheckedChanged="chkCascadingList_CheckedChanged" /></td></tr>
+<tr><td><dnn:LabelControl ID="lblCascadingList" runat="server" ControlName="chkCascadingList" resourcekey="lblCascadingList" /></td><td><asp:CheckBox ID="chkCascadingList" runat="server" AutoPostBack="true" OnCheckedChanged="chkCascadingList_CheckedChanged" /><asp:Label ID="lblCascadingParentMsg" runat="server" resourcekey="lblCascadingParentMsg" /></td></tr>
 </table></div>
 <div id="trCascadingDropdown2" runat="server"><table>
 <tr><td><dnn:LabelControl ID="lblCascadeParent" runat="server" ControlName="lstCascadeParent" resourcekey="lblCascadeParent" /></td><td><asp:DropDownList ID="lstCascadeParent" runat="server" AutoPostBack="true" OnSelectedIndexChanged="lstCascadeParent_SelectedIndexChanged" DataTextField="Text" DataValueField="Value" /><asp:RequiredFieldValidator ID="rfvCascadeParent" runat="server" ControlToValidate="lstCascadeParent" Display="Dynamic" InitialValue="0" Enabled="false" resourcekey="rfvCascadeParent.ErrorMessage" /></td></tr>
@@ -186,6 +191,7 @@
 </div>
 <div id="trValidators" runat="server">
 <h4><asp:Label ID="lblControlValidatorsHeader" runat="server" resourcekey="lblControlValidatorsHeader" /></h4>
+<p><asp:Label ID="lblRegExpMsg" runat="server" resourcekey="lblRegExpMsg" /></p>
 <asp:DataGrid ID="dgValidators" runat="server" AutoGenerateColumns="false" ShowFooter="true" OnItemCommand="dgValidators_ItemCommand" OnItemDataBound="dgValidators_ItemDataBound" OnItemCreated="dgValidators_ItemCreated">
 <Columns>
 <asp:TemplateColumn HeaderText="Validator">
