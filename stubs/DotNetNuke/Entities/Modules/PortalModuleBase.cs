@@ -78,7 +78,34 @@ namespace DotNetNuke.Entities.Modules
             {
                 message.RenderControl(writer);
             }
+            Localize(this);
             base.Render(writer);
+        }
+
+        /// <summary>Gives each control marked resourcekey="X" its text from this control's resource file, as the host's page does.</summary>
+        private void Localize(Control parent)
+        {
+            foreach (Control c in parent.Controls)
+            {
+                if (c is PortalModuleBase) continue;
+                var web = c as System.Web.UI.WebControls.WebControl;
+                string key = web != null ? web.Attributes["resourcekey"] : null;
+                if (!string.IsNullOrEmpty(key))
+                {
+                    string text = Services.Localization.Localization.GetString(key, LocalResourceFile);
+                    if (text != null)
+                    {
+                        var validator = c as System.Web.UI.WebControls.BaseValidator;
+                        if (validator != null) validator.ErrorMessage = text;
+                        else if (c is ITextControl) ((ITextControl)c).Text = text;
+                        else if (c is System.Web.UI.WebControls.IButtonControl) ((System.Web.UI.WebControls.IButtonControl)c).Text = text;
+                        else if (c is System.Web.UI.WebControls.CheckBox) ((System.Web.UI.WebControls.CheckBox)c).Text = text;
+                        else if (c is System.Web.UI.WebControls.HyperLink) ((System.Web.UI.WebControls.HyperLink)c).Text = text;
+                    }
+                    web.Attributes.Remove("resourcekey");
+                }
+                Localize(c);
+            }
         }
     }
 }
