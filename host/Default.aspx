@@ -1,0 +1,14 @@
+<%@ Page Language="C#" AutoEventWireup="false" Inherits="VelsaLia.Host.DefaultPage" %>
+<!DOCTYPE html>
+<html>
+<head runat="server">
+  <title>FormMaster example host</title>
+</head>
+<body>
+  <form id="Form" runat="server">
+    <asp:ScriptManager ID="ScriptManager" runat="server" EnablePartialRendering="false" />
+    <p><asp:HyperLink ID="hlLogin" runat="server" /></p>
+    <asp:PlaceHolder ID="ContentPane" runat="server" />
+  </form>
+</body>
+</html>

@@ -1,0 +1,67 @@
+using System;
+using System.IO;
+using System.Web;
+using System.Web.Security;
+using System.Web.UI;
+using System.Web.UI.WebControls;
+using DotNetNuke.Entities.Modules;
+using DotNetNuke.Entities.Users;
+using DotNetNuke.Security;
+using DotNetNuke.Security.Permissions;
+
+namespace VelsaLia.Host
+{
+    /// <summary>
+    /// The host's page: Default.aspx?tabid=N&amp;mid=N&amp;ctl=KEY loads the module control that the module manifest
+    /// names for the control key (none: the view control) into the page, as module mid on tab tabid. A control of
+    /// another type than View needs that access level; without it the visitor is sent to the sign-in page.
+    /// </summary>
+    public class DefaultPage : Page
+    {
+        protected HyperLink hlLogin;
+        protected PlaceHolder ContentPane;
+
+        protected override void OnInit(EventArgs e)
+        {
+            base.OnInit(e);
+
+            int tabId = QueryId("tabid");
+            int moduleId = QueryId("mid");
+            string controlKey = Request.QueryString["ctl"] ?? "";
+
+            UserInfo user = UserController.GetCurrentUserInfo();
+            hlLogin.Text = user.UserID > 0 ? "Signed in as " + user.Username : "Sign in";
+            hlLogin.NavigateUrl = "Login.aspx?ReturnUrl=" + HttpUtility.UrlEncode(Request.RawUrl);
+
+            ModuleInfo module = new ModuleController().GetModule(moduleId, tabId);
+            ModuleControlInfo control = module == null ? null
+                : ModuleControlController.GetModuleControlByControlKey(controlKey, module.ModuleDefID);
+            if (control == null || !File.Exists(Server.MapPath("~/" + control.ControlSrc)))
+            {
+                Response.StatusCode = 404;
+                Response.Write(HttpUtility.HtmlEncode("No module control for mid=" + moduleId + " and ctl=" + controlKey));
+                Response.End();
+                return;
+            }
+
+            SecurityAccessLevel level;
+            if (!Enum.TryParse(control.ControlType, true, out level)) level = SecurityAccessLevel.Edit;
+            if (!ModulePermissionController.HasModuleAccess(level, "EDIT", module))
+            {
+                Response.Redirect(FormsAuthentication.LoginUrl + "?ReturnUrl=" + HttpUtility.UrlEncode(Request.RawUrl), true);
+                return;
+            }
+
+            PortalModuleBase moduleControl = (PortalModuleBase)LoadControl("~/" + control.ControlSrc);
+            moduleControl.ID = Path.GetFileNameWithoutExtension(control.ControlSrc);
+            moduleControl.ModuleConfiguration = module;
+            ContentPane.Controls.Add(moduleControl);
+        }
+
+        private int QueryId(string name)
+        {
+            int id;
+            return int.TryParse(Request.QueryString[name], out id) ? id : 1;
+        }
+    }
+}

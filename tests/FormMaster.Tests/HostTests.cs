@@ -1,0 +1,50 @@
+using VelsaLia.FormMaster.Business;
+using Xunit;
+
+namespace VelsaLia.FormMaster.Tests
+{
+    // The admin console (ctl=Dispatcher) as the administrator opens it in the example host, through HTTP requests.
+    public class HostTests
+    {
+        [Fact]
+        public void ConsoleOpensForNewModuleAsAdministratorOnly()
+        {
+            int moduleId = Site.NewModuleId();
+            string console = WebClientSession.ModuleUrl(moduleId, "Dispatcher");
+
+            HostPage anonymous = new WebClientSession().Get(console);
+            Assert.EndsWith("/Login.aspx", anonymous.Url.AbsolutePath);
+
+            HostPage page = WebClientSession.SignIn("admin", "admin").Get(console).AssertServed();
+            page.NameOf("btnCreateForm");
+            Assert.DoesNotContain("mctl=edit", page.Html);
+        }
+
+        [Fact]
+        public void CreateFormStoresTheFormAndOpensTheMenu()
+        {
+            int moduleId = Site.NewModuleId();
+            try
+            {
+                WebClientSession admin = WebClientSession.SignIn("admin", "admin");
+                HostPage page = admin.Get(WebClientSession.ModuleUrl(moduleId, "Dispatcher")).AssertServed();
+                HostPage after = admin.PostBack(page, page.NameOf("btnCreateForm"), "Create Form").AssertServed();
+                Assert.Contains("mctl=edit", after.Html);
+                Assert.Contains("mid=" + moduleId, after.Url.Query);
+
+                Site.Request();
+                FormController created = new FormController(moduleId);
+                Assert.NotNull(created.FormInfo);
+                Assert.Equal(moduleId, created.FormInfo.ModuleID);
+                Assert.Equal("New Form", created.FormInfo.FormName);
+                Assert.Equal("admin@example.com", created.FormInfo.FromAddress);
+                Assert.Equal(1, created.FormInfo.CreatedByID);
+                Assert.Equal(1, created.Pages.Count);
+            }
+            finally
+            {
+                Site.DeleteForm(moduleId);
+            }
+        }
+    }
+}
