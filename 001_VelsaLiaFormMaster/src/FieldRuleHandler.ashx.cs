@@ -9,7 +9,7 @@ using System.Xml.XPath;
 
 namespace VelsaLia.FormMaster
 {
-    public class FieldRuleHandler : System.Web.UI.Page
+    public class FieldRuleHandler : System.Web.UI.Page, System.Web.SessionState.IRequiresSessionState
     {
         protected System.Web.UI.HtmlControls.HtmlForm form1;
 

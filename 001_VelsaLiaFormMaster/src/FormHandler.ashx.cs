@@ -28,14 +28,14 @@ namespace VelsaLia.FormMaster
                     case "dummy":
                         break;
                     default:
-                        Response.Status = "Not Found";
+                        Response.Status = "404 Not Found";
                         Response.StatusCode = 404;
                         break;
                 }
             }
             else
             {
-                Response.Status = "Not Found";
+                Response.Status = "404 Not Found";
                 Response.StatusCode = 404;
             }
             Response.End();

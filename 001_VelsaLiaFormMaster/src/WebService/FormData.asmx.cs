@@ -55,7 +55,7 @@ namespace VelsaLia.FormMaster.WebService
                 if (AuthorizeModule(portalId, tabid, fs, intModuleId, userId, password) == false)
                 {
                 // raise soap exception
-                    throw new SoapException(string.Format(DotNetNuke.Services.Localization.Localization.GetString("WSAccessDenied", Utility.GetSharedResourceFile()), userId, strModuleId), new XmlQualifiedName());
+                    throw new SoapException(string.Format(DotNetNuke.Services.Localization.Localization.GetString("WSAccessDenied", Utility.GetSharedResourceFile()), userId, strModuleId), SoapException.ClientFaultCode);
                 }
             }
         }

@@ -1,0 +1,263 @@
+using System;
+using System.IO;
+using System.Linq;
+using System.Net;
+using System.Text;
+using System.Text.RegularExpressions;
+using System.Xml.Linq;
+using VelsaLia.FormMaster.Business;
+using Xunit;
+
+namespace VelsaLia.FormMaster.Tests
+{
+    // The module's handlers, download page and web service as the browser's scripts, a user's link and a SOAP
+    // client call them on the example host; the forms and posts they read are made through the module's classes.
+    public class HandlerTests
+    {
+        private const string Folder = "DesktopModules/VelsaLia_FormMaster/";
+
+        [Fact]
+        public void CascadeHandlerListsTheChildItemsOfTheChosenCategory()
+        {
+            int moduleId = Site.NewModuleId();
+            try
+            {
+                string country = CascadeForm(moduleId);
+                Assert.Equal(new[] { "0:Choose", "FR:France", "DE:Germany" }, Cascade(moduleId, country, "EU"));
+                Assert.Equal(new[] { "0:Choose", "JP:Japan" }, Cascade(moduleId, country, "AS"));
+            }
+            finally
+            {
+                Site.DeleteForm(moduleId);
+            }
+        }
+
+        [Fact]
+        public void FieldRuleHandlerKeepsTheDisabledValidators()
+        {
+            Answer answer = Post("FieldRuleHandler.ashx", "disabledvalidators=ctl_a_rfv%2Cctl_b_rev");
+            Assert.Equal(200, answer.Status);
+            Assert.Equal("", answer.Text);
+        }
+
+        [Fact]
+        public void FormHandlerAnswersTheDummyPost()
+        {
+            Assert.Equal(200, Post("FormHandler.ashx", "action=dummy").Status);
+        }
+
+        [Fact]
+        public void FormHandlerAnswersNotFoundToAnythingElse()
+        {
+            Assert.Equal(404, Post("FormHandler.ashx", "action=submit").Status);
+            Assert.Equal(404, new WebClientSession().Get(Folder + "FormHandler.ashx?action=dummy").StatusCode);
+        }
+
+        [Fact]
+        public void DownloadGivesThePostsAsCsvTabsAndExcel()
+        {
+            int moduleId = Site.NewModuleId();
+            try
+            {
+                FormInfo form = Site.AddForm(Site.NewForm(moduleId)).FormInfo;
+                new FormDataController().Add(Site.NewPost(form, "Ann \"A\""));
+                new FormDataController().Add(Site.NewPost(form, "Bob"));
+                WebClientSession admin = WebClientSession.SignIn("admin", "admin");
+
+                string csv = admin.Get(DownloadUrl(moduleId, "csv", form.CreatedDate)).Html;
+                string[] lines = csv.Split(new[] { "\r\n" }, StringSplitOptions.None);
+                Assert.Equal(3, lines.Length);
+                Assert.Contains("\"Name\"", lines[0]);
+                Assert.Contains("\"Ann \"\"A\"\"\"", lines[1]);
+                Assert.Contains("\"Bob\"", lines[2]);
+                Assert.Contains("\tBob", admin.Get(DownloadUrl(moduleId, "tab", form.CreatedDate)).Html);
+                string excel = admin.Get(DownloadUrl(moduleId, "xl7", form.CreatedDate)).Html;
+                Assert.Contains("<td>Bob</td>", excel);
+                // Another day's range holds no post.
+                Assert.Contains("NoDataAvailable", admin.Get(DownloadUrl(moduleId, "csv", form.CreatedDate.AddDays(-3))).Html);
+            }
+            finally
+            {
+                Site.DeleteForm(moduleId);
+            }
+        }
+
+        [Fact]
+        public void DownloadRefusesUsersWithoutEditRights()
+        {
+            int moduleId = Site.NewModuleId();
+            try
+            {
+                FormInfo form = Site.AddForm(Site.NewForm(moduleId)).FormInfo;
+                new FormDataController().Add(Site.NewPost(form, "Secret"));
+                foreach (WebClientSession visitor in new[] { WebClientSession.SignIn("user", "user"), new WebClientSession() })
+                {
+                    HostPage page = visitor.Get(DownloadUrl(moduleId, "csv", form.CreatedDate));
+                    Assert.Contains("You do not have access to this data.", page.Text());
+                    Assert.DoesNotContain("Secret", page.Html);
+                }
+            }
+            finally
+            {
+                Site.DeleteForm(moduleId);
+            }
+        }
+
+        [Fact]
+        public void WebServiceGivesThePostsToUsersInItsRoles()
+        {
+            int moduleId = Site.NewModuleId();
+            try
+            {
+                FormInfo form = Site.AddForm(Site.NewForm(moduleId)).FormInfo;
+                int id = new FormDataController().Add(Site.NewPost(form, "Ann"));
+                new FormDataController().Add(Site.NewPost(form, "Bob"));
+                EnableService(moduleId, "Registered Users");
+
+                XDocument all = GetFormData(moduleId, "user", "user", 0);
+                Assert.Equal(new[] { "Ann", "Bob" }, Names(all));
+                Assert.Equal(new[] { "Ann" }, Names(GetFormData(moduleId, "user", "user", id)));
+            }
+            finally
+            {
+                Site.DeleteForm(moduleId);
+            }
+        }
+
+        [Fact]
+        public void WebServiceRefusesUsersOutsideItsRolesAndWrongPasswords()
+        {
+            int moduleId = Site.NewModuleId();
+            try
+            {
+                FormInfo form = Site.AddForm(Site.NewForm(moduleId)).FormInfo;
+                new FormDataController().Add(Site.NewPost(form, "Ann"));
+                EnableService(moduleId, "Administrators");
+
+                XDocument refused = GetFormData(moduleId, "user", "user", 0);
+                Assert.Contains("User user has no access to module " + moduleId, refused.Descendants("faultstring").Single().Value);
+                Assert.Empty(Names(refused));
+                Assert.Contains("User admin has no access", GetFormData(moduleId, "admin", "wrong", 0).Descendants("faultstring").Single().Value);
+                Assert.Equal(new[] { "Ann" }, Names(GetFormData(moduleId, "admin", "admin", 0)));
+            }
+            finally
+            {
+                Site.DeleteForm(moduleId);
+            }
+        }
+
+        // A form with two lists: Country lists the items of the region chosen in Region (the designer's cascading
+        // list: the child names its parent, the parent its child, each child item has the parent's value as category).
+        internal static string CascadeForm(int moduleId)
+        {
+            FormInfo form = Site.NewForm(moduleId);
+            form.TableRows = 2;
+            FormController controller = Site.AddForm(form);
+            FormPageInfo page = controller.FormInfo.CurrentPage;
+            XDocument xDoc = XDocument.Parse(page.PageData);
+            FormControlInfo region = controller.AddControl(xDoc, ControlType.DropDownList, "1", "1");
+            FormControlInfo country = controller.AddControl(xDoc, ControlType.DropDownList, "2", "1");
+            region.Label = region.FieldName = "Region";
+            region.IsParentList = true;
+            region.ChildControlID = country.ID;
+            region.ListItems.Add(new FMListItem("Europe", "EU", ""));
+            region.ListItems.Add(new FMListItem("Asia", "AS", ""));
+            country.Label = country.FieldName = "Country";
+            country.CascadingList = country.IsChildList = true;
+            country.ParentControlID = region.ID;
+            country.SelectText = "Choose";
+            country.ListItems.Add(new FMListItem("France", "FR", "EU"));
+            country.ListItems.Add(new FMListItem("Japan", "JP", "AS"));
+            country.ListItems.Add(new FMListItem("Germany", "DE", "EU"));
+            controller.UpdateControlValues(xDoc, region);
+            controller.UpdateControlValues(xDoc, country);
+            page.PageData = xDoc.ToString();
+            new FormPageController().UpdateFormPage(page);
+            return country.ID;
+        }
+
+        // The child list's items as CascadeHandler.aspx gives them to the script (value:text).
+        private static string[] Cascade(int moduleId, string targetId, string category)
+        {
+            Answer answer = Post("CascadeHandler.aspx", "moduleid=" + moduleId + "&targetid=" + targetId + "&category=" + category);
+            Assert.True(answer.Status == 200, answer.Text);
+            return XDocument.Parse(answer.Text).Descendants("ListItem")
+                .Select(i => (string)i.Element("Value") + ":" + (string)i.Element("Text")).ToArray();
+        }
+
+        private static string DownloadUrl(int moduleId, string type, DateTime day)
+        {
+            return Folder + "Download.aspx?mid=" + moduleId + "&tabid=1&portid=0&type=" + type
+                + "&sdate=" + day.ToString("yyyy-MM-dd") + "&edate=" + day.AddDays(1).ToString("yyyy-MM-dd");
+        }
+
+        // Turns the web service on and gives the roles access as the administrator does on the Web Service screen.
+        private static void EnableService(int moduleId, string role)
+        {
+            WebClientSession admin = WebClientSession.SignIn("admin", "admin");
+            string screen = WebClientSession.ModuleUrl(moduleId, "Dispatcher", "mctl=wsopt");
+            HostPage page = admin.Get(screen).AssertServed();
+            if (!page.Html.Contains("cblAccessRoles"))
+            {
+                admin.PostBack(page, page.NameOf("cmdRenameAsmx"), "Enable").AssertServed();
+                page = admin.Get(screen).AssertServed();
+            }
+            // A browser sends a ticked box's value: the role's id, its place in the host's role list.
+            string roleId = role == "Administrators" ? "0" : "1";
+            string update = Regex.Match(WebUtility.HtmlDecode(page.Html), "__doPostBack\\('([^']*cmdUpdate)'").Groups[1].Value;
+            admin.PostBack(page, "__EVENTTARGET", update, page.NameOf("cblAccessRoles$" + roleId), roleId).AssertServed();
+        }
+
+        private static XDocument GetFormData(int moduleId, string user, string password, int formDataId)
+        {
+            string body = "<?xml version=\"1.0\" encoding=\"utf-8\"?><soap:Envelope xmlns:soap=\"http://schemas.xmlsoap.org/soap/envelope/\">"
+                + "<soap:Body><GetFormData xmlns=\"http://forms.example/formmaster\"><PortalId>0</PortalId><TabId>1</TabId>"
+                + "<UserID>" + user + "</UserID><Password>" + password + "</Password><FormDataID>" + formDataId + "</FormDataID>"
+                + "<ModuleID>" + moduleId + "</ModuleID><StartDate>2000-01-01T00:00:00</StartDate><EndDate>2100-01-01T00:00:00</EndDate>"
+                + "</GetFormData></soap:Body></soap:Envelope>";
+            Answer answer = Send("FormData.asmx", "text/xml; charset=utf-8", body, "\"http://forms.example/formmaster/GetFormData\"");
+            return XDocument.Parse(answer.Text);
+        }
+
+        // The Name column of the DataSet the service answers with (its rows are in the module's own namespace).
+        private static string[] Names(XDocument answer)
+        {
+            return answer.Descendants().Where(e => e.Name.LocalName == "Name").Select(e => e.Value).ToArray();
+        }
+
+        private static Answer Post(string handler, string form)
+        {
+            return Send(handler, "application/x-www-form-urlencoded", form, null);
+        }
+
+        private static Answer Send(string handler, string contentType, string body, string soapAction)
+        {
+            HttpWebRequest request = (HttpWebRequest)WebRequest.Create(new Uri(WebClientSession.Host, Folder + handler));
+            request.Method = "POST";
+            request.ContentType = contentType;
+            if (soapAction != null) request.Headers["SOAPAction"] = soapAction;
+            byte[] bytes = Encoding.UTF8.GetBytes(body);
+            using (Stream stream = request.GetRequestStream()) stream.Write(bytes, 0, bytes.Length);
+            HttpWebResponse response;
+            try
+            {
+                response = (HttpWebResponse)request.GetResponse();
+            }
+            catch (WebException e) when (e.Response != null)
+            {
+                response = (HttpWebResponse)e.Response;
+            }
+            using (response)
+            using (StreamReader reader = new StreamReader(response.GetResponseStream()))
+            {
+                return new Answer { Status = (int)response.StatusCode, Text = reader.ReadToEnd() };
+            }
+        }
+
+        private class Answer
+        {
+            public int Status;
+            public string Text;
+        }
+    }
+}
