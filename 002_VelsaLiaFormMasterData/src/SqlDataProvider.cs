@@ -159,12 +159,12 @@ namespace VelsaLia.FormMaster.Data
 
         public override IDataReader ListFormData(int moduleId, DateTime dtStart, DateTime dtEnd, int pageNum, int pageSize)
         {
-            return SqlHelper.ExecuteReader(ConnectionString, DatabaseOwner + ObjectQualifier + "PELNEREL_FormDataList", new object[] { moduleId, dtStart, dtEnd, pageNum, pageSize});
+            return SqlHelper.ExecuteReader(ConnectionString, DatabaseOwner + ObjectQualifier + "PELNEREL_FormDataList", new object[] { moduleId, GetNull(dtStart), GetNull(dtEnd), pageNum, pageSize});
         }
 
         public override IDataReader ListFormDataExt(int moduleId, DateTime dtStart, DateTime dtEnd, int pageNum, int pageSize)
         {
-            return SqlHelper.ExecuteReader(ConnectionString, DatabaseOwner + ObjectQualifier + "PELNEREL_FormDataListExt", new object[] { moduleId, dtStart, dtEnd, pageNum, pageSize});
+            return SqlHelper.ExecuteReader(ConnectionString, DatabaseOwner + ObjectQualifier + "PELNEREL_FormDataListExt", new object[] { moduleId, GetNull(dtStart), GetNull(dtEnd), pageNum, pageSize});
         }
 
         public override int AddFormData(int formID, int portalID, int moduleID, string formData, int extTableRowId, int createdByID, SqlTransaction objTransaction = null)

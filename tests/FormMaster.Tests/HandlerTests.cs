@@ -70,7 +70,8 @@ namespace VelsaLia.FormMaster.Tests
                 Assert.Contains("\"Name\"", lines[0]);
                 Assert.Contains("\"Ann \"\"A\"\"\"", lines[1]);
                 Assert.Contains("\"Bob\"", lines[2]);
-                Assert.Contains("\tBob", admin.Get(DownloadUrl(moduleId, "tab", form.CreatedDate)).Html);
+                // Without dates, every post.
+                Assert.EndsWith("\tBob", admin.Get(DownloadUrl(moduleId, "tab", null)).Html);
                 string excel = admin.Get(DownloadUrl(moduleId, "xl7", form.CreatedDate)).Html;
                 Assert.Contains("<td>Bob</td>", excel);
                 // Another day's range holds no post.
@@ -185,10 +186,10 @@ namespace VelsaLia.FormMaster.Tests
                 .Select(i => (string)i.Element("Value") + ":" + (string)i.Element("Text")).ToArray();
         }
 
-        private static string DownloadUrl(int moduleId, string type, DateTime day)
+        private static string DownloadUrl(int moduleId, string type, DateTime? day)
         {
-            return Folder + "Download.aspx?mid=" + moduleId + "&tabid=1&portid=0&type=" + type
-                + "&sdate=" + day.ToString("yyyy-MM-dd") + "&edate=" + day.AddDays(1).ToString("yyyy-MM-dd");
+            return Folder + "Download.aspx?mid=" + moduleId + "&tabid=1&portid=0&type=" + type + (day == null ? ""
+                : "&sdate=" + day.Value.ToString("yyyy-MM-dd") + "&edate=" + day.Value.AddDays(1).ToString("yyyy-MM-dd"));
         }
 
         // Turns the web service on and gives the roles access as the administrator does on the Web Service screen.
