@@ -33,11 +33,12 @@ namespace VelsaLia.FormMaster.Tests
         }
 
         [Fact]
-        public void FieldRuleHandlerKeepsTheDisabledValidators()
+        public void FieldRuleHandlerKeepsTheDisabledValidatorsInTheSession()
         {
             Answer answer = Post("FieldRuleHandler.ashx", "disabledvalidators=ctl_a_rfv%2Cctl_b_rev");
-            Assert.Equal(200, answer.Status);
+            Assert.True(answer.Status == 200, answer.Text);
             Assert.Equal("", answer.Text);
+            Assert.StartsWith("ASP.NET_SessionId=", answer.SetCookie);
         }
 
         [Fact]
@@ -251,7 +252,7 @@ namespace VelsaLia.FormMaster.Tests
             using (response)
             using (StreamReader reader = new StreamReader(response.GetResponseStream()))
             {
-                return new Answer { Status = (int)response.StatusCode, Text = reader.ReadToEnd() };
+                return new Answer { Status = (int)response.StatusCode, Text = reader.ReadToEnd(), SetCookie = response.Headers["Set-Cookie"] };
             }
         }
 
@@ -259,6 +260,7 @@ namespace VelsaLia.FormMaster.Tests
         {
             public int Status;
             public string Text;
+            public string SetCookie;
         }
     }
 }
