@@ -16,7 +16,7 @@
 </table>
 <asp:GridView ID="gvFieldRules" runat="server" AutoGenerateColumns="false" OnDataBound="gvFieldRules_DataBound" OnRowCommand="gvFieldRules_RowCommand" OnRowDataBound="gvFieldRules_RowDataBound" OnRowDeleting="gvFieldRules_RowDeleting">
 <Columns>
-<asp:TemplateField><ItemTemplate><asp:LinkButton ID="cmdDeleteRule" runat="server" CommandName="Delete" CausesValidation="false" /></ItemTemplate></asp:TemplateField>
+<asp:TemplateField><ItemTemplate><asp:LinkButton ID="cmdDeleteRule" runat="server" CommandName="DeleteRule" CausesValidation="false" /></ItemTemplate></asp:TemplateField>
 <asp:BoundField DataField="SourceFieldName" HeaderText="SourceFieldName" />
 <asp:BoundField DataField="ContainsValue" HeaderText="ContainsValue" />
 <asp:BoundField DataField="FormFields" HeaderText="FormFields" />

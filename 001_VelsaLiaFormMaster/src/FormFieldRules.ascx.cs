@@ -196,7 +196,7 @@ namespace VelsaLia.FormMaster
 
         protected void gvFieldRules_RowCommand(object sender, GridViewCommandEventArgs e)
         {
-            if (e.CommandName == "Delete")
+            if (e.CommandName == "DeleteRule")
             {
                 int fieldRuleID = DotNetNuke.Common.Utilities.Null.NullInteger;
                 int.TryParse(e.CommandArgument.ToString(), out fieldRuleID);

@@ -429,6 +429,7 @@ namespace VelsaLia.FormMaster
                 ctlRedirectURL.Url = objFormSettings.RedirectUrl;
             }
 
+            lstTextTemplate.Items.Clear();
             string strTemplatLoc = Server.MapPath(this.ControlPath + "Templates/" + PortalId + "/");
             if (!Directory.Exists(strTemplatLoc))
             {
@@ -458,6 +459,7 @@ namespace VelsaLia.FormMaster
             chkShowValidationSummary.Checked = objFormSettings.ShowValidationSummary;
             chkShowValidationSummaryMessageBox.Checked = objFormSettings.ShowValidationSummaryMessageBox;
             lstValidationSummaryMode.SelectedIndex = lstValidationSummaryMode.Items.IndexOf(lstValidationSummaryMode.Items.FindByValue(objFormSettings.ValidationSummaryMode.EnumToInt().ToString()));
+            lstValidationSummaryInsertAtRow.Items.Clear();
             lstValidationSummaryInsertAtRow.Items.Add(new ListItem(Localization.GetString("Top", this.LocalResourceFile), int.MinValue.ToString()));
             for (int i = 1; i <= _objFormCtl.Pages[0].TableRows; i++)
             {
