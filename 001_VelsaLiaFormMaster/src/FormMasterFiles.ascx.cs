@@ -55,6 +55,28 @@ namespace VelsaLia.FormMaster
             InitializeComponent();
         }
 
+        private void Page_Load(object sender, EventArgs e)
+        {
+            try
+            {
+                objFormFileCtl = new FormFileDataController();
+                if (this.ViewState["SortField"] != null)
+                {
+                    strSortField = (string)this.ViewState["SortField"];
+                    strSortDir = (string)this.ViewState["SortDirection"];
+                }
+                if (this.ViewState["FindBy"] != null)
+                    strFindBy = (string)this.ViewState["FindBy"];
+
+                if (!Page.IsPostBack)
+                    BindGrid();
+            }
+            catch (Exception exc)
+            {
+                Exceptions.ProcessModuleLoadException(this, exc);
+            }
+        }
+
         protected void dgFiles_ItemCommand(object source, DataGridCommandEventArgs e)
         {
             String strCommandName = null;
