@@ -19,7 +19,7 @@
 </asp:Panel>
 <asp:Panel ID="pnlForm" runat="server" Visible="false">
 <asp:Panel ID="phForm" runat="server" />
-<asp:Wizard ID="formWizard" runat="server" OnActiveStepChanged="formReportWizard_ActiveStepChanged" OnFinishButtonClick="formWizard_FinishButtonClick" OnNextButtonClick="formWizard_NextButtonClick">
+<asp:Wizard ID="formWizard" runat="server" Visible="false" OnActiveStepChanged="formReportWizard_ActiveStepChanged" OnFinishButtonClick="formWizard_FinishButtonClick" OnNextButtonClick="formWizard_NextButtonClick">
 <SideBarTemplate><asp:DataList ID="SideBarList" runat="server" OnLoad="LoadSideBar"><ItemTemplate><asp:LinkButton ID="SideBarButton" runat="server" /></ItemTemplate></asp:DataList></SideBarTemplate>
 </asp:Wizard>
 <asp:Panel ID="pnlDynScripts" runat="server" />

@@ -808,7 +808,11 @@ namespace VelsaLia.FormMaster
         /// <param name="e">Event parameters</param>
         protected void dgFormReport_NeedDataSource(object source, GridNeedDataSourceEventArgs e)
         {
-            if (e.RebindReason != GridRebindReason.ExplicitRebind)
+            if (_fdid > 0)
+            {
+                BindGrid();
+            }
+            else if (e.RebindReason != GridRebindReason.ExplicitRebind)
             {
                 FormDataController dc = new FormDataController();
                 DataSet ds;
