@@ -205,6 +205,9 @@ namespace VelsaLia.FormMaster
             oDataView.RowFilter = strFindBy;
             oDataView.Sort = strSortField + strSortDir;
             dgFiles.DataSource = oDataView;
+            // Mono's DataGrid shows an empty page where .NET's throws "Invalid CurrentPageIndex" (handled below)
+            if (dgFiles.CurrentPageIndex * dgFiles.PageSize >= oDataView.Count)
+                dgFiles.CurrentPageIndex = 0;
             try
             {
                 dgFiles.DataBind();

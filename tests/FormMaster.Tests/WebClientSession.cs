@@ -127,7 +127,7 @@ namespace VelsaLia.FormMaster.Tests
                     }
                     using (StreamReader reader = new StreamReader(response.GetResponseStream(), Encoding.UTF8))
                     {
-                        return new HostPage(url, status, reader.ReadToEnd());
+                        return new HostPage(url, status, reader.ReadToEnd(), response.Headers);
                     }
                 }
             }
@@ -140,12 +140,14 @@ namespace VelsaLia.FormMaster.Tests
         public readonly Uri Url;
         public readonly int StatusCode;
         public readonly string Html;
+        public readonly WebHeaderCollection Headers;
 
-        public HostPage(Uri url, int statusCode, string html)
+        public HostPage(Uri url, int statusCode, string html, WebHeaderCollection headers = null)
         {
             Url = url;
             StatusCode = statusCode;
             Html = html;
+            Headers = headers ?? new WebHeaderCollection();
         }
 
         // Fails unless the page was served (200) with no error: no server error page, no module error message.
