@@ -18,7 +18,7 @@ namespace VelsaLia.FormMaster.Tests
         private const string Files = "FormDispatcher$FormMasterFiles$";
 
         [Fact]
-        public void ReportListsThePostsAndOnePostByFdid()
+        public void ReportListsThePostsOfTheDateRangeAndOnePostByFdid()
         {
             int moduleId = Site.NewModuleId();
             try
@@ -31,6 +31,10 @@ namespace VelsaLia.FormMaster.Tests
 
                 HostPage list = admin.Get(ReportUrl(moduleId)).AssertServed();
                 Assert.Equal(new[] { "Ann", "Bob" }, Column(list, "Name"));
+                string yesterday = form.CreatedDate.AddDays(-1).ToString("yyyy-MM-dd");
+                HostPage none = admin.PostBack(list, Report + "txtStartDate", yesterday, Report + "txtEndDate", yesterday,
+                    "__EVENTTARGET", Report + "cmdView", "__EVENTARGUMENT", "").AssertServed();
+                Assert.Contains("There are no submissions in this date range.", none.Text());
 
                 HostPage one = admin.Get(ReportUrl(moduleId, "fdid=" + bob)).AssertServed();
                 Assert.Equal(new[] { "Bob" }, Column(one, "Name"));
