@@ -817,7 +817,8 @@ namespace VelsaLia.FormMaster
                 FormDataController dc = new FormDataController();
                 DataSet ds;
                 DateTime dtEnd = Convert.ToDateTime(txtEndDate.SelectedDate.Value.Date.AddDays(1).AddSeconds(-1));
-                ds = dc.List(ModuleId, txtStartDate.SelectedDate.Value, dtEnd, dgFormReport.CurrentPageIndex + 1, dgFormReport.PageSize, ControlPath, true);
+                try { ds = dc.List(ModuleId, txtStartDate.SelectedDate.Value, dtEnd, dgFormReport.CurrentPageIndex + 1, dgFormReport.PageSize, ControlPath, true); }
+                catch (ArgumentException) { ds = new DataSet(); }
                 if (ds.Tables.Count == 2)
                 {
                     dgFormReport.DataSource = ds.Tables[0];

@@ -32,6 +32,18 @@ namespace VelsaLia.FormMaster.Tests
                 Assert.Contains("mctl=edit", after.Html);
                 Assert.Contains("mid=" + moduleId, after.Url.Query);
 
+                // Every screen of the menu opens without an error message, the report too while it has no submissions.
+                var screens = new System.Collections.Generic.HashSet<string>();
+                foreach (System.Text.RegularExpressions.Match link in System.Text.RegularExpressions.Regex.Matches(after.Html, "mctl=(\\w+)"))
+                {
+                    screens.Add(link.Groups[1].Value);
+                }
+                Assert.Equal(13, screens.Count);
+                foreach (string screen in screens)
+                {
+                    admin.Get(WebClientSession.ModuleUrl(moduleId, "Dispatcher", "mctl=" + screen)).AssertServed();
+                }
+
                 Site.Request();
                 FormController created = new FormController(moduleId);
                 Assert.NotNull(created.FormInfo);
