@@ -58,6 +58,13 @@ namespace VelsaLia.Host
             ContentPane.Controls.Add(moduleControl);
         }
 
+        // Mono's writer indents the text of a <textarea> after its opening newline, so a browser would post the
+        // tabs back as part of the value; without indentation the markup is as .NET writes it.
+        protected override HtmlTextWriter CreateHtmlTextWriter(TextWriter tw)
+        {
+            return new HtmlTextWriter(tw, string.Empty);
+        }
+
         private int QueryId(string name)
         {
             int id;

@@ -339,6 +339,8 @@ namespace VelsaLia.FormMaster
             this.lstTableColumns.SelectedIndex = 0;
             this.lstTableRows.SelectedIndex = 0;
             BindDesignForm();
+            CreateForm();
+            CreateMoveTo();
         }
 
         /// <summary>
@@ -349,6 +351,7 @@ namespace VelsaLia.FormMaster
         protected void lstMode_SelectedIndexChanged(object sender, EventArgs e)
         {
             _previewMode = (lstMode.SelectedIndex == 0);
+            Utility.AddSessionItem("PreviewMode", _previewMode);
             if (_previewMode)
             {
                 cmdUpdate.Enabled = false;

@@ -36,6 +36,7 @@ namespace VelsaLia.FormMaster
             if (dgValidators.EditItemIndex > -1 && dgValidators.EditItemIndex == e.Item.ItemIndex)
             {
                 mode = "Edit";
+                objCurValidatorControlInfo = (FormControlInfo)e.Item.DataItem;
             }
             lblCurrentValidatorType = (Label)e.Item.FindControl(mode + "ValTypeValue");
             if (lblCurrentValidatorType != null)
@@ -395,7 +396,7 @@ namespace VelsaLia.FormMaster
 
             if (blnRslt)
             {
-                controlList = xDoc.Elements("Controls").Elements("Control").
+                controlList = xDoc.Root.Elements("Controls").Elements("Control").
                     Where(c => System.Convert.ToInt32(c.Attributes("RowSpan").First().Value) > 1);
                 foreach (XElement ctlNode in controlList)
                 {
@@ -419,7 +420,7 @@ namespace VelsaLia.FormMaster
 
             if (blnRslt)
             {
-                controlList = xDoc.Elements("Controls").Elements("Control").
+                controlList = xDoc.Root.Elements("Controls").Elements("Control").
                         Where(c => System.Convert.ToInt32(c.Attributes("ColSpan").First().Value) > 1);
                 foreach (XElement ctlNode in controlList)
                 {

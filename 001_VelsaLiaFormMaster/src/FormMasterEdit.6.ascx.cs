@@ -134,7 +134,7 @@ namespace VelsaLia.FormMaster
                 }
                 else if (objFormControlInfo.Type == ControlType.HTMLEditor)
                 {
-                    string textEditor = "<%@ Register TagPrefix=\"dnn\" TagName=\"TextEditor\" Src=\"~/controls/TextEditor.ascx\"%>";
+                    string textEditor = "<%@ Control LinePragmas=\"false\" %><%@ Register TagPrefix=\"dnn\" TagName=\"TextEditor\" Src=\"~/controls/TextEditor.ascx\"%>";
                     textEditor += Environment.NewLine;
                     textEditor += String.Format("<dnn:texteditor id=\"{0}\" width=\"{1}\" height=\"{2}\" runat=\"server\" />", objFormControlInfo.ID, objFormControlInfo.Width, objFormControlInfo.Height);
                     Control c = phForm.Page.ParseControl(textEditor);

@@ -160,19 +160,19 @@
 <FooterTemplate>
 <asp:DropDownList ID="lstNewCategory" runat="server" DataTextField="Text" DataValueField="Value" /></FooterTemplate>
 </asp:TemplateColumn>
-<asp:TemplateColumn HeaderText="Value">
-<ItemTemplate><%# Eval("Value") %></ItemTemplate>
-<EditItemTemplate>
-<asp:TextBox ID="txtItemValue" runat="server" Text='<%# Eval("Value") %>' /></EditItemTemplate>
-<FooterTemplate>
-<asp:TextBox ID="txtNewItemValue" runat="server" /></FooterTemplate>
-</asp:TemplateColumn>
 <asp:TemplateColumn HeaderText="Text">
 <ItemTemplate><%# Eval("Text") %></ItemTemplate>
 <EditItemTemplate>
 <asp:TextBox ID="txtItemText" runat="server" Text='<%# Eval("Text") %>' /></EditItemTemplate>
 <FooterTemplate>
 <asp:TextBox ID="txtNewItemText" runat="server" /></FooterTemplate>
+</asp:TemplateColumn>
+<asp:TemplateColumn HeaderText="Value">
+<ItemTemplate><%# Eval("Value") %></ItemTemplate>
+<EditItemTemplate>
+<asp:TextBox ID="txtItemValue" runat="server" Text='<%# Eval("Value") %>' /></EditItemTemplate>
+<FooterTemplate>
+<asp:TextBox ID="txtNewItemValue" runat="server" /></FooterTemplate>
 </asp:TemplateColumn>
 <asp:TemplateColumn HeaderText="Default">
 <ItemTemplate><asp:CheckBox ID="chkIsDefault" runat="server" Enabled="false" Checked='<%# Eval("Selected") %>' /></ItemTemplate>

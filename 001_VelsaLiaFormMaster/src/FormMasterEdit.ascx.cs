@@ -292,7 +292,7 @@ namespace VelsaLia.FormMaster
                     script.Attributes.Add("src", string.Format("{0}DesktopModules/VelsaLia_FormMaster/assets/js/jquery-calx-1.1.8.js", Utility.GetAppPath()));
                     head.Controls.Add(script);
                 }
-                if(Utility.SessionItemExists("PreviewMode"))
+                if(Utility.SessionItemExists("PreviewMode") && Request.Form["__EVENTTARGET"] != lstMode.UniqueID)
                 {
                     _previewMode = Convert.ToBoolean(Utility.GetSessionItem<bool>("PreviewMode"));
                     lstMode.SelectedIndex = Convert.ToInt32(_previewMode ? 0 : 1);
@@ -375,7 +375,7 @@ namespace VelsaLia.FormMaster
                     bAjaxDisabled = true;
                 }
 
-                for (int i = 0; i <= 200; i++)
+                for (int i = lstNumToInsert.Items.Count; i <= 200; i++)
                 {
                     lstNumToInsert.Items.Add(i.ToString());
                     lstNumToDelete.Items.Add(i.ToString());
@@ -390,6 +390,10 @@ namespace VelsaLia.FormMaster
                         htex.Message, DotNetNuke.UI.Skins.Controls.ModuleMessage.ModuleMessageType.RedError);
                     DotNetNuke.Services.Exceptions.Exceptions.LogException(htex);
                 }
+            }
+            catch (InvalidCastException)
+            {
+                // Mono's form of .NET's "Failed to load viewstate." (the designer's cells changed since the last post)
             }
             catch (Exception exc)
             {

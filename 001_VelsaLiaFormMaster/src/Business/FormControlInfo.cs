@@ -54,7 +54,7 @@ namespace VelsaLia.FormMaster.Business
         [XmlAttribute]
         public string Placeholder { get; set; } = string.Empty;
         [XmlAttribute]
-        public bool Enabled { get; set; }
+        public bool Enabled { get; set; } = true;
         [XmlAttribute]
         public bool Checked { get; set; }
         [XmlAttribute]

@@ -254,7 +254,7 @@ namespace VelsaLia.FormMaster.Business
                 // if html editor
                 else if (objFormControlInfo.Type == ControlType.HTMLEditor)
                 {
-                    string rawID = "<%@ Register TagPrefix=\"dnn\" TagName=\"TextEditor\" Src=\"~/controls/TextEditor.ascx\"%>";
+                    string rawID = "<%@ Control LinePragmas=\"false\" %><%@ Register TagPrefix=\"dnn\" TagName=\"TextEditor\" Src=\"~/controls/TextEditor.ascx\"%>";
                     rawID += Environment.NewLine;
                     rawID += string.Format("<dnn:texteditor id=\"{0}\" width=\"{1}\" height=\"{2}\" runat=\"server\" />", objFormControlInfo.ID, objFormControlInfo.Width, objFormControlInfo.Height);
                     Control result = phForm.Page.ParseControl(rawID);
