@@ -808,12 +808,17 @@ namespace VelsaLia.FormMaster
         /// <param name="e">Event parameters</param>
         protected void dgFormReport_NeedDataSource(object source, GridNeedDataSourceEventArgs e)
         {
-            if (e.RebindReason != GridRebindReason.ExplicitRebind)
+            if (_fdid > 0)
+            {
+                BindGrid();
+            }
+            else if (e.RebindReason != GridRebindReason.ExplicitRebind)
             {
                 FormDataController dc = new FormDataController();
                 DataSet ds;
                 DateTime dtEnd = Convert.ToDateTime(txtEndDate.SelectedDate.Value.Date.AddDays(1).AddSeconds(-1));
-                ds = dc.List(ModuleId, txtStartDate.SelectedDate.Value, dtEnd, dgFormReport.CurrentPageIndex + 1, dgFormReport.PageSize, ControlPath, true);
+                try { ds = dc.List(ModuleId, txtStartDate.SelectedDate.Value, dtEnd, dgFormReport.CurrentPageIndex + 1, dgFormReport.PageSize, ControlPath, true); }
+                catch (ArgumentException) { ds = new DataSet(); }
                 if (ds.Tables.Count == 2)
                 {
                     dgFormReport.DataSource = ds.Tables[0];
