@@ -3,6 +3,7 @@
 <html>
 <head runat="server">
   <title>FormMaster example host</title>
+  <asp:PlaceHolder ID="ClientDependencyHeadCss" runat="server" />
 </head>
 <body>
   <form id="Form" runat="server">

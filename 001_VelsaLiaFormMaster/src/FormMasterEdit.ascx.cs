@@ -314,11 +314,8 @@ namespace VelsaLia.FormMaster
                     canEditQuery = false;
                 }
                 LoaderCtl = (PortalModuleBase)Parent.Parent;
-                if (!Page.IsPostBack)
-                {
-                    AddInsertAtCursorScript();
-                    AddEditStyles();
-                }
+                AddInsertAtCursorScript();
+                AddEditStyles();
                 strOperationSuccess = Localization.GetString("OperationSuccess", LocalResourceFile);
                 objFormSettings = Utility.GetFormSettings(base.ModuleId, 60.0);
 
