@@ -17,7 +17,7 @@
 <tr><td colspan="2"><asp:Label ID="lblRowColMgmtHeader" runat="server" resourcekey="lblRowColMgmtHeader" /></td></tr>
 <tr><td><asp:RadioButton ID="rdoInsert" runat="server" GroupName="RowCol" Checked="true" resourcekey="rdoInsert" /></td><td><asp:DropDownList ID="lstNumToInsert" runat="server" /></td></tr>
 <tr><td><asp:RadioButton ID="rdoDelete" runat="server" GroupName="RowCol" resourcekey="rdoDelete" /></td><td><asp:DropDownList ID="lstNumToDelete" runat="server" /></td></tr>
-<tr><td colspan="2"><asp:Button ID="cmdInsDelRowCol" runat="server" resourcekey="cmdInsDelRowCol" CausesValidation="false" OnClick="cmdInsDelRowCol_Click" /> <asp:Button ID="cmdCancelRowCol" runat="server" resourcekey="cmdCancelRowCol" CausesValidation="false" UseSubmitBehavior="false" OnClientClick="return false;" /></td></tr>
+<tr><td colspan="2"><asp:Button ID="cmdInsDelRowCol" runat="server" resourcekey="cmdInsDelRowCol" CausesValidation="false" UseSubmitBehavior="false" OnClick="cmdInsDelRowCol_Click" /> <asp:Button ID="cmdCancelRowCol" runat="server" resourcekey="cmdCancelRowCol" CausesValidation="false" UseSubmitBehavior="false" OnClientClick="return false;" /></td></tr>
 </table>
 <div id="divMoveToContainer" runat="server" style="display:none"><asp:Table ID="tblMoveTo" runat="server" /></div>
 <asp:PlaceHolder ID="phForm" runat="server" />

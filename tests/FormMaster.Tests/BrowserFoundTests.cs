@@ -10,17 +10,35 @@ namespace VelsaLia.FormMaster.Tests
         [Fact]
         public void DesignerPageAfterPostBackHasTheInsertScriptAndEditStyles()
         {
-            int moduleId = Site.NewModuleId();
-            WebClientSession admin = WebClientSession.SignIn("admin", "admin");
-            HostPage console = admin.Get(WebClientSession.ModuleUrl(moduleId, "Dispatcher")).AssertServed();
-            admin.PostBack(console, console.NameOf("btnCreateForm"), "Create Form").AssertServed();
-            HostPage designer = admin.Get(WebClientSession.ModuleUrl(moduleId, "Dispatcher", "mctl=edit")).AssertServed();
+            WebClientSession admin;
+            HostPage designer = OpenDesigner(out admin);
 
             HostPage field = admin.PostBack(designer, "__EVENTTARGET", "FormDispatcher$FormMasterEdit$cmdAdd1_1", "__EVENTARGUMENT", "").AssertServed();
 
             Assert.Contains("return PELNEREL_InsertAtCursor(", field.Html);
             Assert.Contains("function PELNEREL_InsertAtCursor(", field.Html);
             Assert.Contains(".cellHoverON", field.Html);
+        }
+
+        // Enter in a text box of the designer submits the form with its first submit button: the hidden row and
+        // column manager's Apply would insert or delete rows again at the last place the manager was used.
+        [Fact]
+        public void DesignerHasNoSubmitButtonForEnterToFire()
+        {
+            WebClientSession admin;
+            HostPage designer = OpenDesigner(out admin);
+
+            Assert.Contains("cmdInsDelRowCol", designer.Html);
+            Assert.DoesNotContain("type=\"submit\"", designer.Html);
+        }
+
+        private static HostPage OpenDesigner(out WebClientSession admin)
+        {
+            int moduleId = Site.NewModuleId();
+            admin = WebClientSession.SignIn("admin", "admin");
+            HostPage console = admin.Get(WebClientSession.ModuleUrl(moduleId, "Dispatcher")).AssertServed();
+            admin.PostBack(console, console.NameOf("btnCreateForm"), "Create Form").AssertServed();
+            return admin.Get(WebClientSession.ModuleUrl(moduleId, "Dispatcher", "mctl=edit")).AssertServed();
         }
     }
 }
