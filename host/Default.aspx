@@ -7,10 +7,7 @@
 </head>
 <body>
   <form id="Form" runat="server">
-    <asp:ScriptManager ID="ScriptManager" runat="server" EnablePartialRendering="false">
-      <%-- Mono's menu script (the console's asp:Menu) comes before the framework's, which replaces Sys: load it again after. --%>
-      <Scripts><asp:ScriptReference Name="MenuModern.js" Assembly="System.Web" /></Scripts>
-    </asp:ScriptManager>
+    <asp:ScriptManager ID="ScriptManager" runat="server" EnablePartialRendering="false" />
     <p><asp:HyperLink ID="hlLogin" runat="server" /></p>
     <asp:PlaceHolder ID="ContentPane" runat="server" />
   </form>

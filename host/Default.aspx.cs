@@ -1,6 +1,7 @@
 using System;
 using System.IO;
 using System.Web;
+using System.Web.Configuration;
 using System.Web.Security;
 using System.Web.UI;
 using System.Web.UI.WebControls;
@@ -55,6 +56,10 @@ namespace VelsaLia.Host
             PortalModuleBase moduleControl = (PortalModuleBase)LoadControl("~/" + control.ControlSrc);
             moduleControl.ID = Path.GetFileNameWithoutExtension(control.ControlSrc);
             moduleControl.ModuleConfiguration = module;
+            // A ClientTarget alias (the console sets "uplevel" for Safari-based browsers) stands for its user agent
+            // in the clientTarget section; Mono takes the alias itself as the user agent, which is downlevel.
+            ClientTargetSection targets = (ClientTargetSection)WebConfigurationManager.GetSection("system.web/clientTarget");
+            if (ClientTarget != "" && targets.ClientTargets[ClientTarget] != null) ClientTarget = targets.ClientTargets[ClientTarget].UserAgent;
             ContentPane.Controls.Add(moduleControl);
         }
 
