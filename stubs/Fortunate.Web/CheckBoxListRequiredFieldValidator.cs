@@ -41,6 +41,12 @@ namespace Fortunate.Web
             return true;
         }
 
+        // No client-side evaluation: the validator stays out of the page's client-side validation.
+        protected override bool DetermineRenderUplevel()
+        {
+            return false;
+        }
+
         protected override bool EvaluateIsValid()
         {
             ListControl list = ListToValidate;
