@@ -32,9 +32,26 @@ namespace VelsaLia.FormMaster.Tests
             Assert.DoesNotContain("type=\"submit\"", designer.Html);
         }
 
-        private static HostPage OpenDesigner(out WebClientSession admin)
+        // Chrome, Edge and Safari name Safari in their User-Agent, for which the console sets ClientTarget "uplevel":
+        // its screens still validate in the browser (Mono took the alias for the User-Agent itself, a downlevel one).
+        [Fact]
+        public void SafariBasedBrowserGetsClientSideValidation()
         {
-            int moduleId = Site.NewModuleId();
+            WebClientSession admin;
+            OpenDesigner(out admin);
+            admin.UserAgent = "Mozilla/5.0 (X11; Linux x86_64) AppleWebKit/537.36 (KHTML, like Gecko) Chrome/131.0.0.0 Safari/537.36";
+
+            HostPage rules = admin.Get(WebClientSession.ModuleUrl(_moduleId, "Dispatcher", "mctl=rules")).AssertServed();
+
+            Assert.Contains("WebForm_OnSubmit", rules.Html);
+            Assert.Contains("RequiredFieldValidatorEvaluateIsValid", rules.Html);
+        }
+
+        private int _moduleId;
+
+        private HostPage OpenDesigner(out WebClientSession admin)
+        {
+            int moduleId = _moduleId = Site.NewModuleId();
             admin = WebClientSession.SignIn("admin", "admin");
             HostPage console = admin.Get(WebClientSession.ModuleUrl(moduleId, "Dispatcher")).AssertServed();
             admin.PostBack(console, console.NameOf("btnCreateForm"), "Create Form").AssertServed();

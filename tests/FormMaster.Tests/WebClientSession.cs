@@ -19,6 +19,9 @@ namespace VelsaLia.FormMaster.Tests
 
         private readonly CookieContainer _cookies = new CookieContainer();
 
+        // The browser's User-Agent the session sends.
+        public string UserAgent = "Mozilla/5.0 (X11; Linux x86_64; rv:115.0) Gecko/20100101 Firefox/115.0";
+
         // A session signed in through the host's sign-in page.
         public static WebClientSession SignIn(string username, string password)
         {
@@ -98,7 +101,7 @@ namespace VelsaLia.FormMaster.Tests
                 request.Method = method;
                 request.CookieContainer = _cookies;
                 request.AllowAutoRedirect = false;
-                request.UserAgent = "Mozilla/5.0 (X11; Linux x86_64; rv:115.0) Gecko/20100101 Firefox/115.0";
+                request.UserAgent = UserAgent;
                 request.Timeout = 120000;
                 if (body != null)
                 {
