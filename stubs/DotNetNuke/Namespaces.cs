@@ -10,7 +10,6 @@ namespace DotNetNuke.Framework.JavaScriptLibraries { internal static class Names
 namespace DotNetNuke.Security.Profile { internal static class NamespacePlaceholder { } }
 namespace DotNetNuke.Services.Authentication { internal static class NamespacePlaceholder { } }
 namespace DotNetNuke.Services.Log.EventLog { internal static class NamespacePlaceholder { } }
-namespace DotNetNuke.Services.Mail { internal static class NamespacePlaceholder { } }
 namespace DotNetNuke.Services.Search { internal static class NamespacePlaceholder { } }
 namespace DotNetNuke.Services.Social.Notifications { internal static class NamespacePlaceholder { } }
 namespace DotNetNuke.Tokens { internal static class NamespacePlaceholder { } }

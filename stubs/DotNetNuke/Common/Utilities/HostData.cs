@@ -19,12 +19,15 @@ namespace DotNetNuke.Common.Utilities
             get { return HostingEnvironment.IsHosted ? HttpRuntime.AppDomainAppPath : AppDomain.CurrentDomain.BaseDirectory; }
         }
 
-        /// <summary>App_Data/DotNetNuke under the root: the stand-in's files.</summary>
+        /// <summary>
+        /// App_Data/DotNetNuke under the root: the stand-in's files. Another program (the tests) shares the host's
+        /// files by naming their folder, relative to its root, in appSetting "DotNetNuke.DataFolder".
+        /// </summary>
         internal static string DataFolder
         {
             get
             {
-                string folder = Path.Combine(Path.Combine(RootPath, "App_Data"), "DotNetNuke");
+                string folder = Path.GetFullPath(Path.Combine(RootPath, Setting("DotNetNuke.DataFolder", Path.Combine("App_Data", "DotNetNuke"))));
                 if (!Directory.Exists(folder)) Directory.CreateDirectory(folder);
                 return folder;
             }
