@@ -372,7 +372,12 @@ namespace VelsaLia.FormMaster
             }
 
             bool html = _objFormSettings.SendHtmlEmail;
-            string body = GetMailBody(oFormResult, html);
+            XDocument oMailResult = new XDocument(oFormResult);
+            if (_objFormSettings.ExcludeFieldsHiddenByFieldRulesInEmails)
+            {
+                oMailResult.Descendants("Field").Where(f => f.Attribute("DisabledByFieldRule") != null).Remove();
+            }
+            string body = GetMailBody(oMailResult, html);
             if (_objFormSettings.DataDirectLink && formDataId > 0)
             {
                 string link = Request.Url.GetLeftPart(UriPartial.Authority) + Globals.NavigateURL(TabId, "", "ctl=Dispatcher", "mid=" + ModuleId, "mctl=report", "fdid=" + formDataId);

@@ -40,8 +40,7 @@ namespace VelsaLia.FormMaster.Tests
                 HostPage after = Submit(visitor, page, fields, "Alice " + moduleId, "alice@example.com").AssertServed();
                 Assert.Contains("Thank you", after.Text());
 
-                XElement post = XElement.Parse(new FormDataController().GetFormResults(moduleId, DateTime.Today.AddDays(-1), DateTime.Today.AddDays(2), 1, 10));
-                Assert.Equal(new[] { "Alice " + moduleId, "alice@example.com" }, post.Descendants("Answer").Select(a => a.Value));
+                Assert.Equal(new[] { "Alice " + moduleId, "alice@example.com" }, Posts(moduleId).Descendants("Answer").Select(a => a.Value));
 
                 string mail = MailFor("Alice " + moduleId);
                 Assert.Matches("(?m)^To: office@example.com, sales@example.com", mail);
@@ -58,28 +57,132 @@ namespace VelsaLia.FormMaster.Tests
             }
         }
 
-        // A form of one page: a required text box per name, then a submit button.
+        [Fact]
+        public void RequiredFieldAndWrongCaptchaAreRefused()
+        {
+            int moduleId = Site.NewModuleId();
+            try
+            {
+                FormInfo form = Site.NewForm(moduleId);
+                form.UseCaptcha = true;
+                AddFields(form, out FormControlInfo[] fields, "Name*");
+                WebClientSession visitor = new WebClientSession();
+                HostPage page = visitor.Get(WebClientSession.ModuleUrl(moduleId, "")).AssertServed();
+                string captcha = page.NameOf("cpt_FormMaster_" + moduleId);
+
+                HostPage refused = Submit(visitor, page, fields, "").AssertServed();
+                Assert.Contains("A value is required", refused.Text());
+                refused = Submit(visitor, refused, fields, "Bob").AssertServed();
+                Assert.Contains("The code you entered is not correct", refused.Text());
+                Assert.Empty(Posts(moduleId).Descendants("Answer"));
+
+                string code = Regex.Match(refused.Html, "class=\"captchaText\"[^>]*>([^<]+)<").Groups[1].Value;
+                HostPage accepted = visitor.PostBack(refused, captcha, code.ToLowerInvariant(), page.NameOf(fields[0].ID), "Bob", page.NameOf(fields[1].ID), "Send");
+                Assert.Contains("Thank you", accepted.AssertServed().Text());
+                Assert.Equal("Bob", Posts(moduleId).Descendants("Answer").Single().Value);
+            }
+            finally
+            {
+                Site.DeleteForm(moduleId);
+            }
+        }
+
+        [Fact]
+        public void FieldHiddenByRuleHasItsValidatorOffAndStaysOutOfTheMail()
+        {
+            int moduleId = Site.NewModuleId();
+            try
+            {
+                FormInfo form = Site.NewForm(moduleId);
+                form.EmailSendAction = 3;
+                form.EmailSendTo = "office@example.com";
+                FormController controller = AddFields(form, out FormControlInfo[] fields, "Answer", "Reason*");
+                new FormFieldRulesController().Add(new FormFieldRulesInfo(0, controller.FormInfo.FormID, fields[0].ID, "Answer", "yes", (byte)ControlType.TextBox, fields[1].ID));
+                Utility.SaveFormSettings(moduleId, new FormSettings { ExcludeFieldsHiddenByFieldRulesInEmails = true });
+                string hidden = "ctl_ceb1ad59b2864732a1e4814ab87a5360";
+
+                // The reason is hidden while the answer has no "yes": the browser posts its validator as switched off.
+                WebClientSession visitor = new WebClientSession();
+                HostPage page = visitor.Get(WebClientSession.ModuleUrl(moduleId, "")).AssertServed();
+                Assert.EndsWith(fields[1].Validators[0].ID, page.FormFields()[page.NameOf(hidden)]);
+                Assert.Contains("Thank you", Submit(visitor, page, fields, "no " + moduleId, "").AssertServed().Text());
+                XElement reason = Posts(moduleId).Descendants("Field").Single(f => (string)f.Attribute("ID") == fields[1].ID);
+                Assert.Equal("true", (string)reason.Attribute("DisabledByFieldRule"));
+                string mail = MailFor("no " + moduleId);
+                Assert.Contains("Answer: no " + moduleId, mail);
+                Assert.DoesNotContain("Reason", mail);
+
+                // Shown ("yes"), the browser's rule script leaves the list empty: the reason is required again.
+                page = visitor.Get(WebClientSession.ModuleUrl(moduleId, "")).AssertServed();
+                HostPage refused = visitor.PostBack(page, page.NameOf(hidden), "", page.NameOf(fields[0].ID), "yes", page.NameOf(fields[2].ID), "Send");
+                Assert.Contains("A value is required", refused.AssertServed().Text());
+                Assert.Single(Posts(moduleId).Elements("Post"));
+            }
+            finally
+            {
+                Site.DeleteForm(moduleId);
+            }
+        }
+
+        [Fact]
+        public void SurveyModeTakesOnePostPerUser()
+        {
+            int moduleId = Site.NewModuleId();
+            try
+            {
+                AddFields(Site.NewForm(moduleId), out FormControlInfo[] fields, "Name");
+                Utility.SaveFormSettings(moduleId, new FormSettings { InSurveyMode = true });
+                WebClientSession user = WebClientSession.SignIn("user", "user");
+                HostPage page = user.Get(WebClientSession.ModuleUrl(moduleId, "")).AssertServed();
+                Assert.Contains("Thank you", Submit(user, page, fields, "first").AssertServed().Text());
+
+                HostPage again = user.Get(WebClientSession.ModuleUrl(moduleId, "")).AssertServed();
+                Assert.Contains("You have already sent this form", again.Text());
+                Assert.DoesNotContain(fields[0].ID, again.Html);
+                Assert.Contains("You have already sent this form", Submit(user, page, fields, "second").AssertServed().Text());
+                Assert.Equal("first", Posts(moduleId).Descendants("Answer").Single().Value);
+            }
+            finally
+            {
+                Site.DeleteForm(moduleId);
+            }
+        }
+
+        // A form of one page: a text box a name (required when the name ends in '*'), then a submit button.
         private static FormController AddFields(FormInfo form, out FormControlInfo[] fields, params string[] names)
         {
-            form.TableRows = (byte)(names.Length + 1);
             FormController controller = Site.AddForm(form);
-            FormPageInfo page = controller.Pages[0];
+            fields = AddPage(controller, 1, true, names);
+            return new FormController(form.ModuleID);
+        }
+
+        // Fills page pageNum (added when missing) with text boxes and, when submit, a submit button.
+        private static FormControlInfo[] AddPage(FormController controller, int pageNum, bool submit, params string[] names)
+        {
+            FormPageInfo page = controller.Pages.FirstOrDefault(p => p.PageNum == pageNum);
+            if (page == null)
+            {
+                page = new FormPageInfo { FormID = controller.FormInfo.FormID, PageNum = pageNum, ShortName = "Page " + pageNum, TableColumns = 1, PageData = "<Form><Heading></Heading><Controls/></Form>" };
+                page.FormPageID = new FormPageController().AddFormPage(page);
+                controller.Pages.Add(page);
+            }
+            controller.FormInfo.CurrentPage = page;
             XDocument xDoc = XDocument.Parse(page.PageData);
-            fields = new FormControlInfo[names.Length + 1];
-            for (int i = 0; i <= names.Length; i++)
+            FormControlInfo[] fields = new FormControlInfo[names.Length + (submit ? 1 : 0)];
+            for (int i = 0; i < fields.Length; i++)
             {
                 FormControlInfo field = controller.AddControl(xDoc, i < names.Length ? ControlType.TextBox : ControlType.SubmitButton, (i + 1).ToString(), "1");
-                field.FieldName = i < names.Length ? names[i] : "Send";
+                field.FieldName = i < names.Length ? names[i].TrimEnd('*') : "Send";
                 field.Label = field.FieldName;
                 field.ButtonType = ButtonType.Button;
                 controller.UpdateControlValues(xDoc, field);
-                if (i < names.Length) controller.AddValidatorControl(xDoc, field, ControlType.RequiredFieldValidator);
+                if (i < names.Length && names[i].EndsWith("*")) controller.AddValidatorControl(xDoc, field, ControlType.RequiredFieldValidator);
                 fields[i] = field;
             }
-            page.TableRows = names.Length + 1;
+            page.TableRows = fields.Length;
             page.PageData = xDoc.ToString();
             new FormPageController().UpdateFormPage(page);
-            return new FormController(form.ModuleID);
+            return fields;
         }
 
         // Posts the page back with the values in the fields' order, by the form's submit button.
@@ -88,6 +191,19 @@ namespace VelsaLia.FormMaster.Tests
             string[] changes = fields.Take(values.Length).SelectMany((f, i) => new[] { page.NameOf(f.ID), values[i] })
                 .Concat(new[] { page.NameOf(fields.Last().ID), "Send" }).ToArray();
             return session.PostBack(page, changes);
+        }
+
+        // The module's posts as the report reads them.
+        private static XElement Posts(int moduleId)
+        {
+            try
+            {
+                return XElement.Parse(new FormDataController().GetFormResults(moduleId, DateTime.Today.AddDays(-1), DateTime.Today.AddDays(2), 1, 10));
+            }
+            catch (ArgumentException e) when (e.Message == "NoDataAvailable")
+            {
+                return new XElement("Report");
+            }
         }
 
         // The mail dropped into the host's mail folder that holds the text.

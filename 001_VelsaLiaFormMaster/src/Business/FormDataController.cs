@@ -1070,10 +1070,8 @@ namespace VelsaLia.FormMaster.Business {
 							foreach (FormControlInfo validator in oFormControlInfo.Validators) {
 								string ControlID = disabledValidators.Where(d => d.EndsWith(validator.ID)).SingleOrDefault();
 								if (!String.IsNullOrEmpty(ControlID)) {
-									if (xField.Attributes("DisabledByFieldRule").FirstOrDefault() != null) {
-										if (xField.Attributes("DisabledByFieldRule").First().Value == null) {
+									if (xField.Attributes("DisabledByFieldRule").FirstOrDefault() == null) {
 											xField.Add(new XAttribute("DisabledByFieldRule", "true"));
-										}
 									}
 								}
 							}
