@@ -58,6 +58,64 @@ namespace VelsaLia.FormMaster.Tests
         }
 
         [Fact]
+        public void CustomTemplateCcMeDirectLinkAndAutoResponse()
+        {
+            int moduleId = Site.NewModuleId();
+            try
+            {
+                FormInfo form = Site.NewForm(moduleId);
+                form.EmailSendAction = FormInfo.SendActions.Always;
+                form.EmailFromAction = 3;
+                form.ShowCcMe = true;
+                FormController controller = Site.AddForm(form);
+                FormControlInfo[] fields = AddPage(controller, 1, true, "Name", "Email");
+                XDocument xDoc = XDocument.Parse(controller.Pages[0].PageData);
+                for (int i = 0; i < 2; i++)
+                {
+                    FormControlInfo field = controller.GetFormControlInfo(fields[i].ID);
+                    field.ARToken = field.FieldName.ToUpperInvariant();
+                    controller.UpdateControlValues(xDoc, field);
+                }
+                controller.Pages[0].PageData = xDoc.ToString();
+                new FormPageController().UpdateFormPage(controller.Pages[0]);
+                form = controller.FormInfo;
+                form.EmailSendFromControl = form.EmailCcMeControl = fields[1].ID;
+                controller.Update(form);
+                controller.UpdateFormDefinition(moduleId, new XElement("Form", new XElement("CustomTemplate", new XCData("<p>Hello [NAME] of [EMAIL]</p>")),
+                    new XElement("AutoResponse", new XCData("<p>Dear [NAME], thank you.</p>"))).ToString(), 1);
+                Utility.SaveFormSettings(moduleId, new FormSettings
+                {
+                    TemplateType = TemplateType.Custom, SendHtmlEmail = true, DataDirectLink = true, SendAutoResponder = true,
+                    AutoRespToField = fields[1].ID, AutoRespFromEmail = "noreply@example.com", AutoRespSubject = "Thanks " + moduleId
+                });
+
+                WebClientSession visitor = new WebClientSession();
+                HostPage page = visitor.Get(WebClientSession.ModuleUrl(moduleId, "")).AssertServed();
+                HostPage after = visitor.PostBack(page, page.NameOf(fields[0].ID), "Carol " + moduleId, page.NameOf(fields[1].ID), "carol@example.com",
+                    page.NameOf("chkCcMe"), "on", page.NameOf(fields[2].ID), "Send");
+                Assert.Contains("Thank you", after.AssertServed().Text());
+
+                string mail = MailFor("Hello Carol " + moduleId);
+                Assert.Matches("(?m)^From: carol@example.com", mail);
+                Assert.Matches("(?m)^To: admin@example.com", mail);
+                Assert.Matches("(?m)^Cc: carol@example.com", mail);
+                Assert.Matches("(?m)^Content-Type: text/html", mail);
+                Assert.Contains("Hello Carol " + moduleId + " of carol@example.com", mail);
+                int fdid = (int)Posts(moduleId).Descendants("FormDataID").Single();
+                Assert.Contains("ctl=Dispatcher&amp;mid=" + moduleId + "&amp;mctl=report&amp;fdid=" + fdid, mail);
+
+                string response = MailFor("Thanks " + moduleId);
+                Assert.Matches("(?m)^To: carol@example.com", response);
+                Assert.Matches("(?m)^From: noreply@example.com", response);
+                Assert.Contains("Dear Carol " + moduleId + ", thank you.", response);
+            }
+            finally
+            {
+                Site.DeleteForm(moduleId);
+            }
+        }
+
+        [Fact]
         public void RequiredFieldAndWrongCaptchaAreRefused()
         {
             int moduleId = Site.NewModuleId();
