@@ -1,7 +1,11 @@
 using System;
+using System.Collections.Generic;
 using System.IO;
 using System.Linq;
+using System.Net;
+using System.Text;
 using System.Text.RegularExpressions;
+using System.Threading.Tasks;
 using System.Xml.Linq;
 using VelsaLia.FormMaster.Business;
 using Xunit;
@@ -69,15 +73,8 @@ namespace VelsaLia.FormMaster.Tests
                 form.ShowCcMe = true;
                 FormController controller = Site.AddForm(form);
                 FormControlInfo[] fields = AddPage(controller, 1, true, "Name", "Email");
-                XDocument xDoc = XDocument.Parse(controller.Pages[0].PageData);
-                for (int i = 0; i < 2; i++)
-                {
-                    FormControlInfo field = controller.GetFormControlInfo(fields[i].ID);
-                    field.ARToken = field.FieldName.ToUpperInvariant();
-                    controller.UpdateControlValues(xDoc, field);
-                }
-                controller.Pages[0].PageData = xDoc.ToString();
-                new FormPageController().UpdateFormPage(controller.Pages[0]);
+                ChangeField(controller, fields[0].ID, f => f.ARToken = "NAME");
+                ChangeField(controller, fields[1].ID, f => f.ARToken = "EMAIL");
                 form = controller.FormInfo;
                 form.EmailSendFromControl = form.EmailCcMeControl = fields[1].ID;
                 controller.Update(form);
@@ -112,6 +109,48 @@ namespace VelsaLia.FormMaster.Tests
             finally
             {
                 Site.DeleteForm(moduleId);
+            }
+        }
+
+        [Fact]
+        public void ReCaptchaIsCheckedAndThePostHandedOnBySilentPostAndRedirect()
+        {
+            int moduleId = Site.NewModuleId();
+            // The host's web.config checks reCAPTCHA answers at 127.0.0.1:8079; silent post and redirect go there too.
+            using (LoopbackSite site = new LoopbackSite("http://127.0.0.1:8079/", (path, body) =>
+                path.StartsWith("/recaptcha/") ? "{\"success\": " + body.Contains("response=good").ToString().ToLowerInvariant() + "}" : "done"))
+            {
+                try
+                {
+                    FormInfo form = Site.NewForm(moduleId);
+                    form.UseCaptcha = true;
+                    FormController controller = AddFields(form, out FormControlInfo[] fields, "Name", "Code");
+                    ChangeField(controller, fields[0].ID, f => { f.SendValueBy = FormController.SendValueBy.Url; f.SendValueByName = "who"; });
+                    ChangeField(controller, fields[1].ID, f => { f.SendValueBy = FormController.SendValueBy.Post; f.SendValueByName = "code"; });
+                    Utility.SaveFormSettings(moduleId, new FormSettings
+                    {
+                        CaptchaType = CaptchaType.GoogleReCaptcha, SiteKey = "site", SecretKey = "s3cret", SilentPostUrl = "http://127.0.0.1:8079/silent",
+                        RedirectType = "U", RedirectUrl = "http://127.0.0.1:8079/done"
+                    });
+
+                    WebClientSession visitor = new WebClientSession();
+                    HostPage page = visitor.Get(WebClientSession.ModuleUrl(moduleId, "")).AssertServed();
+                    Assert.Contains("data-sitekey=\"site\"", page.Html);
+                    HostPage refused = visitor.PostBack(page, "g-recaptcha-response", "bad", page.NameOf(fields[0].ID), "Dan", page.NameOf(fields[2].ID), "Send");
+                    Assert.Contains("The code you entered is not correct", refused.AssertServed().Text());
+                    Assert.Empty(Posts(moduleId).Descendants("Answer"));
+
+                    HostPage after = visitor.PostBack(page, "g-recaptcha-response", "good", page.NameOf(fields[0].ID), "Dan " + moduleId,
+                        page.NameOf(fields[1].ID), "X7", page.NameOf(fields[2].ID), "Send");
+                    Assert.Equal("/done?who=Dan+" + moduleId, after.Url.PathAndQuery);
+                    Assert.Equal(new[] { "Dan " + moduleId, "X7" }, Posts(moduleId).Descendants("Answer").Select(a => a.Value));
+                    Assert.Contains(site.Requests, r => r.StartsWith("/recaptcha/api/siteverify ") && r.Contains("secret=s3cret") && r.Contains("response=good"));
+                    Assert.Contains("/silent code=X7", site.Requests);
+                }
+                finally
+                {
+                    Site.DeleteForm(moduleId);
+                }
             }
         }
 
@@ -241,6 +280,56 @@ namespace VelsaLia.FormMaster.Tests
             page.PageData = xDoc.ToString();
             new FormPageController().UpdateFormPage(page);
             return fields;
+        }
+
+        // Changes a field of page 1 as the designer saves it.
+        private static void ChangeField(FormController controller, string id, Action<FormControlInfo> change)
+        {
+            FormPageInfo page = controller.Pages[0];
+            controller.FormInfo.CurrentPage = page;
+            XDocument xDoc = XDocument.Parse(page.PageData);
+            FormControlInfo field = controller.GetFormControlInfo(id);
+            change(field);
+            controller.UpdateControlValues(xDoc, field);
+            page.PageData = xDoc.ToString();
+            new FormPageController().UpdateFormPage(page);
+        }
+
+        // A web site on this machine for the module to call: answers each request by answer(path, body) and keeps
+        // each request as "path?query body".
+        private sealed class LoopbackSite : IDisposable
+        {
+            private readonly HttpListener _listener = new HttpListener();
+            public readonly List<string> Requests = new List<string>();
+
+            public LoopbackSite(string prefix, Func<string, string, string> answer)
+            {
+                _listener.Prefixes.Add(prefix);
+                _listener.Start();
+                Task.Run(() =>
+                {
+                    while (_listener.IsListening)
+                    {
+                        try
+                        {
+                            HttpListenerContext context = _listener.GetContext();
+                            string body = new StreamReader(context.Request.InputStream).ReadToEnd();
+                            lock (Requests) Requests.Add(context.Request.Url.PathAndQuery + " " + body);
+                            byte[] bytes = Encoding.UTF8.GetBytes(answer(context.Request.Url.AbsolutePath, body));
+                            context.Response.OutputStream.Write(bytes, 0, bytes.Length);
+                            context.Response.Close();
+                        }
+                        catch (Exception) when (!_listener.IsListening)
+                        {
+                        }
+                    }
+                });
+            }
+
+            public void Dispose()
+            {
+                _listener.Close();
+            }
         }
 
         // Posts the page back with the values in the fields' order, by the form's submit button.
