@@ -114,6 +114,10 @@ namespace VelsaLia.FormMaster
                 _objFormCtl.GenerateCalxScrpts(pnlForm, pnlForm);
             }
 
+            if (_objFormCtl.FormButtons.Count == 0)
+            {
+                AddSubmitButton();
+            }
             foreach (WebControl button in _objFormCtl.FormButtons)
             {
                 button.CssClass = (button.CssClass + string.Format(" DRAMETEC_cmdSubmit_{0}", objFormInfo.FormID)).Trim();
@@ -234,6 +238,49 @@ namespace VelsaLia.FormMaster
             {
                 _objFormCtl.CreateForm(ModuleId, container, false);
             }
+        }
+
+        /// <summary>
+        /// The wizard's finish button (the responsive layout leaves the designer's buttons out of a form of more
+        /// than one page), put into the last page's default submit cell; also for a form without a button.
+        /// </summary>
+        private void AddSubmitButton()
+        {
+            string text = string.IsNullOrEmpty(_objFormSettings.WizardFinishText) ? Localization.GetString("cmdSubmit", LocalResourceFile) : _objFormSettings.WizardFinishText;
+            WebControl button;
+            switch (_objFormSettings.WizardButtonType)
+            {
+                case Business.ButtonType.LinkButton:
+                    button = new LinkButton { Text = text, ValidationGroup = _objFormCtl.FormInfo.ValidationGroup };
+                    break;
+                case Business.ButtonType.ImageButton:
+                    button = new ImageButton { AlternateText = text, ImageUrl = GetFileUrl(_objFormSettings.WizardFinishNextImage), ValidationGroup = _objFormCtl.FormInfo.ValidationGroup };
+                    break;
+                default:
+                    button = new Button { Text = text, ValidationGroup = _objFormCtl.FormInfo.ValidationGroup };
+                    break;
+            }
+            button.ID = "cmdSubmit";
+            button.CssClass = _objFormSettings.WizardButtonClass;
+            Control cell = Utility.GetChildsRecursive(pnlForm).FirstOrDefault(c => c.ID == "tdDefaultSubmitButton" + _objFormCtl.Pages.Count);
+            if (cell != null)
+            {
+                cell.Parent.Visible = true;
+                cell.Controls.Add(button);
+            }
+            else
+            {
+                pnlForm.Controls.Add(button);
+            }
+            _objFormCtl.FormButtons.Add(button);
+        }
+
+        /// <summary>The address of a portal file by its id (as the host's URL control stores it), or null.</summary>
+        private string GetFileUrl(string fileIdText)
+        {
+            int fileId;
+            IFileInfo objFile = int.TryParse(fileIdText, out fileId) ? FileManager.Instance.GetFile(fileId) : null;
+            return objFile == null ? null : PortalSettings.HomeDirectory + objFile.Folder + objFile.FileName;
         }
 
         private void RegisterScript(string key, string file)
@@ -516,12 +563,7 @@ namespace VelsaLia.FormMaster
             }
             else if (_objFormSettings.RedirectType == "F")
             {
-                int fileId;
-                IFileInfo objFile = int.TryParse(_objFormSettings.RedirectUrl, out fileId) ? FileManager.Instance.GetFile(fileId) : null;
-                if (objFile != null)
-                {
-                    url = PortalSettings.HomeDirectory + objFile.Folder + objFile.FileName;
-                }
+                url = GetFileUrl(_objFormSettings.RedirectUrl);
             }
             if (url != null && !string.IsNullOrEmpty(queryParams))
             {

@@ -155,6 +155,70 @@ namespace VelsaLia.FormMaster.Tests
         }
 
         [Fact]
+        public void PostRegistersTheUserWithTheMappedFieldsAndRoles()
+        {
+            int moduleId = Site.NewModuleId();
+            try
+            {
+                AddFields(Site.NewForm(moduleId), out FormControlInfo[] fields, "User", "Password", "First", "Last", "Mail");
+                Utility.SaveFormSettings(moduleId, new FormSettings
+                {
+                    RegisterUser = true, UserNameField = fields[0].ID, PasswordField = fields[1].ID, FirstNameField = fields[2].ID,
+                    LastNameField = fields[3].ID, EmailField = fields[4].ID, UserRoles = "Registered Users"
+                });
+                WebClientSession visitor = new WebClientSession();
+                HostPage page = visitor.Get(WebClientSession.ModuleUrl(moduleId, "")).AssertServed();
+                string name = "erin" + moduleId;
+                Assert.Contains("Thank you", Submit(visitor, page, fields, name, "pw" + moduleId, "Erin", "Example", name + "@example.com").AssertServed().Text());
+
+                WebClientSession.SignIn(name, "pw" + moduleId);
+                DotNetNuke.Entities.Users.UserInfo user = DotNetNuke.Entities.Users.UserController.GetUserByName(0, name);
+                Assert.Equal(new[] { "Erin", "Example", name + "@example.com" }, new[] { user.FirstName, user.LastName, user.Email });
+                Assert.Equal(new[] { "Registered Users" }, new DotNetNuke.Security.Roles.RoleController().GetRolesByUser(user.UserID, 0));
+            }
+            finally
+            {
+                Site.DeleteForm(moduleId);
+            }
+        }
+
+        [Fact]
+        public void MultiPageFormIsAWizardAndSavesEveryPage()
+        {
+            int moduleId = Site.NewModuleId();
+            try
+            {
+                FormController controller = Site.AddForm(Site.NewForm(moduleId));
+                FormControlInfo[] first = AddPage(controller, 1, false, "First*");
+                FormControlInfo[] second = AddPage(controller, 2, true, "Second*");
+                Utility.SaveFormSettings(moduleId, new FormSettings { ResponsiveLayout = true, WizardFinishText = "Finish" });
+
+                WebClientSession visitor = new WebClientSession();
+                HostPage page = visitor.Get(WebClientSession.ModuleUrl(moduleId, "")).AssertServed();
+                int formId = controller.FormInfo.FormID;
+                Assert.Contains("class=\"C5SLLC_wizard_" + formId + "\"", page.Html);
+                Assert.Contains("DRAMETEC_wzrdstart_" + formId, page.Html);
+                Assert.Contains("assets/js/jquery-formToWizard.js", page.Html);
+                Assert.Contains("C5SLLC_FormWizard_" + formId + "();", page.Html);
+                Assert.Equal(2, Regex.Matches(page.Html, "<fieldset id=\"[^\"]*C5SLLC_Step\\d\"").Count);
+                Assert.Contains("C5SLLC_MainFormTable", page.Html);
+
+                // The responsive layout leaves the designer's button out of a wizard: the view's finish button submits.
+                Assert.DoesNotContain(second[1].ID, page.Html);
+                Assert.Matches("<input type=\"submit\" name=\"[^\"]*cmdSubmit\" value=\"Finish\"[^>]*class=\"DRAMETEC_cmdSubmit_" + formId + "\"", page.Html);
+                HostPage refused = visitor.PostBack(page, page.NameOf(first[0].ID), "one", page.NameOf("cmdSubmit"), "Finish");
+                Assert.Contains("A value is required", refused.AssertServed().Text());
+                HostPage after = visitor.PostBack(page, page.NameOf(first[0].ID), "one", page.NameOf(second[0].ID), "two", page.NameOf("cmdSubmit"), "Finish");
+                Assert.Contains("Thank you", after.AssertServed().Text());
+                Assert.Equal(new[] { "one", "two" }, Posts(moduleId).Descendants("Answer").Select(a => a.Value));
+            }
+            finally
+            {
+                Site.DeleteForm(moduleId);
+            }
+        }
+
+        [Fact]
         public void RequiredFieldAndWrongCaptchaAreRefused()
         {
             int moduleId = Site.NewModuleId();
@@ -259,7 +323,8 @@ namespace VelsaLia.FormMaster.Tests
             FormPageInfo page = controller.Pages.FirstOrDefault(p => p.PageNum == pageNum);
             if (page == null)
             {
-                page = new FormPageInfo { FormID = controller.FormInfo.FormID, PageNum = pageNum, ShortName = "Page " + pageNum, TableColumns = 1, PageData = "<Form><Heading></Heading><Controls/></Form>" };
+                page = new FormPageInfo { FormID = controller.FormInfo.FormID, PageNum = pageNum, ShortName = "Page " + pageNum, TableColumns = 1,
+                    PageData = "<Form><Heading></Heading><Controls/></Form>", CreatedDate = DateTime.Now, LastModifiedDate = DateTime.Now };
                 page.FormPageID = new FormPageController().AddFormPage(page);
                 controller.Pages.Add(page);
             }
