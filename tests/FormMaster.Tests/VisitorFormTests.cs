@@ -219,6 +219,34 @@ namespace VelsaLia.FormMaster.Tests
         }
 
         [Fact]
+        public void AnonymousVisitorUploadsOnlyWhenAllowed()
+        {
+            int moduleId = Site.NewModuleId();
+            try
+            {
+                FormController controller = AddFields(Site.NewForm(moduleId), out FormControlInfo[] fields, "Name", "File");
+                ChangeField(controller, fields[1].ID, f => { f.Type = ControlType.FileUpload; f.MaxFileSize = 100; f.FileTypes = "txt"; });
+                WebClientSession visitor = new WebClientSession();
+                Func<HostPage, string> fileInput = p => Regex.Match(p.Html, "<input[^>]*name=\"[^\"]*" + fields[1].ID + "\"[^>]*>").Value;
+
+                Assert.Contains("disabled", fileInput(visitor.Get(WebClientSession.ModuleUrl(moduleId, "")).AssertServed()));
+                Utility.SaveFormSettings(moduleId, new FormSettings { AllowAnonUploads = true });
+                HostPage page = visitor.Get(WebClientSession.ModuleUrl(moduleId, "")).AssertServed();
+                Assert.DoesNotContain("disabled", fileInput(page));
+                Assert.Equal("multipart/form-data", page.FormTag()["enctype"]);
+
+                var files = new Dictionary<string, KeyValuePair<string, byte[]>> { { page.NameOf(fields[1].ID), new KeyValuePair<string, byte[]>("note.txt", Encoding.UTF8.GetBytes("a note")) } };
+                HostPage after = visitor.PostBack(page, files, page.NameOf(fields[0].ID), "Fay", page.NameOf(fields[2].ID), "Send");
+                Assert.Contains("Thank you", after.AssertServed().Text());
+                Assert.Equal("note.txt", new FormFileDataController().GetFilesByModuleID(moduleId).Rows.Cast<System.Data.DataRow>().Single()["OrigFileName"]);
+            }
+            finally
+            {
+                Site.DeleteForm(moduleId);
+            }
+        }
+
+        [Fact]
         public void RequiredFieldAndWrongCaptchaAreRefused()
         {
             int moduleId = Site.NewModuleId();
@@ -337,6 +365,7 @@ namespace VelsaLia.FormMaster.Tests
                 field.FieldName = i < names.Length ? names[i].TrimEnd('*') : "Send";
                 field.Label = field.FieldName;
                 field.ButtonType = ButtonType.Button;
+                field.Enabled = true;
                 controller.UpdateControlValues(xDoc, field);
                 if (i < names.Length && names[i].EndsWith("*")) controller.AddValidatorControl(xDoc, field, ControlType.RequiredFieldValidator);
                 fields[i] = field;
