@@ -498,25 +498,11 @@ namespace VelsaLia.FormMaster
             }
         }
 
+        /// <summary>The mail's encoding as the settings' EmailEncoding names it (null: the mail's default).</summary>
         private Encoding GetEncoding()
         {
-            switch (_objFormSettings.Encoding)
-            {
-                case EmailEncoding.UTF8:
-                    return Encoding.UTF8;
-                case EmailEncoding.UTF7:
-                    return Encoding.UTF7;
-                case EmailEncoding.Unicode:
-                    return Encoding.Unicode;
-                case EmailEncoding.ASCII:
-                    return Encoding.ASCII;
-                case EmailEncoding.UTF32:
-                    return Encoding.UTF32;
-                case EmailEncoding.BigEndianUnicode:
-                    return Encoding.BigEndianUnicode;
-                default:
-                    return null;
-            }
+            Encoding[] encodings = { null, Encoding.UTF8, Encoding.UTF7, Encoding.Unicode, Encoding.ASCII, Encoding.UTF32, Encoding.BigEndianUnicode };
+            return encodings[(int)_objFormSettings.Encoding];
         }
 
         private void SendAutoResponse(XDocument oFormResult)

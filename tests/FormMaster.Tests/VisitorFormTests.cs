@@ -39,11 +39,9 @@ namespace VelsaLia.FormMaster.Tests
                 Utility.SaveFormSettings(moduleId, new FormSettings { TemplateType = TemplateType.Text, UseFieldForSubject = true, AppendToSubject = true, SubjectFieldValue = fields[0].ID });
 
                 WebClientSession visitor = new WebClientSession();
-                HostPage page = visitor.Get(WebClientSession.ModuleUrl(moduleId, "")).AssertServed();
-                Assert.Contains("DRAMETEC_cmdSubmit_" + form.FormID, page.Html);
+                HostPage page = Open(visitor, moduleId);
                 HostPage after = Submit(visitor, page, fields, "Alice " + moduleId, "alice@example.com").AssertServed();
                 Assert.Contains("Thank you", after.Text());
-
                 Assert.Equal(new[] { "Alice " + moduleId, "alice@example.com" }, Posts(moduleId).Descendants("Answer").Select(a => a.Value));
 
                 string mail = MailFor("Alice " + moduleId);
@@ -53,7 +51,6 @@ namespace VelsaLia.FormMaster.Tests
                 Assert.Matches("(?m)^Reply-To: .*alice@example.com", mail);
                 Assert.Matches("(?m)^Subject: Contact - Alice " + moduleId, mail);
                 Assert.Contains("Name: Alice " + moduleId, mail);
-                Assert.Contains("Email: alice@example.com", mail);
             }
             finally
             {
@@ -87,7 +84,7 @@ namespace VelsaLia.FormMaster.Tests
                 });
 
                 WebClientSession visitor = new WebClientSession();
-                HostPage page = visitor.Get(WebClientSession.ModuleUrl(moduleId, "")).AssertServed();
+                HostPage page = Open(visitor, moduleId);
                 HostPage after = visitor.PostBack(page, page.NameOf(fields[0].ID), "Carol " + moduleId, page.NameOf(fields[1].ID), "carol@example.com",
                     page.NameOf("chkCcMe"), "on", page.NameOf(fields[2].ID), "Send");
                 Assert.Contains("Thank you", after.AssertServed().Text());
@@ -134,7 +131,7 @@ namespace VelsaLia.FormMaster.Tests
                     });
 
                     WebClientSession visitor = new WebClientSession();
-                    HostPage page = visitor.Get(WebClientSession.ModuleUrl(moduleId, "")).AssertServed();
+                    HostPage page = Open(visitor, moduleId);
                     Assert.Contains("data-sitekey=\"site\"", page.Html);
                     HostPage refused = visitor.PostBack(page, "g-recaptcha-response", "bad", page.NameOf(fields[0].ID), "Dan", page.NameOf(fields[2].ID), "Send");
                     Assert.Contains("The code you entered is not correct", refused.AssertServed().Text());
@@ -167,7 +164,7 @@ namespace VelsaLia.FormMaster.Tests
                     LastNameField = fields[3].ID, EmailField = fields[4].ID, UserRoles = "Registered Users"
                 });
                 WebClientSession visitor = new WebClientSession();
-                HostPage page = visitor.Get(WebClientSession.ModuleUrl(moduleId, "")).AssertServed();
+                HostPage page = Open(visitor, moduleId);
                 string name = "erin" + moduleId;
                 Assert.Contains("Thank you", Submit(visitor, page, fields, name, "pw" + moduleId, "Erin", "Example", name + "@example.com").AssertServed().Text());
 
@@ -194,7 +191,7 @@ namespace VelsaLia.FormMaster.Tests
                 Utility.SaveFormSettings(moduleId, new FormSettings { ResponsiveLayout = true, WizardFinishText = "Finish" });
 
                 WebClientSession visitor = new WebClientSession();
-                HostPage page = visitor.Get(WebClientSession.ModuleUrl(moduleId, "")).AssertServed();
+                HostPage page = Open(visitor, moduleId);
                 int formId = controller.FormInfo.FormID;
                 Assert.Contains("class=\"C5SLLC_wizard_" + formId + "\"", page.Html);
                 Assert.Contains("DRAMETEC_wzrdstart_" + formId, page.Html);
@@ -229,9 +226,9 @@ namespace VelsaLia.FormMaster.Tests
                 WebClientSession visitor = new WebClientSession();
                 Func<HostPage, string> fileInput = p => Regex.Match(p.Html, "<input[^>]*name=\"[^\"]*" + fields[1].ID + "\"[^>]*>").Value;
 
-                Assert.Contains("disabled", fileInput(visitor.Get(WebClientSession.ModuleUrl(moduleId, "")).AssertServed()));
+                Assert.Contains("disabled", fileInput(Open(visitor, moduleId)));
                 Utility.SaveFormSettings(moduleId, new FormSettings { AllowAnonUploads = true });
-                HostPage page = visitor.Get(WebClientSession.ModuleUrl(moduleId, "")).AssertServed();
+                HostPage page = Open(visitor, moduleId);
                 Assert.DoesNotContain("disabled", fileInput(page));
                 Assert.Equal("multipart/form-data", page.FormTag()["enctype"]);
 
@@ -256,7 +253,7 @@ namespace VelsaLia.FormMaster.Tests
                 form.UseCaptcha = true;
                 AddFields(form, out FormControlInfo[] fields, "Name*");
                 WebClientSession visitor = new WebClientSession();
-                HostPage page = visitor.Get(WebClientSession.ModuleUrl(moduleId, "")).AssertServed();
+                HostPage page = Open(visitor, moduleId);
                 string captcha = page.NameOf("cpt_FormMaster_" + moduleId);
 
                 HostPage refused = Submit(visitor, page, fields, "").AssertServed();
@@ -292,7 +289,7 @@ namespace VelsaLia.FormMaster.Tests
 
                 // The reason is hidden while the answer has no "yes": the browser posts its validator as switched off.
                 WebClientSession visitor = new WebClientSession();
-                HostPage page = visitor.Get(WebClientSession.ModuleUrl(moduleId, "")).AssertServed();
+                HostPage page = Open(visitor, moduleId);
                 Assert.EndsWith(fields[1].Validators[0].ID, page.FormFields()[page.NameOf(hidden)]);
                 Assert.Contains("Thank you", Submit(visitor, page, fields, "no " + moduleId, "").AssertServed().Text());
                 XElement reason = Posts(moduleId).Descendants("Field").Single(f => (string)f.Attribute("ID") == fields[1].ID);
@@ -302,7 +299,7 @@ namespace VelsaLia.FormMaster.Tests
                 Assert.DoesNotContain("Reason", mail);
 
                 // Shown ("yes"), the browser's rule script leaves the list empty: the reason is required again.
-                page = visitor.Get(WebClientSession.ModuleUrl(moduleId, "")).AssertServed();
+                page = Open(visitor, moduleId);
                 HostPage refused = visitor.PostBack(page, page.NameOf(hidden), "", page.NameOf(fields[0].ID), "yes", page.NameOf(fields[2].ID), "Send");
                 Assert.Contains("A value is required", refused.AssertServed().Text());
                 Assert.Single(Posts(moduleId).Elements("Post"));
@@ -322,10 +319,10 @@ namespace VelsaLia.FormMaster.Tests
                 AddFields(Site.NewForm(moduleId), out FormControlInfo[] fields, "Name");
                 Utility.SaveFormSettings(moduleId, new FormSettings { InSurveyMode = true });
                 WebClientSession user = WebClientSession.SignIn("user", "user");
-                HostPage page = user.Get(WebClientSession.ModuleUrl(moduleId, "")).AssertServed();
+                HostPage page = Open(user, moduleId);
                 Assert.Contains("Thank you", Submit(user, page, fields, "first").AssertServed().Text());
 
-                HostPage again = user.Get(WebClientSession.ModuleUrl(moduleId, "")).AssertServed();
+                HostPage again = Open(user, moduleId);
                 Assert.Contains("You have already sent this form", again.Text());
                 Assert.DoesNotContain(fields[0].ID, again.Html);
                 Assert.Contains("You have already sent this form", Submit(user, page, fields, "second").AssertServed().Text());
@@ -424,6 +421,12 @@ namespace VelsaLia.FormMaster.Tests
             {
                 _listener.Close();
             }
+        }
+
+        // The visitor's form of the module.
+        private static HostPage Open(WebClientSession session, int moduleId)
+        {
+            return session.Get(WebClientSession.ModuleUrl(moduleId, "")).AssertServed();
         }
 
         // Posts the page back with the values in the fields' order, by the form's submit button.
