@@ -194,6 +194,11 @@ namespace VelsaLia.FormMaster
                     RegisterUser(oFormResult);
                 }
                 SendNotification(oFormResult, formDataId);
+                // the copies of uploads saved for attaching are not kept
+                foreach (XElement xPath in oFormResult.Descendants("AttachPath"))
+                {
+                    File.Delete(xPath.Value);
+                }
                 if (_objFormSettings.SendAutoResponder)
                 {
                     SendAutoResponse(oFormResult);

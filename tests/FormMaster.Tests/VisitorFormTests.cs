@@ -216,26 +216,34 @@ namespace VelsaLia.FormMaster.Tests
         }
 
         [Fact]
-        public void AnonymousVisitorUploadsOnlyWhenAllowed()
+        public void AnonymousVisitorUploadsOnlyWhenAllowedAndTheUploadIsAttached()
         {
             int moduleId = Site.NewModuleId();
             try
             {
-                FormController controller = AddFields(Site.NewForm(moduleId), out FormControlInfo[] fields, "Name", "File");
-                ChangeField(controller, fields[1].ID, f => { f.Type = ControlType.FileUpload; f.MaxFileSize = 100; f.FileTypes = "txt"; });
+                FormInfo form = Site.NewForm(moduleId);
+                form.EmailSendAction = 3;
+                form.EmailSendTo = "office@example.com";
+                FormController controller = AddFields(form, out FormControlInfo[] fields, "Name", "File");
+                ChangeField(controller, fields[1].ID, f => { f.Type = ControlType.FileUpload; f.MaxFileSize = 100; f.FileTypes = "txt"; f.AttachFile = true; });
                 WebClientSession visitor = new WebClientSession();
                 Func<HostPage, string> fileInput = p => Regex.Match(p.Html, "<input[^>]*name=\"[^\"]*" + fields[1].ID + "\"[^>]*>").Value;
 
                 Assert.Contains("disabled", fileInput(Open(visitor, moduleId)));
-                Utility.SaveFormSettings(moduleId, new FormSettings { AllowAnonUploads = true });
+                Utility.SaveFormSettings(moduleId, new FormSettings { AllowAnonUploads = true, TemplateType = TemplateType.XSL });
                 HostPage page = Open(visitor, moduleId);
                 Assert.DoesNotContain("disabled", fileInput(page));
                 Assert.Equal("multipart/form-data", page.FormTag()["enctype"]);
 
                 var files = new Dictionary<string, KeyValuePair<string, byte[]>> { { page.NameOf(fields[1].ID), new KeyValuePair<string, byte[]>("note.txt", Encoding.UTF8.GetBytes("a note")) } };
-                HostPage after = visitor.PostBack(page, files, page.NameOf(fields[0].ID), "Fay", page.NameOf(fields[2].ID), "Send");
+                HostPage after = visitor.PostBack(page, files, page.NameOf(fields[0].ID), "Fay " + moduleId, page.NameOf(fields[2].ID), "Send");
                 Assert.Contains("Thank you", after.AssertServed().Text());
                 Assert.Equal("note.txt", new FormFileDataController().GetFilesByModuleID(moduleId).Rows.Cast<System.Data.DataRow>().Single()["OrigFileName"]);
+
+                // The mail laid out by the module's XSLT, with the upload attached.
+                string mail = MailFor("Name: Fay " + moduleId);
+                Assert.Matches("(?m)^File: http://.*/Render.aspx\\?FileDataId=\\d+\r$", mail);
+                Assert.Matches("content-disposition: attachment; filename=note.txt\r\n\r\n" + Convert.ToBase64String(Encoding.UTF8.GetBytes("a note")), mail);
             }
             finally
             {
