@@ -128,7 +128,7 @@ namespace VelsaLia.FormMaster
             foreach (HtmlInputFile upload in uploads)
             {
                 // anonymous visitors upload only when the settings allow it
-                upload.Disabled = UserId < 0 && !_objFormSettings.AllowAnonUploads;
+                upload.Disabled = upload.Disabled || (UserId < 0 && !_objFormSettings.AllowAnonUploads);
             }
             if (uploads.Any(u => !u.Disabled))
             {
