@@ -59,16 +59,39 @@ namespace DotNetNuke.Common.Utilities
             lock (_lock)
             {
                 string path = Path.Combine(DataFolder, fileName);
-                XDocument doc = File.Exists(path) ? XDocument.Load(path) : new XDocument(new XElement(rootName));
-                T result = action(doc);
-                if (save)
+                using (FileLock(path + ".lock"))
                 {
-                    string temp = path + ".tmp";
-                    doc.Save(temp);
-                    if (File.Exists(path)) File.Delete(path);
-                    File.Move(temp, path);
+                    XDocument doc = File.Exists(path) ? XDocument.Load(path) : new XDocument(new XElement(rootName));
+                    T result = action(doc);
+                    if (save)
+                    {
+                        string temp = path + ".tmp";
+                        doc.Save(temp);
+                        if (File.Exists(path)) File.Delete(path);
+                        File.Move(temp, path);
+                    }
+                    return result;
                 }
-                return result;
+            }
+        }
+
+        /// <summary>
+        /// Keeps another process that shares the files (the host and its tests) out while one reads or writes a file:
+        /// a lock file made exclusively, removed when closed (one left by a process that died is removed after 5 s).
+        /// </summary>
+        private static IDisposable FileLock(string lockPath)
+        {
+            for (int tries = 0; ; tries++)
+            {
+                try
+                {
+                    return new FileStream(lockPath, FileMode.CreateNew, FileAccess.Write, FileShare.None, 1, FileOptions.DeleteOnClose);
+                }
+                catch (IOException)
+                {
+                    if (tries == 500) File.Delete(lockPath);
+                    System.Threading.Thread.Sleep(10);
+                }
             }
         }
 
