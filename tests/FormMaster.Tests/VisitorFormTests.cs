@@ -252,6 +252,45 @@ namespace VelsaLia.FormMaster.Tests
         }
 
         [Fact]
+        public void CascadingListsLoadTheChildsItemsOfTheParentsChoice()
+        {
+            int moduleId = Site.NewModuleId();
+            try
+            {
+                FormController controller = AddFields(Site.NewForm(moduleId), out FormControlInfo[] fields, "Country", "City");
+                ChangeField(controller, fields[0].ID, f =>
+                {
+                    f.Type = ControlType.DropDownList;
+                    f.IsParentList = true;
+                    f.ChildControlID = fields[1].ID;
+                    f.ListItems.AddRange(new[] { new FMListItem("France", "FR"), new FMListItem("Italy", "IT") });
+                });
+                ChangeField(controller, fields[1].ID, f =>
+                {
+                    f.Type = ControlType.DropDownList;
+                    f.IsChildList = true;
+                    f.ParentControlID = fields[0].ID;
+                    f.ListItems.AddRange(new[] { new FMListItem("Paris", "paris", "FR"), new FMListItem("Rome", "rome", "IT") });
+                });
+                WebClientSession visitor = new WebClientSession();
+                HostPage page = Open(visitor, moduleId);
+                Assert.Contains(".data(\"child\", \"" + fields[1].ID + "\");", page.Html);
+                Assert.Contains("loadItemsRecursive('" + fields[0].ID + "');", page.Html);
+
+                string cities = visitor.Get("DesktopModules/VelsaLia_FormMaster/CascadeHandler.aspx?moduleid=" + moduleId + "&targetid=" + fields[1].ID + "&category=IT").Html;
+                Assert.Contains("Rome", cities);
+                Assert.DoesNotContain("Paris", cities);
+                HostPage after = visitor.PostBack(page, page.NameOf(fields[0].ID), "IT", page.NameOf(fields[1].ID), "rome", page.NameOf(fields[2].ID), "Send");
+                Assert.Contains("Thank you", after.AssertServed().Text());
+                Assert.Equal(new[] { "Italy", "Rome" }, Posts(moduleId).Descendants("Answer").Select(a => a.Value));
+            }
+            finally
+            {
+                Site.DeleteForm(moduleId);
+            }
+        }
+
+        [Fact]
         public void RequiredFieldAndWrongCaptchaAreRefused()
         {
             int moduleId = Site.NewModuleId();
