@@ -21,365 +21,285 @@ namespace VelsaLia.FormMaster.Tests
         private static readonly string MailFolder = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../../../../host/App_Data/Mail"));
 
         [Fact]
-        public void VisitorPostIsStoredAndMailedWithTheTemplate()
+        public void VisitorPostIsStoredAndMailedWithTheTemplate() => WithModule(moduleId =>
         {
-            int moduleId = Site.NewModuleId();
-            try
-            {
-                FormInfo form = Site.NewForm(moduleId);
-                form.EmailSendAction = 3;
-                form.EmailSendTo = "office@example.com;sales@example.com";
-                form.EmailFromAction = 2;
-                form.BccAddress = "archive@example.com";
-                form.ReplyToAction = 4;
-                FormController controller = AddFields(form, out FormControlInfo[] fields, "Name", "Email");
-                form = controller.FormInfo;
-                form.ReplyToControl = fields[1].ID;
-                controller.Update(form);
-                Utility.SaveFormSettings(moduleId, new FormSettings { TemplateType = TemplateType.Text, UseFieldForSubject = true, AppendToSubject = true, SubjectFieldValue = fields[0].ID });
+            FormInfo form = Site.NewForm(moduleId);
+            form.EmailSendAction = 3;
+            form.EmailSendTo = "office@example.com;sales@example.com";
+            form.EmailFromAction = 2;
+            form.BccAddress = "archive@example.com";
+            form.ReplyToAction = 4;
+            FormController controller = AddFields(form, out FormControlInfo[] fields, "Name", "Email");
+            form = controller.FormInfo;
+            form.ReplyToControl = fields[1].ID;
+            controller.Update(form);
+            Utility.SaveFormSettings(moduleId, new FormSettings { TemplateType = TemplateType.Text, UseFieldForSubject = true, AppendToSubject = true, SubjectFieldValue = fields[0].ID });
 
-                WebClientSession visitor = new WebClientSession();
-                HostPage page = Open(visitor, moduleId);
-                HostPage after = Submit(visitor, page, fields, "Alice " + moduleId, "alice@example.com").AssertServed();
-                Assert.Contains("Thank you", after.Text());
-                Assert.Equal(new[] { "Alice " + moduleId, "alice@example.com" }, Posts(moduleId).Descendants("Answer").Select(a => a.Value));
+            WebClientSession visitor = new WebClientSession();
+            HostPage page = Open(visitor, moduleId);
+            HostPage after = Submit(visitor, page, fields, "Alice " + moduleId, "alice@example.com").AssertServed();
+            Assert.Contains("Thank you", after.Text());
+            Assert.Equal(new[] { "Alice " + moduleId, "alice@example.com" }, Posts(moduleId).Descendants("Answer").Select(a => a.Value));
 
-                string mail = MailFor("Alice " + moduleId);
-                Assert.Matches("(?m)^To: office@example.com, sales@example.com", mail);
-                Assert.Matches("(?m)^X-Receiver: office@example.com, sales@example.com, archive@example.com\r$", mail);
-                Assert.Matches("(?m)^From: .*owner@example.com", mail);
-                Assert.Matches("(?m)^Reply-To: .*alice@example.com", mail);
-                Assert.Matches("(?m)^Subject: Contact - Alice " + moduleId, mail);
-                Assert.Contains("Name: Alice " + moduleId, mail);
-            }
-            finally
-            {
-                Site.DeleteForm(moduleId);
-            }
-        }
+            string mail = MailFor("Alice " + moduleId);
+            Assert.Matches("(?m)^To: office@example.com, sales@example.com", mail);
+            Assert.Matches("(?m)^X-Receiver: office@example.com, sales@example.com, archive@example.com\r$", mail);
+            Assert.Matches("(?m)^From: .*owner@example.com", mail);
+            Assert.Matches("(?m)^Reply-To: .*alice@example.com", mail);
+            Assert.Matches("(?m)^Subject: Contact - Alice " + moduleId, mail);
+            Assert.Contains("Name: Alice " + moduleId, mail);
+        });
 
         [Fact]
-        public void CustomTemplateCcMeDirectLinkAndAutoResponse()
+        public void CustomTemplateCcMeDirectLinkAndAutoResponse() => WithModule(moduleId =>
         {
-            int moduleId = Site.NewModuleId();
-            try
+            FormInfo form = Site.NewForm(moduleId);
+            form.EmailSendAction = FormInfo.SendActions.Always;
+            form.EmailFromAction = 3;
+            form.ShowCcMe = true;
+            FormController controller = Site.AddForm(form);
+            FormControlInfo[] fields = AddPage(controller, 1, true, "Name", "Email");
+            ChangeField(controller, fields[0].ID, f => f.ARToken = "NAME");
+            ChangeField(controller, fields[1].ID, f => f.ARToken = "EMAIL");
+            form = controller.FormInfo;
+            form.EmailSendFromControl = form.EmailCcMeControl = fields[1].ID;
+            controller.Update(form);
+            controller.UpdateFormDefinition(moduleId, new XElement("Form", new XElement("CustomTemplate", new XCData("<p>Hello [NAME] of [EMAIL]</p>")),
+                new XElement("AutoResponse", new XCData("<p>Dear [NAME], thank you.</p>"))).ToString(), 1);
+            Utility.SaveFormSettings(moduleId, new FormSettings
             {
-                FormInfo form = Site.NewForm(moduleId);
-                form.EmailSendAction = FormInfo.SendActions.Always;
-                form.EmailFromAction = 3;
-                form.ShowCcMe = true;
-                FormController controller = Site.AddForm(form);
-                FormControlInfo[] fields = AddPage(controller, 1, true, "Name", "Email");
-                ChangeField(controller, fields[0].ID, f => f.ARToken = "NAME");
-                ChangeField(controller, fields[1].ID, f => f.ARToken = "EMAIL");
-                form = controller.FormInfo;
-                form.EmailSendFromControl = form.EmailCcMeControl = fields[1].ID;
-                controller.Update(form);
-                controller.UpdateFormDefinition(moduleId, new XElement("Form", new XElement("CustomTemplate", new XCData("<p>Hello [NAME] of [EMAIL]</p>")),
-                    new XElement("AutoResponse", new XCData("<p>Dear [NAME], thank you.</p>"))).ToString(), 1);
-                Utility.SaveFormSettings(moduleId, new FormSettings
-                {
-                    TemplateType = TemplateType.Custom, SendHtmlEmail = true, DataDirectLink = true, SendAutoResponder = true,
-                    AutoRespToField = fields[1].ID, AutoRespFromEmail = "noreply@example.com", AutoRespSubject = "Thanks " + moduleId
-                });
+                TemplateType = TemplateType.Custom, SendHtmlEmail = true, DataDirectLink = true, SendAutoResponder = true,
+                AutoRespToField = fields[1].ID, AutoRespFromEmail = "noreply@example.com", AutoRespSubject = "Thanks " + moduleId
+            });
 
-                WebClientSession visitor = new WebClientSession();
-                HostPage page = Open(visitor, moduleId);
-                HostPage after = visitor.PostBack(page, page.NameOf(fields[0].ID), "Carol " + moduleId, page.NameOf(fields[1].ID), "carol@example.com",
-                    page.NameOf("chkCcMe"), "on", page.NameOf(fields[2].ID), "Send");
-                Assert.Contains("Thank you", after.AssertServed().Text());
+            WebClientSession visitor = new WebClientSession();
+            HostPage page = Open(visitor, moduleId);
+            HostPage after = visitor.PostBack(page, page.NameOf(fields[0].ID), "Carol " + moduleId, page.NameOf(fields[1].ID), "carol@example.com",
+                page.NameOf("chkCcMe"), "on", page.NameOf(fields[2].ID), "Send");
+            Assert.Contains("Thank you", after.AssertServed().Text());
 
-                string mail = MailFor("Hello Carol " + moduleId);
-                Assert.Matches("(?m)^From: carol@example.com", mail);
-                Assert.Matches("(?m)^To: admin@example.com", mail);
-                Assert.Matches("(?m)^Cc: carol@example.com", mail);
-                Assert.Matches("(?m)^Content-Type: text/html", mail);
-                Assert.Contains("Hello Carol " + moduleId + " of carol@example.com", mail);
-                int fdid = (int)Posts(moduleId).Descendants("FormDataID").Single();
-                Assert.Contains("ctl=Dispatcher&amp;mid=" + moduleId + "&amp;mctl=report&amp;fdid=" + fdid, mail);
+            string mail = MailFor("Hello Carol " + moduleId);
+            Assert.Matches("(?m)^From: carol@example.com", mail);
+            Assert.Matches("(?m)^To: admin@example.com", mail);
+            Assert.Matches("(?m)^Cc: carol@example.com", mail);
+            Assert.Matches("(?m)^Content-Type: text/html", mail);
+            Assert.Contains("Hello Carol " + moduleId + " of carol@example.com", mail);
+            int fdid = (int)Posts(moduleId).Descendants("FormDataID").Single();
+            Assert.Contains("ctl=Dispatcher&amp;mid=" + moduleId + "&amp;mctl=report&amp;fdid=" + fdid, mail);
 
-                string response = MailFor("Thanks " + moduleId);
-                Assert.Matches("(?m)^To: carol@example.com", response);
-                Assert.Matches("(?m)^From: noreply@example.com", response);
-                Assert.Contains("Dear Carol " + moduleId + ", thank you.", response);
-            }
-            finally
-            {
-                Site.DeleteForm(moduleId);
-            }
-        }
+            string response = MailFor("Thanks " + moduleId);
+            Assert.Matches("(?m)^To: carol@example.com", response);
+            Assert.Matches("(?m)^From: noreply@example.com", response);
+            Assert.Contains("Dear Carol " + moduleId + ", thank you.", response);
+        });
 
         [Fact]
-        public void ReCaptchaIsCheckedAndThePostHandedOnBySilentPostAndRedirect()
+        public void ReCaptchaIsCheckedAndThePostHandedOnBySilentPostAndRedirect() => WithModule(moduleId =>
         {
-            int moduleId = Site.NewModuleId();
             // The host's web.config checks reCAPTCHA answers at 127.0.0.1:8079; silent post and redirect go there too.
             using (LoopbackSite site = new LoopbackSite("http://127.0.0.1:8079/", (path, body) =>
                 path.StartsWith("/recaptcha/") ? "{\"success\": " + body.Contains("response=good").ToString().ToLowerInvariant() + "}" : "done"))
             {
-                try
-                {
-                    FormInfo form = Site.NewForm(moduleId);
-                    form.UseCaptcha = true;
-                    FormController controller = AddFields(form, out FormControlInfo[] fields, "Name", "Code");
-                    ChangeField(controller, fields[0].ID, f => { f.SendValueBy = FormController.SendValueBy.Url; f.SendValueByName = "who"; });
-                    ChangeField(controller, fields[1].ID, f => { f.SendValueBy = FormController.SendValueBy.Post; f.SendValueByName = "code"; });
-                    Utility.SaveFormSettings(moduleId, new FormSettings
-                    {
-                        CaptchaType = CaptchaType.GoogleReCaptcha, SiteKey = "site", SecretKey = "s3cret", SilentPostUrl = "http://127.0.0.1:8079/silent",
-                        RedirectType = "U", RedirectUrl = "http://127.0.0.1:8079/done"
-                    });
-
-                    WebClientSession visitor = new WebClientSession();
-                    HostPage page = Open(visitor, moduleId);
-                    Assert.Contains("data-sitekey=\"site\"", page.Html);
-                    HostPage refused = visitor.PostBack(page, "g-recaptcha-response", "bad", page.NameOf(fields[0].ID), "Dan", page.NameOf(fields[2].ID), "Send");
-                    Assert.Contains("The code you entered is not correct", refused.AssertServed().Text());
-                    Assert.Empty(Posts(moduleId).Descendants("Answer"));
-
-                    HostPage after = visitor.PostBack(page, "g-recaptcha-response", "good", page.NameOf(fields[0].ID), "Dan " + moduleId,
-                        page.NameOf(fields[1].ID), "X7", page.NameOf(fields[2].ID), "Send");
-                    Assert.Equal("/done?who=Dan+" + moduleId, after.Url.PathAndQuery);
-                    Assert.Equal(new[] { "Dan " + moduleId, "X7" }, Posts(moduleId).Descendants("Answer").Select(a => a.Value));
-                    Assert.Contains(site.Requests, r => r.StartsWith("/recaptcha/api/siteverify ") && r.Contains("secret=s3cret") && r.Contains("response=good"));
-                    Assert.Contains("/silent code=X7", site.Requests);
-                }
-                finally
-                {
-                    Site.DeleteForm(moduleId);
-                }
-            }
-        }
-
-        [Fact]
-        public void PostRegistersTheUserWithTheMappedFieldsAndRoles()
-        {
-            int moduleId = Site.NewModuleId();
-            try
-            {
-                AddFields(Site.NewForm(moduleId), out FormControlInfo[] fields, "User", "Password", "First", "Last", "Mail");
-                Utility.SaveFormSettings(moduleId, new FormSettings
-                {
-                    RegisterUser = true, UserNameField = fields[0].ID, PasswordField = fields[1].ID, FirstNameField = fields[2].ID,
-                    LastNameField = fields[3].ID, EmailField = fields[4].ID, UserRoles = "Registered Users"
-                });
-                WebClientSession visitor = new WebClientSession();
-                HostPage page = Open(visitor, moduleId);
-                string name = "erin" + moduleId;
-                Assert.Contains("Thank you", Submit(visitor, page, fields, name, "pw" + moduleId, "Erin", "Example", name + "@example.com").AssertServed().Text());
-
-                WebClientSession.SignIn(name, "pw" + moduleId);
-                DotNetNuke.Entities.Users.UserInfo user = DotNetNuke.Entities.Users.UserController.GetUserByName(0, name);
-                Assert.Equal(new[] { "Erin", "Example", name + "@example.com" }, new[] { user.FirstName, user.LastName, user.Email });
-                Assert.Equal(new[] { "Registered Users" }, new DotNetNuke.Security.Roles.RoleController().GetRolesByUser(user.UserID, 0));
-            }
-            finally
-            {
-                Site.DeleteForm(moduleId);
-            }
-        }
-
-        [Fact]
-        public void MultiPageFormIsAWizardAndSavesEveryPage()
-        {
-            int moduleId = Site.NewModuleId();
-            try
-            {
-                FormController controller = Site.AddForm(Site.NewForm(moduleId));
-                FormControlInfo[] first = AddPage(controller, 1, false, "First*");
-                FormControlInfo[] second = AddPage(controller, 2, true, "Second*");
-                Utility.SaveFormSettings(moduleId, new FormSettings { ResponsiveLayout = true, WizardFinishText = "Finish" });
-
-                WebClientSession visitor = new WebClientSession();
-                HostPage page = Open(visitor, moduleId);
-                int formId = controller.FormInfo.FormID;
-                Assert.Contains("class=\"C5SLLC_wizard_" + formId + "\"", page.Html);
-                Assert.Contains("DRAMETEC_wzrdstart_" + formId, page.Html);
-                Assert.Contains("assets/js/jquery-formToWizard.js", page.Html);
-                Assert.Contains("C5SLLC_FormWizard_" + formId + "();", page.Html);
-                Assert.Equal(2, Regex.Matches(page.Html, "<fieldset id=\"[^\"]*C5SLLC_Step\\d\"").Count);
-                Assert.Contains("C5SLLC_MainFormTable", page.Html);
-
-                // The responsive layout leaves the designer's button out of a wizard: the view's finish button submits.
-                Assert.DoesNotContain(second[1].ID, page.Html);
-                Assert.Matches("<input type=\"submit\" name=\"[^\"]*cmdSubmit\" value=\"Finish\"[^>]*class=\"DRAMETEC_cmdSubmit_" + formId + "\"", page.Html);
-                HostPage refused = visitor.PostBack(page, page.NameOf(first[0].ID), "one", page.NameOf("cmdSubmit"), "Finish");
-                Assert.Contains("A value is required", refused.AssertServed().Text());
-                HostPage after = visitor.PostBack(page, page.NameOf(first[0].ID), "one", page.NameOf(second[0].ID), "two", page.NameOf("cmdSubmit"), "Finish");
-                Assert.Contains("Thank you", after.AssertServed().Text());
-                Assert.Equal(new[] { "one", "two" }, Posts(moduleId).Descendants("Answer").Select(a => a.Value));
-            }
-            finally
-            {
-                Site.DeleteForm(moduleId);
-            }
-        }
-
-        [Fact]
-        public void AnonymousVisitorUploadsOnlyWhenAllowedAndTheUploadIsAttached()
-        {
-            int moduleId = Site.NewModuleId();
-            try
-            {
-                FormInfo form = Site.NewForm(moduleId);
-                form.EmailSendAction = 3;
-                form.EmailSendTo = "office@example.com";
-                FormController controller = AddFields(form, out FormControlInfo[] fields, "Name", "File");
-                ChangeField(controller, fields[1].ID, f => { f.Type = ControlType.FileUpload; f.MaxFileSize = 100; f.FileTypes = "txt"; f.AttachFile = true; });
-                WebClientSession visitor = new WebClientSession();
-                Func<HostPage, string> fileInput = p => Regex.Match(p.Html, "<input[^>]*name=\"[^\"]*" + fields[1].ID + "\"[^>]*>").Value;
-
-                Assert.Contains("disabled", fileInput(Open(visitor, moduleId)));
-                Utility.SaveFormSettings(moduleId, new FormSettings { AllowAnonUploads = true, TemplateType = TemplateType.XSL });
-                HostPage page = Open(visitor, moduleId);
-                Assert.DoesNotContain("disabled", fileInput(page));
-                Assert.Equal("multipart/form-data", page.FormTag()["enctype"]);
-
-                var files = new Dictionary<string, KeyValuePair<string, byte[]>> { { page.NameOf(fields[1].ID), new KeyValuePair<string, byte[]>("note.txt", Encoding.UTF8.GetBytes("a note")) } };
-                HostPage after = visitor.PostBack(page, files, page.NameOf(fields[0].ID), "Fay " + moduleId, page.NameOf(fields[2].ID), "Send");
-                Assert.Contains("Thank you", after.AssertServed().Text());
-                Assert.Equal("note.txt", new FormFileDataController().GetFilesByModuleID(moduleId).Rows.Cast<System.Data.DataRow>().Single()["OrigFileName"]);
-
-                // The mail laid out by the module's XSLT, with the upload attached.
-                string mail = MailFor("Name: Fay " + moduleId);
-                Assert.Matches("(?m)^File: http://.*/Render.aspx\\?FileDataId=\\d+\r$", mail);
-                Assert.Matches("content-disposition: attachment; filename=note.txt\r\n\r\n" + Convert.ToBase64String(Encoding.UTF8.GetBytes("a note")), mail);
-            }
-            finally
-            {
-                Site.DeleteForm(moduleId);
-            }
-        }
-
-        [Fact]
-        public void CascadingListsLoadTheChildsItemsOfTheParentsChoice()
-        {
-            int moduleId = Site.NewModuleId();
-            try
-            {
-                FormController controller = AddFields(Site.NewForm(moduleId), out FormControlInfo[] fields, "Country", "City");
-                ChangeField(controller, fields[0].ID, f =>
-                {
-                    f.Type = ControlType.DropDownList;
-                    f.IsParentList = true;
-                    f.ChildControlID = fields[1].ID;
-                    f.ListItems.AddRange(new[] { new FMListItem("France", "FR"), new FMListItem("Italy", "IT") });
-                });
-                ChangeField(controller, fields[1].ID, f =>
-                {
-                    f.Type = ControlType.DropDownList;
-                    f.IsChildList = true;
-                    f.ParentControlID = fields[0].ID;
-                    f.ListItems.AddRange(new[] { new FMListItem("Paris", "paris", "FR"), new FMListItem("Rome", "rome", "IT") });
-                });
-                WebClientSession visitor = new WebClientSession();
-                HostPage page = Open(visitor, moduleId);
-                Assert.Contains(".data(\"child\", \"" + fields[1].ID + "\");", page.Html);
-                Assert.Contains("loadItemsRecursive('" + fields[0].ID + "');", page.Html);
-
-                string cities = visitor.Get("DesktopModules/VelsaLia_FormMaster/CascadeHandler.aspx?moduleid=" + moduleId + "&targetid=" + fields[1].ID + "&category=IT").Html;
-                Assert.Contains("Rome", cities);
-                Assert.DoesNotContain("Paris", cities);
-                HostPage after = visitor.PostBack(page, page.NameOf(fields[0].ID), "IT", page.NameOf(fields[1].ID), "rome", page.NameOf(fields[2].ID), "Send");
-                Assert.Contains("Thank you", after.AssertServed().Text());
-                Assert.Equal(new[] { "Italy", "Rome" }, Posts(moduleId).Descendants("Answer").Select(a => a.Value));
-            }
-            finally
-            {
-                Site.DeleteForm(moduleId);
-            }
-        }
-
-        [Fact]
-        public void RequiredFieldAndWrongCaptchaAreRefused()
-        {
-            int moduleId = Site.NewModuleId();
-            try
-            {
                 FormInfo form = Site.NewForm(moduleId);
                 form.UseCaptcha = true;
-                AddFields(form, out FormControlInfo[] fields, "Name*");
+                FormController controller = AddFields(form, out FormControlInfo[] fields, "Name", "Code");
+                ChangeField(controller, fields[0].ID, f => { f.SendValueBy = FormController.SendValueBy.Url; f.SendValueByName = "who"; });
+                ChangeField(controller, fields[1].ID, f => { f.SendValueBy = FormController.SendValueBy.Post; f.SendValueByName = "code"; });
+                Utility.SaveFormSettings(moduleId, new FormSettings
+                {
+                    CaptchaType = CaptchaType.GoogleReCaptcha, SiteKey = "site", SecretKey = "s3cret", SilentPostUrl = "http://127.0.0.1:8079/silent",
+                    RedirectType = "U", RedirectUrl = "http://127.0.0.1:8079/done"
+                });
+
                 WebClientSession visitor = new WebClientSession();
                 HostPage page = Open(visitor, moduleId);
-                string captcha = page.NameOf("cpt_FormMaster_" + moduleId);
-
-                HostPage refused = Submit(visitor, page, fields, "").AssertServed();
-                Assert.Contains("A value is required", refused.Text());
-                refused = Submit(visitor, refused, fields, "Bob").AssertServed();
-                Assert.Contains("The code you entered is not correct", refused.Text());
+                Assert.Contains("data-sitekey=\"site\"", page.Html);
+                HostPage refused = visitor.PostBack(page, "g-recaptcha-response", "bad", page.NameOf(fields[0].ID), "Dan", page.NameOf(fields[2].ID), "Send");
+                Assert.Contains("The code you entered is not correct", refused.AssertServed().Text());
                 Assert.Empty(Posts(moduleId).Descendants("Answer"));
 
-                string code = Regex.Match(refused.Html, "class=\"captchaText\"[^>]*>([^<]+)<").Groups[1].Value;
-                HostPage accepted = visitor.PostBack(refused, captcha, code.ToLowerInvariant(), page.NameOf(fields[0].ID), "Bob", page.NameOf(fields[1].ID), "Send");
-                Assert.Contains("Thank you", accepted.AssertServed().Text());
-                Assert.Equal("Bob", Posts(moduleId).Descendants("Answer").Single().Value);
+                HostPage after = visitor.PostBack(page, "g-recaptcha-response", "good", page.NameOf(fields[0].ID), "Dan " + moduleId,
+                    page.NameOf(fields[1].ID), "X7", page.NameOf(fields[2].ID), "Send");
+                Assert.Equal("/done?who=Dan+" + moduleId, after.Url.PathAndQuery);
+                Assert.Equal(new[] { "Dan " + moduleId, "X7" }, Posts(moduleId).Descendants("Answer").Select(a => a.Value));
+                Assert.Contains(site.Requests, r => r.StartsWith("/recaptcha/api/siteverify ") && r.Contains("secret=s3cret") && r.Contains("response=good"));
+                Assert.Contains("/silent code=X7", site.Requests);
             }
-            finally
-            {
-                Site.DeleteForm(moduleId);
-            }
-        }
+        });
 
         [Fact]
-        public void FieldHiddenByRuleHasItsValidatorOffAndStaysOutOfTheMail()
+        public void PostRegistersTheUserWithTheMappedFieldsAndRoles() => WithModule(moduleId =>
         {
-            int moduleId = Site.NewModuleId();
-            try
+            AddFields(Site.NewForm(moduleId), out FormControlInfo[] fields, "User", "Password", "First", "Last", "Mail");
+            Utility.SaveFormSettings(moduleId, new FormSettings
             {
-                FormInfo form = Site.NewForm(moduleId);
-                form.EmailSendAction = 3;
-                form.EmailSendTo = "office@example.com";
-                FormController controller = AddFields(form, out FormControlInfo[] fields, "Answer", "Reason*");
-                new FormFieldRulesController().Add(new FormFieldRulesInfo(0, controller.FormInfo.FormID, fields[0].ID, "Answer", "yes", (byte)ControlType.TextBox, fields[1].ID));
-                Utility.SaveFormSettings(moduleId, new FormSettings { ExcludeFieldsHiddenByFieldRulesInEmails = true });
-                string hidden = "ctl_ceb1ad59b2864732a1e4814ab87a5360";
+                RegisterUser = true, UserNameField = fields[0].ID, PasswordField = fields[1].ID, FirstNameField = fields[2].ID,
+                LastNameField = fields[3].ID, EmailField = fields[4].ID, UserRoles = "Registered Users"
+            });
+            WebClientSession visitor = new WebClientSession();
+            HostPage page = Open(visitor, moduleId);
+            string name = "erin" + moduleId;
+            Assert.Contains("Thank you", Submit(visitor, page, fields, name, "pw" + moduleId, "Erin", "Example", name + "@example.com").AssertServed().Text());
 
-                // The reason is hidden while the answer has no "yes": the browser posts its validator as switched off.
-                WebClientSession visitor = new WebClientSession();
-                HostPage page = Open(visitor, moduleId);
-                Assert.EndsWith(fields[1].Validators[0].ID, page.FormFields()[page.NameOf(hidden)]);
-                Assert.Contains("Thank you", Submit(visitor, page, fields, "no " + moduleId, "").AssertServed().Text());
-                XElement reason = Posts(moduleId).Descendants("Field").Single(f => (string)f.Attribute("ID") == fields[1].ID);
-                Assert.Equal("true", (string)reason.Attribute("DisabledByFieldRule"));
-                string mail = MailFor("no " + moduleId);
-                Assert.Contains("Answer: no " + moduleId, mail);
-                Assert.DoesNotContain("Reason", mail);
-
-                // Shown ("yes"), the browser's rule script leaves the list empty: the reason is required again.
-                page = Open(visitor, moduleId);
-                HostPage refused = visitor.PostBack(page, page.NameOf(hidden), "", page.NameOf(fields[0].ID), "yes", page.NameOf(fields[2].ID), "Send");
-                Assert.Contains("A value is required", refused.AssertServed().Text());
-                Assert.Single(Posts(moduleId).Elements("Post"));
-            }
-            finally
-            {
-                Site.DeleteForm(moduleId);
-            }
-        }
+            WebClientSession.SignIn(name, "pw" + moduleId);
+            DotNetNuke.Entities.Users.UserInfo user = DotNetNuke.Entities.Users.UserController.GetUserByName(0, name);
+            Assert.Equal(new[] { "Erin", "Example", name + "@example.com" }, new[] { user.FirstName, user.LastName, user.Email });
+            Assert.Equal(new[] { "Registered Users" }, new DotNetNuke.Security.Roles.RoleController().GetRolesByUser(user.UserID, 0));
+        });
 
         [Fact]
-        public void SurveyModeTakesOnePostPerUser()
+        public void MultiPageFormIsAWizardAndSavesEveryPage() => WithModule(moduleId =>
         {
-            int moduleId = Site.NewModuleId();
-            try
-            {
-                AddFields(Site.NewForm(moduleId), out FormControlInfo[] fields, "Name");
-                Utility.SaveFormSettings(moduleId, new FormSettings { InSurveyMode = true });
-                WebClientSession user = WebClientSession.SignIn("user", "user");
-                HostPage page = Open(user, moduleId);
-                Assert.Contains("Thank you", Submit(user, page, fields, "first").AssertServed().Text());
+            FormController controller = Site.AddForm(Site.NewForm(moduleId));
+            FormControlInfo[] first = AddPage(controller, 1, false, "First*");
+            FormControlInfo[] second = AddPage(controller, 2, true, "Second*");
+            Utility.SaveFormSettings(moduleId, new FormSettings { ResponsiveLayout = true, WizardFinishText = "Finish" });
 
-                HostPage again = Open(user, moduleId);
-                Assert.Contains("You have already sent this form", again.Text());
-                Assert.DoesNotContain(fields[0].ID, again.Html);
-                Assert.Contains("You have already sent this form", Submit(user, page, fields, "second").AssertServed().Text());
-                Assert.Equal("first", Posts(moduleId).Descendants("Answer").Single().Value);
-            }
-            finally
+            WebClientSession visitor = new WebClientSession();
+            HostPage page = Open(visitor, moduleId);
+            int formId = controller.FormInfo.FormID;
+            Assert.Contains("class=\"C5SLLC_wizard_" + formId + "\"", page.Html);
+            Assert.Contains("DRAMETEC_wzrdstart_" + formId, page.Html);
+            Assert.Contains("assets/js/jquery-formToWizard.js", page.Html);
+            Assert.Contains("C5SLLC_FormWizard_" + formId + "();", page.Html);
+            Assert.Equal(2, Regex.Matches(page.Html, "<fieldset id=\"[^\"]*C5SLLC_Step\\d\"").Count);
+            Assert.Contains("C5SLLC_MainFormTable", page.Html);
+
+            // The responsive layout leaves the designer's button out of a wizard: the view's finish button submits.
+            Assert.DoesNotContain(second[1].ID, page.Html);
+            Assert.Matches("<input type=\"submit\" name=\"[^\"]*cmdSubmit\" value=\"Finish\"[^>]*class=\"DRAMETEC_cmdSubmit_" + formId + "\"", page.Html);
+            HostPage refused = visitor.PostBack(page, page.NameOf(first[0].ID), "one", page.NameOf("cmdSubmit"), "Finish");
+            Assert.Contains("A value is required", refused.AssertServed().Text());
+            HostPage after = visitor.PostBack(page, page.NameOf(first[0].ID), "one", page.NameOf(second[0].ID), "two", page.NameOf("cmdSubmit"), "Finish");
+            Assert.Contains("Thank you", after.AssertServed().Text());
+            Assert.Equal(new[] { "one", "two" }, Posts(moduleId).Descendants("Answer").Select(a => a.Value));
+        });
+
+        [Fact]
+        public void AnonymousVisitorUploadsOnlyWhenAllowedAndTheUploadIsAttached() => WithModule(moduleId =>
+        {
+            FormInfo form = Site.NewForm(moduleId);
+            form.EmailSendAction = 3;
+            form.EmailSendTo = "office@example.com";
+            FormController controller = AddFields(form, out FormControlInfo[] fields, "Name", "File");
+            ChangeField(controller, fields[1].ID, f => { f.Type = ControlType.FileUpload; f.MaxFileSize = 100; f.FileTypes = "txt"; f.AttachFile = true; });
+            WebClientSession visitor = new WebClientSession();
+            Func<HostPage, string> fileInput = p => Regex.Match(p.Html, "<input[^>]*name=\"[^\"]*" + fields[1].ID + "\"[^>]*>").Value;
+
+            Assert.Contains("disabled", fileInput(Open(visitor, moduleId)));
+            Utility.SaveFormSettings(moduleId, new FormSettings { AllowAnonUploads = true, TemplateType = TemplateType.XSL });
+            HostPage page = Open(visitor, moduleId);
+            Assert.DoesNotContain("disabled", fileInput(page));
+            Assert.Equal("multipart/form-data", page.FormTag()["enctype"]);
+
+            var files = new Dictionary<string, KeyValuePair<string, byte[]>> { { page.NameOf(fields[1].ID), new KeyValuePair<string, byte[]>("note.txt", Encoding.UTF8.GetBytes("a note")) } };
+            HostPage after = visitor.PostBack(page, files, page.NameOf(fields[0].ID), "Fay " + moduleId, page.NameOf(fields[2].ID), "Send");
+            Assert.Contains("Thank you", after.AssertServed().Text());
+            Assert.Equal("note.txt", new FormFileDataController().GetFilesByModuleID(moduleId).Rows.Cast<System.Data.DataRow>().Single()["OrigFileName"]);
+
+            // The mail laid out by the module's XSLT, with the upload attached.
+            string mail = MailFor("Name: Fay " + moduleId);
+            Assert.Matches("(?m)^File: http://.*/Render.aspx\\?FileDataId=\\d+\r$", mail);
+            Assert.Matches("content-disposition: attachment; filename=note.txt\r\n\r\n" + Convert.ToBase64String(Encoding.UTF8.GetBytes("a note")), mail);
+        });
+
+        [Fact]
+        public void CascadingListsLoadTheChildsItemsOfTheParentsChoice() => WithModule(moduleId =>
+        {
+            FormController controller = AddFields(Site.NewForm(moduleId), out FormControlInfo[] fields, "Country", "City");
+            ChangeField(controller, fields[0].ID, f =>
             {
-                Site.DeleteForm(moduleId);
-            }
-        }
+                f.Type = ControlType.DropDownList;
+                f.IsParentList = true;
+                f.ChildControlID = fields[1].ID;
+                f.ListItems.AddRange(new[] { new FMListItem("France", "FR"), new FMListItem("Italy", "IT") });
+            });
+            ChangeField(controller, fields[1].ID, f =>
+            {
+                f.Type = ControlType.DropDownList;
+                f.IsChildList = true;
+                f.ParentControlID = fields[0].ID;
+                f.ListItems.AddRange(new[] { new FMListItem("Paris", "paris", "FR"), new FMListItem("Rome", "rome", "IT") });
+            });
+            WebClientSession visitor = new WebClientSession();
+            HostPage page = Open(visitor, moduleId);
+            Assert.Contains(".data(\"child\", \"" + fields[1].ID + "\");", page.Html);
+            Assert.Contains("loadItemsRecursive('" + fields[0].ID + "');", page.Html);
+
+            string cities = visitor.Get("DesktopModules/VelsaLia_FormMaster/CascadeHandler.aspx?moduleid=" + moduleId + "&targetid=" + fields[1].ID + "&category=IT").Html;
+            Assert.Contains("Rome", cities);
+            Assert.DoesNotContain("Paris", cities);
+            HostPage after = visitor.PostBack(page, page.NameOf(fields[0].ID), "IT", page.NameOf(fields[1].ID), "rome", page.NameOf(fields[2].ID), "Send");
+            Assert.Contains("Thank you", after.AssertServed().Text());
+            Assert.Equal(new[] { "Italy", "Rome" }, Posts(moduleId).Descendants("Answer").Select(a => a.Value));
+        });
+
+        [Fact]
+        public void RequiredFieldAndWrongCaptchaAreRefused() => WithModule(moduleId =>
+        {
+            FormInfo form = Site.NewForm(moduleId);
+            form.UseCaptcha = true;
+            AddFields(form, out FormControlInfo[] fields, "Name*");
+            WebClientSession visitor = new WebClientSession();
+            HostPage page = Open(visitor, moduleId);
+            string captcha = page.NameOf("cpt_FormMaster_" + moduleId);
+
+            HostPage refused = Submit(visitor, page, fields, "").AssertServed();
+            Assert.Contains("A value is required", refused.Text());
+            refused = Submit(visitor, refused, fields, "Bob").AssertServed();
+            Assert.Contains("The code you entered is not correct", refused.Text());
+            Assert.Empty(Posts(moduleId).Descendants("Answer"));
+
+            string code = Regex.Match(refused.Html, "class=\"captchaText\"[^>]*>([^<]+)<").Groups[1].Value;
+            HostPage accepted = visitor.PostBack(refused, captcha, code.ToLowerInvariant(), page.NameOf(fields[0].ID), "Bob", page.NameOf(fields[1].ID), "Send");
+            Assert.Contains("Thank you", accepted.AssertServed().Text());
+            Assert.Equal("Bob", Posts(moduleId).Descendants("Answer").Single().Value);
+        });
+
+        [Fact]
+        public void FieldHiddenByRuleHasItsValidatorOffAndStaysOutOfTheMail() => WithModule(moduleId =>
+        {
+            FormInfo form = Site.NewForm(moduleId);
+            form.EmailSendAction = 3;
+            form.EmailSendTo = "office@example.com";
+            FormController controller = AddFields(form, out FormControlInfo[] fields, "Answer", "Reason*");
+            new FormFieldRulesController().Add(new FormFieldRulesInfo(0, controller.FormInfo.FormID, fields[0].ID, "Answer", "yes", (byte)ControlType.TextBox, fields[1].ID));
+            Utility.SaveFormSettings(moduleId, new FormSettings { ExcludeFieldsHiddenByFieldRulesInEmails = true });
+            string hidden = "ctl_ceb1ad59b2864732a1e4814ab87a5360";
+
+            // The reason is hidden while the answer has no "yes": the browser posts its validator as switched off.
+            WebClientSession visitor = new WebClientSession();
+            HostPage page = Open(visitor, moduleId);
+            Assert.EndsWith(fields[1].Validators[0].ID, page.FormFields()[page.NameOf(hidden)]);
+            Assert.Contains("Thank you", Submit(visitor, page, fields, "no " + moduleId, "").AssertServed().Text());
+            XElement reason = Posts(moduleId).Descendants("Field").Single(f => (string)f.Attribute("ID") == fields[1].ID);
+            Assert.Equal("true", (string)reason.Attribute("DisabledByFieldRule"));
+            string mail = MailFor("no " + moduleId);
+            Assert.Contains("Answer: no " + moduleId, mail);
+            Assert.DoesNotContain("Reason", mail);
+
+            // Shown ("yes"), the browser's rule script leaves the list empty: the reason is required again.
+            page = Open(visitor, moduleId);
+            HostPage refused = visitor.PostBack(page, page.NameOf(hidden), "", page.NameOf(fields[0].ID), "yes", page.NameOf(fields[2].ID), "Send");
+            Assert.Contains("A value is required", refused.AssertServed().Text());
+            Assert.Single(Posts(moduleId).Elements("Post"));
+        });
+
+        [Fact]
+        public void SurveyModeTakesOnePostPerUser() => WithModule(moduleId =>
+        {
+            AddFields(Site.NewForm(moduleId), out FormControlInfo[] fields, "Name");
+            Utility.SaveFormSettings(moduleId, new FormSettings { InSurveyMode = true });
+            WebClientSession user = WebClientSession.SignIn("user", "user");
+            HostPage page = Open(user, moduleId);
+            Assert.Contains("Thank you", Submit(user, page, fields, "first").AssertServed().Text());
+
+            HostPage again = Open(user, moduleId);
+            Assert.Contains("You have already sent this form", again.Text());
+            Assert.DoesNotContain(fields[0].ID, again.Html);
+            Assert.Contains("You have already sent this form", Submit(user, page, fields, "second").AssertServed().Text());
+            Assert.Equal("first", Posts(moduleId).Descendants("Answer").Single().Value);
+        });
 
         // A form of one page: a text box a name (required when the name ends in '*'), then a submit button.
         private static FormController AddFields(FormInfo form, out FormControlInfo[] fields, params string[] names)
@@ -467,6 +387,20 @@ namespace VelsaLia.FormMaster.Tests
             public void Dispose()
             {
                 _listener.Close();
+            }
+        }
+
+        // Runs a test with a module of its own; its form is deleted afterwards.
+        private static void WithModule(Action<int> test)
+        {
+            int moduleId = Site.NewModuleId();
+            try
+            {
+                test(moduleId);
+            }
+            finally
+            {
+                Site.DeleteForm(moduleId);
             }
         }
 
