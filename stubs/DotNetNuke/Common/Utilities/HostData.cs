@@ -19,12 +19,15 @@ namespace DotNetNuke.Common.Utilities
             get { return HostingEnvironment.IsHosted ? HttpRuntime.AppDomainAppPath : AppDomain.CurrentDomain.BaseDirectory; }
         }
 
-        /// <summary>App_Data/DotNetNuke under the root: the stand-in's files.</summary>
+        /// <summary>
+        /// App_Data/DotNetNuke under the root: the stand-in's files. Another program (the tests) shares the host's
+        /// files by naming their folder, relative to its root, in appSetting "DotNetNuke.DataFolder".
+        /// </summary>
         internal static string DataFolder
         {
             get
             {
-                string folder = Path.Combine(Path.Combine(RootPath, "App_Data"), "DotNetNuke");
+                string folder = Path.GetFullPath(Path.Combine(RootPath, Setting("DotNetNuke.DataFolder", Path.Combine("App_Data", "DotNetNuke"))));
                 if (!Directory.Exists(folder)) Directory.CreateDirectory(folder);
                 return folder;
             }
@@ -56,16 +59,39 @@ namespace DotNetNuke.Common.Utilities
             lock (_lock)
             {
                 string path = Path.Combine(DataFolder, fileName);
-                XDocument doc = File.Exists(path) ? XDocument.Load(path) : new XDocument(new XElement(rootName));
-                T result = action(doc);
-                if (save)
+                using (FileLock(path + ".lock"))
                 {
-                    string temp = path + ".tmp";
-                    doc.Save(temp);
-                    if (File.Exists(path)) File.Delete(path);
-                    File.Move(temp, path);
+                    XDocument doc = File.Exists(path) ? XDocument.Load(path) : new XDocument(new XElement(rootName));
+                    T result = action(doc);
+                    if (save)
+                    {
+                        string temp = path + ".tmp";
+                        doc.Save(temp);
+                        if (File.Exists(path)) File.Delete(path);
+                        File.Move(temp, path);
+                    }
+                    return result;
                 }
-                return result;
+            }
+        }
+
+        /// <summary>
+        /// Keeps another process that shares the files (the host and its tests) out while one reads or writes a file:
+        /// a lock file made exclusively, removed when closed (one left by a process that died is removed after 5 s).
+        /// </summary>
+        private static IDisposable FileLock(string lockPath)
+        {
+            for (int tries = 0; ; tries++)
+            {
+                try
+                {
+                    return new FileStream(lockPath, FileMode.CreateNew, FileAccess.Write, FileShare.None, 1, FileOptions.DeleteOnClose);
+                }
+                catch (IOException)
+                {
+                    if (tries == 500) File.Delete(lockPath);
+                    System.Threading.Thread.Sleep(10);
+                }
             }
         }
 
