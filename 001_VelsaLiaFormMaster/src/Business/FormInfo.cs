@@ -6,7 +6,7 @@ namespace VelsaLia.FormMaster.Business
     // A row of PELNEREL_Form (filled by CBO, so the property names are the column names).
     public class FormInfo
     {
-        // Values of EmailSendAction (1 the current user, 2 the site administrator, 3 given addresses, 4 a field of the form).
+        // Values of EmailSendAction (1 none, 2 the site administrator, 3 given addresses, 4 a field of the form).
         public class SendActions
         {
             public const byte Always = 2;
