@@ -32,7 +32,6 @@ namespace DotNetNuke.Common.Lists
     public class ListInfo
     {
         public string Name { get; set; }
-        public int EntryCount { get; set; }
     }
 
     public class ListController
@@ -81,8 +80,7 @@ namespace DotNetNuke.Common.Lists
         /// <summary>The list's description, or null when the host has no entry in a list of that name.</summary>
         public ListInfo GetListInfo(string listName)
         {
-            int count = AllEntries().Count(e => e.ListName == listName);
-            return count == 0 ? null : new ListInfo { Name = listName, EntryCount = count };
+            return AllEntries().Any(e => e.ListName == listName) ? new ListInfo { Name = listName } : null;
         }
 
         private static XDocument Shipped()

@@ -17,7 +17,6 @@ namespace DotNetNuke.Entities.Modules
         public int ModuleDefID { get; set; }
         public string ControlKey { get; set; }
         public string ControlSrc { get; set; }
-        public string ControlTitle { get; set; }
         public string ControlType { get; set; }
         public bool SupportsPartialRendering { get; set; }
     }
@@ -48,7 +47,6 @@ namespace DotNetNuke.Entities.Modules
                         ModuleDefID = defId,
                         ControlKey = Child(control, "controlKey"),
                         ControlSrc = Child(control, "controlSrc"),
-                        ControlTitle = Child(control, "controlTitle"),
                         ControlType = Child(control, "controlType"),
                         SupportsPartialRendering = Child(control, "supportsPartialRendering")
                             .Equals("true", StringComparison.OrdinalIgnoreCase)

@@ -86,19 +86,6 @@ namespace DotNetNuke.Entities.Modules
             });
         }
 
-        public void DeleteModuleSetting(int moduleId, string settingName)
-        {
-            HostData.WithFile(DataFile, "moduleSettings", true, doc =>
-            {
-                XElement module = FindModule(doc, moduleId, false);
-                if (module != null)
-                {
-                    module.Elements("setting").Where(s => (string)s.Attribute("name") == settingName).Remove();
-                }
-                return true;
-            });
-        }
-
         private static XElement FindModule(XDocument doc, int moduleId, bool create)
         {
             XElement module = doc.Root.Elements("module").FirstOrDefault(m => (int)m.Attribute("id") == moduleId);

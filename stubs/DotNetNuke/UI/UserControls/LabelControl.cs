@@ -1,5 +1,5 @@
 // Stand-in for the CMS host's API: the host's field label. Its text and help come from the module's resource file
-// ("{ResourceKey}.Text" and "{ResourceKey}.Help", ResourceKey defaulting to the control's ID), else from Text/HelpText.
+// ("{ResourceKey}.Text" and "{ResourceKey}.Help", ResourceKey defaulting to the control's ID).
 // Used as a user control (the host serves ~/controls/LabelControl.ascx, which inherits this class).
 using System.Web;
 using System.Web.UI;
@@ -10,30 +10,24 @@ namespace DotNetNuke.UI.UserControls
 {
     public class LabelControl : UserControl
     {
-        public string Text { get; set; }
-        public string HelpText { get; set; }
         public string ResourceKey { get; set; }
         /// <summary>The ID of the control the label is for.</summary>
         public string ControlName { get; set; }
-        public string Suffix { get; set; }
-        public string CssClass { get; set; }
 
         protected override void Render(HtmlTextWriter writer)
         {
             string key = string.IsNullOrEmpty(ResourceKey) ? ID : ResourceKey;
-            string text = Text;
-            string help = HelpText;
+            string text = null;
+            string help = null;
             string resourceFile = ResourceFile();
             if (!string.IsNullOrEmpty(key) && resourceFile != null)
             {
-                string localText = Localization.GetString(key + ".Text", resourceFile);
-                if (!string.IsNullOrEmpty(localText)) text = localText + Suffix;
-                string localHelp = Localization.GetString(key + ".Help", resourceFile);
-                if (!string.IsNullOrEmpty(localHelp)) help = localHelp;
+                text = Localization.GetString(key + ".Text", resourceFile);
+                help = Localization.GetString(key + ".Help", resourceFile);
             }
             Control target = string.IsNullOrEmpty(ControlName) || NamingContainer == null ? null : NamingContainer.FindControl(ControlName);
             if (target != null) writer.AddAttribute(HtmlTextWriterAttribute.For, target.ClientID);
-            writer.AddAttribute(HtmlTextWriterAttribute.Class, string.IsNullOrEmpty(CssClass) ? "SubHead" : CssClass);
+            writer.AddAttribute(HtmlTextWriterAttribute.Class, "SubHead");
             if (!string.IsNullOrEmpty(help)) writer.AddAttribute(HtmlTextWriterAttribute.Title, help);
             writer.RenderBeginTag(HtmlTextWriterTag.Label);
             writer.Write(HttpUtility.HtmlEncode(text ?? ""));

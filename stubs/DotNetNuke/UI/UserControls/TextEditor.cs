@@ -9,11 +9,6 @@ namespace DotNetNuke.UI.UserControls
     {
         private readonly TextBox _text = new TextBox { ID = "txtDesktopHTML", TextMode = TextBoxMode.MultiLine, Rows = 10 };
 
-        public TextEditor()
-        {
-            Mode = "RICH";
-        }
-
         /// <summary>The editor's content (HTML).</summary>
         public string Text
         {
@@ -40,9 +35,6 @@ namespace DotNetNuke.UI.UserControls
             get { return _text.Height; }
             set { _text.Height = value; }
         }
-
-        /// <summary>"RICH" or "BASIC": the host's plain editor looks the same in both.</summary>
-        public string Mode { get; set; }
 
         protected override void OnInit(System.EventArgs e)
         {

@@ -22,13 +22,11 @@ namespace DotNetNuke.UI.WebControls
             : base(HtmlTextWriterTag.Div)
         {
             CaptchaChars = "ABCDEFGHJKLMNPQRSTUVWXYZ23456789";
-            CaptchaLength = 6;
         }
 
         public Unit CaptchaWidth { get; set; }
         public Unit CaptchaHeight { get; set; }
         public string CaptchaChars { get; set; }
-        public int CaptchaLength { get; set; }
         /// <summary>The prompt shown above the box.</summary>
         public string Text { get; set; }
         public string ErrorMessage { get; set; }
@@ -71,7 +69,7 @@ namespace DotNetNuke.UI.WebControls
             if (Page != null) Page.RegisterRequiresPostBack(this);
             string chars = string.IsNullOrEmpty(CaptchaChars) ? "ABCDEFGHJKLMNPQRSTUVWXYZ23456789" : CaptchaChars;
             var text = new StringBuilder();
-            var bytes = new byte[Math.Max(CaptchaLength, 1)];
+            var bytes = new byte[6];
             using (var random = RandomNumberGenerator.Create())
             {
                 random.GetBytes(bytes);
