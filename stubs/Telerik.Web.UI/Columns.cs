@@ -53,7 +53,6 @@ namespace Telerik.Web.UI
         private string _sortExpression;
 
         public string DataField { get; set; }
-        public string DataFormatString { get; set; }
 
         public string SortExpression
         {
@@ -89,8 +88,6 @@ namespace Telerik.Web.UI
         internal string FormatValue(object value)
         {
             if (value == null || value == DBNull.Value) return string.Empty;
-            if (!string.IsNullOrEmpty(DataFormatString))
-                return string.Format(CultureInfo.CurrentCulture, DataFormatString, value);
             return Convert.ToString(value, CultureInfo.CurrentCulture);
         }
     }
@@ -123,14 +120,6 @@ namespace Telerik.Web.UI
 
     public class GridEditCommandColumn : GridColumn
     {
-        private string _editText = "Edit";
-
-        public string EditText
-        {
-            get { return _editText; }
-            set { _editText = value; }
-        }
-
         internal override string DefaultUniqueName
         {
             get { return "EditCommandColumn"; }
@@ -144,7 +133,7 @@ namespace Telerik.Web.UI
             cell.Controls.Add(link);
             if (dataBinding)
             {
-                link.Text = EditText;
+                link.Text = "Edit";
                 link.CommandName = "Edit";
             }
         }

@@ -11,7 +11,6 @@ namespace Telerik.Web.UI
     public enum GridCsvDelimiter
     {
         Comma,
-        Semicolon,
         Tab,
         NewLine
     }

@@ -56,26 +56,19 @@ namespace Telerik.Web.UI
     public class GridSortCommandEventArgs : GridCommandEventArgs
     {
         private readonly string _sortExpression;
-        private readonly GridSortOrder _oldSortOrder;
         private readonly GridSortOrder _newSortOrder;
 
         public GridSortCommandEventArgs(GridItem item, object commandSource, CommandEventArgs originalArgs,
-            string sortExpression, GridSortOrder oldSortOrder, GridSortOrder newSortOrder)
+            string sortExpression, GridSortOrder newSortOrder)
             : base(item, commandSource, originalArgs)
         {
             _sortExpression = sortExpression;
-            _oldSortOrder = oldSortOrder;
             _newSortOrder = newSortOrder;
         }
 
         public string SortExpression
         {
             get { return _sortExpression; }
-        }
-
-        public GridSortOrder OldSortOrder
-        {
-            get { return _oldSortOrder; }
         }
 
         public GridSortOrder NewSortOrder

@@ -68,7 +68,6 @@ namespace Telerik.Web.UI
         {
             switch (d)
             {
-                case GridCsvDelimiter.Semicolon: return ";";
                 case GridCsvDelimiter.Tab: return "\t";
                 case GridCsvDelimiter.NewLine: return "\r\n";
                 default: return ",";
@@ -80,19 +79,18 @@ namespace Telerik.Web.UI
             string column = Delimiter(csv.ColumnDelimiter);
             string row = Delimiter(csv.RowDelimiter);
             StringBuilder sb = new StringBuilder();
-            AppendDelimitedRow(sb, table.Headers.ToArray(), column, row, csv.EncloseDataWithQuotes);
-            foreach (string[] values in table.Rows) AppendDelimitedRow(sb, values, column, row, csv.EncloseDataWithQuotes);
+            AppendDelimitedRow(sb, table.Headers.ToArray(), column, row);
+            foreach (string[] values in table.Rows) AppendDelimitedRow(sb, values, column, row);
             return sb.ToString();
         }
 
-        private static void AppendDelimitedRow(StringBuilder sb, string[] values, string column, string row, bool quote)
+        private static void AppendDelimitedRow(StringBuilder sb, string[] values, string column, string row)
         {
             for (int i = 0; i < values.Length; i++)
             {
                 if (i > 0) sb.Append(column);
                 string v = values[i] ?? string.Empty;
-                if (quote) sb.Append('"').Append(v.Replace("\"", "\"\"")).Append('"');
-                else sb.Append(v);
+                sb.Append('"').Append(v.Replace("\"", "\"\"")).Append('"');
             }
             sb.Append(row);
         }

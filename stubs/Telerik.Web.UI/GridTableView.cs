@@ -23,11 +23,6 @@ namespace Telerik.Web.UI
             _owner = owner;
         }
 
-        public RadGrid OwnerGrid
-        {
-            get { return _owner; }
-        }
-
         // Columns declared in the markup; the ones made from the data are kept apart.
         [PersistenceMode(PersistenceMode.InnerProperty), DesignerSerializationVisibility(DesignerSerializationVisibility.Content)]
         public GridColumnCollection Columns

@@ -17,7 +17,6 @@ namespace Telerik.Web.UI
     public class RadDatePicker : WebControl, IPostBackDataHandler
     {
         private const string IsoFormat = "yyyy-MM-dd";
-        private readonly RadDateInput _dateInput = new RadDateInput();
 
         public RadDatePicker()
             : base(HtmlTextWriterTag.Input)
@@ -30,18 +29,6 @@ namespace Telerik.Web.UI
             set { ViewState["SelectedDate"] = value; }
         }
 
-        // The selected date as an object: DBNull.Value when none; accepts a DateTime, a date text or null.
-        [Bindable(true)]
-        public object DbSelectedDate
-        {
-            get { return SelectedDate.HasValue ? (object)SelectedDate.Value : DBNull.Value; }
-            set
-            {
-                if (value == null || value == DBNull.Value || (value is string && ((string)value).Length == 0)) SelectedDate = null;
-                else SelectedDate = Convert.ToDateTime(value, CultureInfo.CurrentCulture);
-            }
-        }
-
         public DateTime MinDate
         {
             get { object o = ViewState["MinDate"]; return o == null ? new DateTime(1980, 1, 1) : (DateTime)o; }
@@ -52,12 +39,6 @@ namespace Telerik.Web.UI
         {
             get { object o = ViewState["MaxDate"]; return o == null ? new DateTime(2099, 12, 31) : (DateTime)o; }
             set { ViewState["MaxDate"] = value; }
-        }
-
-        [PersistenceMode(PersistenceMode.InnerProperty), DesignerSerializationVisibility(DesignerSerializationVisibility.Content)]
-        public RadDateInput DateInput
-        {
-            get { return _dateInput; }
         }
 
         // What validators read: the date as yyyy-MM-dd (which a CompareValidator of Type Date takes), or empty.
@@ -74,7 +55,7 @@ namespace Telerik.Web.UI
 
         private string DisplayFormat
         {
-            get { return string.IsNullOrEmpty(_dateInput.DateFormat) ? CultureInfo.CurrentCulture.DateTimeFormat.ShortDatePattern : _dateInput.DateFormat; }
+            get { return CultureInfo.CurrentCulture.DateTimeFormat.ShortDatePattern; }
         }
 
         protected override void OnPreRender(EventArgs e)
@@ -128,12 +109,5 @@ namespace Telerik.Web.UI
             if (value < MinDate || value > MaxDate) return null;
             return value;
         }
-    }
-
-    [TypeConverter(typeof(ExpandableObjectConverter))]
-    public class RadDateInput
-    {
-        // A .NET date format (e.g. "d", "dd/MM/yyyy"); the culture's short date pattern when empty.
-        public string DateFormat { get; set; }
     }
 }

@@ -510,7 +510,7 @@ namespace Telerik.Web.UI
             {
                 GridSortExpression existing = _masterTableView.SortExpressions.Find(argument);
                 GridSortOrder oldOrder = existing == null ? GridSortOrder.None : existing.SortOrder;
-                args = sortArgs = new GridSortCommandEventArgs(e.Item, e.CommandSource, e, argument, oldOrder, NextSortOrder(oldOrder));
+                args = sortArgs = new GridSortCommandEventArgs(e.Item, e.CommandSource, e, argument, NextSortOrder(oldOrder));
             }
             else if (name == "Page")
             {

@@ -55,7 +55,6 @@ namespace Telerik.Web.UI
         private string _fileExtension = "csv";
         private GridCsvDelimiter _columnDelimiter = GridCsvDelimiter.Comma;
         private GridCsvDelimiter _rowDelimiter = GridCsvDelimiter.NewLine;
-        private bool _encloseDataWithQuotes = true;
 
         public string FileExtension
         {
@@ -73,12 +72,6 @@ namespace Telerik.Web.UI
         {
             get { return _rowDelimiter; }
             set { _rowDelimiter = value; }
-        }
-
-        public bool EncloseDataWithQuotes
-        {
-            get { return _encloseDataWithQuotes; }
-            set { _encloseDataWithQuotes = value; }
         }
     }
 
