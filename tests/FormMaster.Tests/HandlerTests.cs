@@ -1,8 +1,6 @@
 using System;
-using System.IO;
 using System.Linq;
 using System.Net;
-using System.Text;
 using System.Text.RegularExpressions;
 using System.Xml.Linq;
 using VelsaLia.FormMaster.Business;
@@ -35,22 +33,22 @@ namespace VelsaLia.FormMaster.Tests
         [Fact]
         public void FieldRuleHandlerKeepsTheDisabledValidatorsInTheSession()
         {
-            Answer answer = Post("FieldRuleHandler.ashx", "disabledvalidators=ctl_a_rfv%2Cctl_b_rev");
-            Assert.True(answer.Status == 200, answer.Text);
-            Assert.Equal("", answer.Text);
-            Assert.StartsWith("ASP.NET_SessionId=", answer.SetCookie);
+            HostPage answer = Post("FieldRuleHandler.ashx", "disabledvalidators=ctl_a_rfv%2Cctl_b_rev");
+            Assert.True(answer.StatusCode == 200, answer.Html);
+            Assert.Equal("", answer.Html);
+            Assert.StartsWith("ASP.NET_SessionId=", answer.Headers["Set-Cookie"]);
         }
 
         [Fact]
         public void FormHandlerAnswersTheDummyPost()
         {
-            Assert.Equal(200, Post("FormHandler.ashx", "action=dummy").Status);
+            Assert.Equal(200, Post("FormHandler.ashx", "action=dummy").StatusCode);
         }
 
         [Fact]
         public void FormHandlerAnswersNotFoundToAnythingElse()
         {
-            Assert.Equal(404, Post("FormHandler.ashx", "action=submit").Status);
+            Assert.Equal(404, Post("FormHandler.ashx", "action=submit").StatusCode);
             Assert.Equal(404, new WebClientSession().Get(Folder + "FormHandler.ashx?action=dummy").StatusCode);
         }
 
@@ -181,9 +179,9 @@ namespace VelsaLia.FormMaster.Tests
         // The child list's items as CascadeHandler.aspx gives them to the script (value:text).
         private static string[] Cascade(int moduleId, string targetId, string category)
         {
-            Answer answer = Post("CascadeHandler.aspx", "moduleid=" + moduleId + "&targetid=" + targetId + "&category=" + category);
-            Assert.True(answer.Status == 200, answer.Text);
-            return XDocument.Parse(answer.Text).Descendants("ListItem")
+            HostPage answer = Post("CascadeHandler.aspx", "moduleid=" + moduleId + "&targetid=" + targetId + "&category=" + category);
+            Assert.True(answer.StatusCode == 200, answer.Html);
+            return XDocument.Parse(answer.Html).Descendants("ListItem")
                 .Select(i => (string)i.Element("Value") + ":" + (string)i.Element("Text")).ToArray();
         }
 
@@ -217,8 +215,9 @@ namespace VelsaLia.FormMaster.Tests
                 + "<UserID>" + user + "</UserID><Password>" + password + "</Password><FormDataID>" + formDataId + "</FormDataID>"
                 + "<ModuleID>" + moduleId + "</ModuleID><StartDate>2000-01-01T00:00:00</StartDate><EndDate>2100-01-01T00:00:00</EndDate>"
                 + "</GetFormData></soap:Body></soap:Envelope>";
-            Answer answer = Send("FormData.asmx", "text/xml; charset=utf-8", body, "\"http://forms.example/formmaster/GetFormData\"");
-            return XDocument.Parse(answer.Text);
+            HostPage answer = new WebClientSession().Post(Folder + "FormData.asmx", "text/xml; charset=utf-8", body,
+                "SOAPAction: \"http://forms.example/formmaster/GetFormData\"");
+            return XDocument.Parse(answer.Html);
         }
 
         // The Name column of the DataSet the service answers with (its rows are in the module's own namespace).
@@ -227,40 +226,9 @@ namespace VelsaLia.FormMaster.Tests
             return answer.Descendants().Where(e => e.Name.LocalName == "Name").Select(e => e.Value).ToArray();
         }
 
-        private static Answer Post(string handler, string form)
+        private static HostPage Post(string handler, string form)
         {
-            return Send(handler, "application/x-www-form-urlencoded", form, null);
-        }
-
-        private static Answer Send(string handler, string contentType, string body, string soapAction)
-        {
-            HttpWebRequest request = (HttpWebRequest)WebRequest.Create(new Uri(WebClientSession.Host, Folder + handler));
-            request.Method = "POST";
-            request.ContentType = contentType;
-            if (soapAction != null) request.Headers["SOAPAction"] = soapAction;
-            byte[] bytes = Encoding.UTF8.GetBytes(body);
-            using (Stream stream = request.GetRequestStream()) stream.Write(bytes, 0, bytes.Length);
-            HttpWebResponse response;
-            try
-            {
-                response = (HttpWebResponse)request.GetResponse();
-            }
-            catch (WebException e) when (e.Response != null)
-            {
-                response = (HttpWebResponse)e.Response;
-            }
-            using (response)
-            using (StreamReader reader = new StreamReader(response.GetResponseStream()))
-            {
-                return new Answer { Status = (int)response.StatusCode, Text = reader.ReadToEnd(), SetCookie = response.Headers["Set-Cookie"] };
-            }
-        }
-
-        private class Answer
-        {
-            public int Status;
-            public string Text;
-            public string SetCookie;
+            return new WebClientSession().Post(Folder + handler, "application/x-www-form-urlencoded", form);
         }
     }
 }

@@ -92,8 +92,14 @@ namespace VelsaLia.FormMaster.Tests
             return Send(action, "POST", "multipart/form-data; boundary=" + boundary, stream.ToArray());
         }
 
+        // Posts a body as a page's script or a SOAP client sends it, with a header ("Name: value") when given.
+        public HostPage Post(string url, string contentType, string body, string header = null)
+        {
+            return Send(new Uri(Host, url), "POST", contentType, Encoding.UTF8.GetBytes(body), header);
+        }
+
         // Sends a request and follows redirects (as GET), keeping the cookies each answer sets.
-        private HostPage Send(Uri url, string method, string contentType, byte[] body)
+        private HostPage Send(Uri url, string method, string contentType, byte[] body, string header = null)
         {
             for (int redirects = 0; ; redirects++)
             {
@@ -103,6 +109,7 @@ namespace VelsaLia.FormMaster.Tests
                 request.AllowAutoRedirect = false;
                 request.UserAgent = UserAgent;
                 request.Timeout = 120000;
+                if (header != null) request.Headers.Add(header);
                 if (body != null)
                 {
                     request.ContentType = contentType;
