@@ -21,7 +21,7 @@ namespace VelsaLia.FormMaster.Tests
                 int deleted = posts.Add(Site.NewPost(controller.FormInfo, "gone"));
                 int kept = posts.Add(Site.NewPost(controller.FormInfo, "kept"));
                 FormFileDataController files = new FormFileDataController();
-                files.Add(NewFile(controller.FormInfo, deleted));
+                files.Add(Site.NewFile(controller.FormInfo, deleted));
 
                 posts.Delete(moduleId, deleted, controller.FormInfo);
 
@@ -49,7 +49,7 @@ namespace VelsaLia.FormMaster.Tests
                 FormDataController posts = new FormDataController();
                 int post = posts.Add(Site.NewPost(controller.FormInfo, "stays"));
                 FormFileDataController files = new FormFileDataController();
-                files.Add(NewFile(controller.FormInfo, post));
+                files.Add(Site.NewFile(controller.FormInfo, post));
                 controller.FormInfo.UseExtTable = true;
 
                 SqlException error = Assert.Throws<SqlException>(() => posts.Delete(moduleId, post, controller.FormInfo));
@@ -78,7 +78,7 @@ namespace VelsaLia.FormMaster.Tests
                 int second = posts.Add(Site.NewPost(form, "second"));
                 int other = posts.Add(Site.NewPost(otherForm, "other"));
                 FormFileDataController files = new FormFileDataController();
-                files.Add(NewFile(form, first));
+                files.Add(Site.NewFile(form, first));
 
                 Site.Request();
                 posts.DeleteRange(form, moduleId, form.CreatedDate.AddDays(-1), form.CreatedDate.AddDays(1), Site.ModulePath);
@@ -93,24 +93,6 @@ namespace VelsaLia.FormMaster.Tests
                 Site.DeleteForm(moduleId);
                 Site.DeleteForm(otherModuleId);
             }
-        }
-
-        private static FormFileDataInfo NewFile(FormInfo form, int formDataId)
-        {
-            return new FormFileDataInfo
-            {
-                FormDataId = formDataId,
-                PortalId = form.PortalID,
-                ModuleId = form.ModuleID,
-                ControlId = "fileCv",
-                ContentType = "text/plain",
-                ContentLegth = 2,
-                OrigFileName = "cv.txt",
-                FileName = "cv.txt",
-                InDB = true,
-                FileData = new byte[] { 104, 105 },
-                CreatedByID = -1
-            };
         }
     }
 }

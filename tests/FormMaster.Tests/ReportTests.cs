@@ -225,9 +225,9 @@ namespace VelsaLia.FormMaster.Tests
                 FormInfo form = NewForm(moduleId).FormInfo;
                 int post = new FormDataController().Add(Site.NewPost(form, "Ann"));
                 FormFileDataController files = new FormFileDataController();
-                int linked = files.Add(NewFile(form, post, "linked.txt"));
-                int unlinked = files.Add(NewFile(form, -1, "unlinked.txt"));
-                for (int n = 1; n <= 19; n++) files.Add(NewFile(form, post, "f" + n.ToString("00") + ".txt"));
+                int linked = files.Add(Site.NewFile(form, post, "linked.txt"));
+                int unlinked = files.Add(Site.NewFile(form, -1, "unlinked.txt"));
+                for (int n = 1; n <= 19; n++) files.Add(Site.NewFile(form, post, "f" + n.ToString("00") + ".txt"));
                 WebClientSession admin = WebClientSession.SignIn("admin", "admin");
 
                 HostPage list = admin.Get(WebClientSession.ModuleUrl(moduleId, "Dispatcher", "mctl=files")).AssertServed();
@@ -263,7 +263,7 @@ namespace VelsaLia.FormMaster.Tests
             try
             {
                 FormInfo form = NewForm(moduleId).FormInfo;
-                int file = new FormFileDataController().Add(NewFile(form, -1, "notes.txt"));
+                int file = new FormFileDataController().Add(Site.NewFile(form, -1, "notes.txt"));
                 string url = "DesktopModules/VelsaLia_FormMaster/Render.aspx?FileDataId=" + file;
 
                 HostPage anonymous = new WebClientSession().Get(url);
@@ -322,24 +322,6 @@ namespace VelsaLia.FormMaster.Tests
         private static string ControlId(FormController controller, string fieldName)
         {
             return controller.Pages.SelectMany(p => controller.GetFormControlArray(p)).Single(c => c.FieldName == fieldName).ID;
-        }
-
-        private static FormFileDataInfo NewFile(FormInfo form, int formDataId, string name)
-        {
-            return new FormFileDataInfo
-            {
-                FormDataId = formDataId,
-                PortalId = form.PortalID,
-                ModuleId = form.ModuleID,
-                ControlId = "fileCv",
-                ContentType = "text/plain",
-                ContentLegth = 2,
-                OrigFileName = name,
-                FileName = name,
-                InDB = true,
-                FileData = Encoding.ASCII.GetBytes("ZZ"),
-                CreatedByID = -1
-            };
         }
 
         private static string ReportUrl(int moduleId, params string[] parameters)

@@ -111,5 +111,24 @@ namespace VelsaLia.FormMaster.Tests
                 CreatedByID = -1
             };
         }
+
+        // A stored upload of the field fileCv, held in the database (content "ZZ"); formDataId -1 is a file no post links.
+        public static FormFileDataInfo NewFile(FormInfo form, int formDataId, string name = "cv.txt")
+        {
+            return new FormFileDataInfo
+            {
+                FormDataId = formDataId,
+                PortalId = form.PortalID,
+                ModuleId = form.ModuleID,
+                ControlId = "fileCv",
+                ContentType = "text/plain",
+                ContentLegth = 2,
+                OrigFileName = name,
+                FileName = name,
+                InDB = true,
+                FileData = new byte[] { 90, 90 },
+                CreatedByID = -1
+            };
+        }
     }
 }
