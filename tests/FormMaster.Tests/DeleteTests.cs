@@ -11,58 +11,42 @@ namespace VelsaLia.FormMaster.Tests
     public class DeleteTests
     {
         [Fact]
-        public void DeleteRemovesThePostAndItsFilesTogether()
+        public void DeleteRemovesThePostAndItsFilesTogether() => Site.WithModule(moduleId =>
         {
-            int moduleId = Site.NewModuleId();
-            try
-            {
-                FormController controller = Site.AddForm(Site.NewForm(moduleId));
-                FormDataController posts = new FormDataController();
-                int deleted = posts.Add(Site.NewPost(controller.FormInfo, "gone"));
-                int kept = posts.Add(Site.NewPost(controller.FormInfo, "kept"));
-                FormFileDataController files = new FormFileDataController();
-                files.Add(Site.NewFile(controller.FormInfo, deleted));
+            FormController controller = Site.AddForm(Site.NewForm(moduleId));
+            FormDataController posts = new FormDataController();
+            int deleted = posts.Add(Site.NewPost(controller.FormInfo, "gone"));
+            int kept = posts.Add(Site.NewPost(controller.FormInfo, "kept"));
+            FormFileDataController files = new FormFileDataController();
+            files.Add(Site.NewFile(controller.FormInfo, deleted));
 
-                posts.Delete(moduleId, deleted, controller.FormInfo);
+            posts.Delete(moduleId, deleted, controller.FormInfo);
 
-                Assert.Null(posts.Get(deleted, moduleId));
-                Assert.Empty(files.GetByFormData(deleted));
-                Assert.NotNull(posts.Get(kept, moduleId));
-            }
-            finally
-            {
-                Site.DeleteForm(moduleId);
-            }
-        }
+            Assert.Null(posts.Get(deleted, moduleId));
+            Assert.Empty(files.GetByFormData(deleted));
+            Assert.NotNull(posts.Get(kept, moduleId));
+        });
 
         [Fact]
-        public void FailedDeleteRollsBackThePostAndItsFiles()
+        public void FailedDeleteRollsBackThePostAndItsFiles() => Site.WithModule(moduleId =>
         {
-            int moduleId = Site.NewModuleId();
-            try
-            {
-                // The post's external table is missing: its DELETE fails after the post's rows were deleted in the transaction.
-                FormInfo form = Site.NewForm(moduleId);
-                form.ExtTableName = "NoSuchTable" + moduleId;
-                form.ExtIdentityColumn = "ID";
-                FormController controller = Site.AddForm(form);
-                FormDataController posts = new FormDataController();
-                int post = posts.Add(Site.NewPost(controller.FormInfo, "stays"));
-                FormFileDataController files = new FormFileDataController();
-                files.Add(Site.NewFile(controller.FormInfo, post));
-                controller.FormInfo.UseExtTable = true;
+            // The post's external table is missing: its DELETE fails after the post's rows were deleted in the transaction.
+            FormInfo form = Site.NewForm(moduleId);
+            form.ExtTableName = "NoSuchTable" + moduleId;
+            form.ExtIdentityColumn = "ID";
+            FormController controller = Site.AddForm(form);
+            FormDataController posts = new FormDataController();
+            int post = posts.Add(Site.NewPost(controller.FormInfo, "stays"));
+            FormFileDataController files = new FormFileDataController();
+            files.Add(Site.NewFile(controller.FormInfo, post));
+            controller.FormInfo.UseExtTable = true;
 
-                SqlException error = Assert.Throws<SqlException>(() => posts.Delete(moduleId, post, controller.FormInfo));
+            SqlException error = Assert.Throws<SqlException>(() => posts.Delete(moduleId, post, controller.FormInfo));
 
-                Assert.Contains("NoSuchTable" + moduleId, error.Message, StringComparison.OrdinalIgnoreCase);
-                Assert.NotNull(posts.Get(post, moduleId));
-                Assert.Single(files.GetByFormData(post));
-            }
-            finally
-            {
-                Site.DeleteForm(moduleId);
-            }
-        }
+            Assert.Contains("NoSuchTable" + moduleId, error.Message, StringComparison.OrdinalIgnoreCase);
+            Assert.NotNull(posts.Get(post, moduleId));
+            Assert.Single(files.GetByFormData(post));
+        });
 
         [Fact]
         public void DeleteRangeRemovesTheModulesPostsOfTheRangeAndTheirFiles()

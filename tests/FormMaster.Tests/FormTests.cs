@@ -38,36 +38,28 @@ namespace VelsaLia.FormMaster.Tests
         }
 
         [Fact]
-        public void UpdatedFormReadsBackChanged()
+        public void UpdatedFormReadsBackChanged() => Site.WithModule(moduleId =>
         {
-            int moduleId = Site.NewModuleId();
-            try
-            {
-                FormController controller = Site.AddForm(Site.NewForm(moduleId));
-                FormInfo form = controller.FormInfo;
-                form.FormName = "Feedback";
-                form.FromAddress = "";
-                form.EmailSendFromControl = "txtEmail";
-                form.UseCaptcha = true;
-                form.TableColumns = 3;
-                form.FormQuery = "Select 1";
-                form.LastModifiedByID = 2;
-                controller.Update(form);
+            FormController controller = Site.AddForm(Site.NewForm(moduleId));
+            FormInfo form = controller.FormInfo;
+            form.FormName = "Feedback";
+            form.FromAddress = "";
+            form.EmailSendFromControl = "txtEmail";
+            form.UseCaptcha = true;
+            form.TableColumns = 3;
+            form.FormQuery = "Select 1";
+            form.LastModifiedByID = 2;
+            controller.Update(form);
 
-                FormInfo loaded = new FormController(moduleId).FormInfo;
-                Assert.Equal(form.FormID, loaded.FormID);
-                Assert.Equal("Feedback", loaded.FormName);
-                Assert.Equal("", loaded.FromAddress);
-                Assert.Equal("txtEmail", loaded.EmailSendFromControl);
-                Assert.True(loaded.UseCaptcha);
-                Assert.Equal(3, loaded.TableColumns);
-                Assert.Equal("Select 1", loaded.FormQuery);
-                Assert.Equal(2, loaded.LastModifiedByID);
-            }
-            finally
-            {
-                Site.DeleteForm(moduleId);
-            }
-        }
+            FormInfo loaded = new FormController(moduleId).FormInfo;
+            Assert.Equal(form.FormID, loaded.FormID);
+            Assert.Equal("Feedback", loaded.FormName);
+            Assert.Equal("", loaded.FromAddress);
+            Assert.Equal("txtEmail", loaded.EmailSendFromControl);
+            Assert.True(loaded.UseCaptcha);
+            Assert.Equal(3, loaded.TableColumns);
+            Assert.Equal("Select 1", loaded.FormQuery);
+            Assert.Equal(2, loaded.LastModifiedByID);
+        });
     }
 }

@@ -15,20 +15,12 @@ namespace VelsaLia.FormMaster.Tests
         private const string Folder = "DesktopModules/VelsaLia_FormMaster/";
 
         [Fact]
-        public void CascadeHandlerListsTheChildItemsOfTheChosenCategory()
+        public void CascadeHandlerListsTheChildItemsOfTheChosenCategory() => Site.WithModule(moduleId =>
         {
-            int moduleId = Site.NewModuleId();
-            try
-            {
-                string country = CascadeForm(moduleId);
-                Assert.Equal(new[] { "0:Choose", "FR:France", "DE:Germany" }, Cascade(moduleId, country, "EU"));
-                Assert.Equal(new[] { "0:Choose", "JP:Japan" }, Cascade(moduleId, country, "AS"));
-            }
-            finally
-            {
-                Site.DeleteForm(moduleId);
-            }
-        }
+            string country = CascadeForm(moduleId);
+            Assert.Equal(new[] { "0:Choose", "FR:France", "DE:Germany" }, Cascade(moduleId, country, "EU"));
+            Assert.Equal(new[] { "0:Choose", "JP:Japan" }, Cascade(moduleId, country, "AS"));
+        });
 
         [Fact]
         public void FieldRuleHandlerKeepsTheDisabledValidatorsInTheSession()
@@ -53,98 +45,66 @@ namespace VelsaLia.FormMaster.Tests
         }
 
         [Fact]
-        public void DownloadGivesThePostsAsCsvTabsAndExcel()
+        public void DownloadGivesThePostsAsCsvTabsAndExcel() => Site.WithModule(moduleId =>
         {
-            int moduleId = Site.NewModuleId();
-            try
-            {
-                FormInfo form = Site.AddForm(Site.NewForm(moduleId)).FormInfo;
-                new FormDataController().Add(Site.NewPost(form, "Ann \"A\""));
-                new FormDataController().Add(Site.NewPost(form, "Bob"));
-                WebClientSession admin = WebClientSession.SignIn("admin", "admin");
+            FormInfo form = Site.AddForm(Site.NewForm(moduleId)).FormInfo;
+            new FormDataController().Add(Site.NewPost(form, "Ann \"A\""));
+            new FormDataController().Add(Site.NewPost(form, "Bob"));
+            WebClientSession admin = WebClientSession.SignIn("admin", "admin");
 
-                string csv = admin.Get(DownloadUrl(moduleId, "csv", form.CreatedDate)).Html;
-                string[] lines = csv.Split(new[] { "\r\n" }, StringSplitOptions.None);
-                Assert.Equal(3, lines.Length);
-                Assert.Contains("\"Name\"", lines[0]);
-                Assert.Contains("\"Ann \"\"A\"\"\"", lines[1]);
-                Assert.Contains("\"Bob\"", lines[2]);
-                // Without dates, every post.
-                Assert.EndsWith("\tBob", admin.Get(DownloadUrl(moduleId, "tab", null)).Html);
-                string excel = admin.Get(DownloadUrl(moduleId, "xl7", form.CreatedDate)).Html;
-                Assert.Contains("<td>Bob</td>", excel);
-                // Another day's range holds no post.
-                Assert.Contains("NoDataAvailable", admin.Get(DownloadUrl(moduleId, "csv", form.CreatedDate.AddDays(-3))).Html);
-            }
-            finally
-            {
-                Site.DeleteForm(moduleId);
-            }
-        }
+            string csv = admin.Get(DownloadUrl(moduleId, "csv", form.CreatedDate)).Html;
+            string[] lines = csv.Split(new[] { "\r\n" }, StringSplitOptions.None);
+            Assert.Equal(3, lines.Length);
+            Assert.Contains("\"Name\"", lines[0]);
+            Assert.Contains("\"Ann \"\"A\"\"\"", lines[1]);
+            Assert.Contains("\"Bob\"", lines[2]);
+            // Without dates, every post.
+            Assert.EndsWith("\tBob", admin.Get(DownloadUrl(moduleId, "tab", null)).Html);
+            string excel = admin.Get(DownloadUrl(moduleId, "xl7", form.CreatedDate)).Html;
+            Assert.Contains("<td>Bob</td>", excel);
+            // Another day's range holds no post.
+            Assert.Contains("NoDataAvailable", admin.Get(DownloadUrl(moduleId, "csv", form.CreatedDate.AddDays(-3))).Html);
+        });
 
         [Fact]
-        public void DownloadRefusesUsersWithoutEditRights()
+        public void DownloadRefusesUsersWithoutEditRights() => Site.WithModule(moduleId =>
         {
-            int moduleId = Site.NewModuleId();
-            try
+            FormInfo form = Site.AddForm(Site.NewForm(moduleId)).FormInfo;
+            new FormDataController().Add(Site.NewPost(form, "Secret"));
+            foreach (WebClientSession visitor in new[] { WebClientSession.SignIn("user", "user"), new WebClientSession() })
             {
-                FormInfo form = Site.AddForm(Site.NewForm(moduleId)).FormInfo;
-                new FormDataController().Add(Site.NewPost(form, "Secret"));
-                foreach (WebClientSession visitor in new[] { WebClientSession.SignIn("user", "user"), new WebClientSession() })
-                {
-                    HostPage page = visitor.Get(DownloadUrl(moduleId, "csv", form.CreatedDate));
-                    Assert.Contains("You do not have access to this data.", page.Text());
-                    Assert.DoesNotContain("Secret", page.Html);
-                }
+                HostPage page = visitor.Get(DownloadUrl(moduleId, "csv", form.CreatedDate));
+                Assert.Contains("You do not have access to this data.", page.Text());
+                Assert.DoesNotContain("Secret", page.Html);
             }
-            finally
-            {
-                Site.DeleteForm(moduleId);
-            }
-        }
+        });
 
         [Fact]
-        public void WebServiceGivesThePostsToUsersInItsRoles()
+        public void WebServiceGivesThePostsToUsersInItsRoles() => Site.WithModule(moduleId =>
         {
-            int moduleId = Site.NewModuleId();
-            try
-            {
-                FormInfo form = Site.AddForm(Site.NewForm(moduleId)).FormInfo;
-                int id = new FormDataController().Add(Site.NewPost(form, "Ann"));
-                new FormDataController().Add(Site.NewPost(form, "Bob"));
-                EnableService(moduleId, "Registered Users");
+            FormInfo form = Site.AddForm(Site.NewForm(moduleId)).FormInfo;
+            int id = new FormDataController().Add(Site.NewPost(form, "Ann"));
+            new FormDataController().Add(Site.NewPost(form, "Bob"));
+            EnableService(moduleId, "Registered Users");
 
-                XDocument all = GetFormData(moduleId, "user", "user", 0);
-                Assert.Equal(new[] { "Ann", "Bob" }, Names(all));
-                Assert.Equal(new[] { "Ann" }, Names(GetFormData(moduleId, "user", "user", id)));
-            }
-            finally
-            {
-                Site.DeleteForm(moduleId);
-            }
-        }
+            XDocument all = GetFormData(moduleId, "user", "user", 0);
+            Assert.Equal(new[] { "Ann", "Bob" }, Names(all));
+            Assert.Equal(new[] { "Ann" }, Names(GetFormData(moduleId, "user", "user", id)));
+        });
 
         [Fact]
-        public void WebServiceRefusesUsersOutsideItsRolesAndWrongPasswords()
+        public void WebServiceRefusesUsersOutsideItsRolesAndWrongPasswords() => Site.WithModule(moduleId =>
         {
-            int moduleId = Site.NewModuleId();
-            try
-            {
-                FormInfo form = Site.AddForm(Site.NewForm(moduleId)).FormInfo;
-                new FormDataController().Add(Site.NewPost(form, "Ann"));
-                EnableService(moduleId, "Administrators");
+            FormInfo form = Site.AddForm(Site.NewForm(moduleId)).FormInfo;
+            new FormDataController().Add(Site.NewPost(form, "Ann"));
+            EnableService(moduleId, "Administrators");
 
-                XDocument refused = GetFormData(moduleId, "user", "user", 0);
-                Assert.Contains("User user has no access to module " + moduleId, refused.Descendants("faultstring").Single().Value);
-                Assert.Empty(Names(refused));
-                Assert.Contains("User admin has no access", GetFormData(moduleId, "admin", "wrong", 0).Descendants("faultstring").Single().Value);
-                Assert.Equal(new[] { "Ann" }, Names(GetFormData(moduleId, "admin", "admin", 0)));
-            }
-            finally
-            {
-                Site.DeleteForm(moduleId);
-            }
-        }
+            XDocument refused = GetFormData(moduleId, "user", "user", 0);
+            Assert.Contains("User user has no access to module " + moduleId, refused.Descendants("faultstring").Single().Value);
+            Assert.Empty(Names(refused));
+            Assert.Contains("User admin has no access", GetFormData(moduleId, "admin", "wrong", 0).Descendants("faultstring").Single().Value);
+            Assert.Equal(new[] { "Ann" }, Names(GetFormData(moduleId, "admin", "admin", 0)));
+        });
 
         // A form with two lists: Country lists the items of the region chosen in Region (the designer's cascading
         // list: the child names its parent, the parent its child, each child item has the parent's value as category).

@@ -21,42 +21,34 @@ namespace VelsaLia.FormMaster.Tests
         }
 
         [Fact]
-        public void CreateFormStoresTheFormAndOpensTheMenu()
+        public void CreateFormStoresTheFormAndOpensTheMenu() => Site.WithModule(moduleId =>
         {
-            int moduleId = Site.NewModuleId();
-            try
-            {
-                WebClientSession admin = WebClientSession.SignIn("admin", "admin");
-                HostPage page = admin.Get(WebClientSession.ModuleUrl(moduleId, "Dispatcher")).AssertServed();
-                HostPage after = admin.PostBack(page, page.NameOf("btnCreateForm"), "Create Form").AssertServed();
-                Assert.Contains("mctl=edit", after.Html);
-                Assert.Contains("mid=" + moduleId, after.Url.Query);
+            WebClientSession admin = WebClientSession.SignIn("admin", "admin");
+            HostPage page = admin.Get(WebClientSession.ModuleUrl(moduleId, "Dispatcher")).AssertServed();
+            HostPage after = admin.PostBack(page, page.NameOf("btnCreateForm"), "Create Form").AssertServed();
+            Assert.Contains("mctl=edit", after.Html);
+            Assert.Contains("mid=" + moduleId, after.Url.Query);
 
-                // Every screen of the menu opens without an error message, the report too while it has no submissions.
-                var screens = new System.Collections.Generic.HashSet<string>();
-                foreach (System.Text.RegularExpressions.Match link in System.Text.RegularExpressions.Regex.Matches(after.Html, "mctl=(\\w+)"))
-                {
-                    screens.Add(link.Groups[1].Value);
-                }
-                Assert.Equal(13, screens.Count);
-                foreach (string screen in screens)
-                {
-                    admin.Get(WebClientSession.ModuleUrl(moduleId, "Dispatcher", "mctl=" + screen)).AssertServed();
-                }
-
-                Site.Request();
-                FormController created = new FormController(moduleId);
-                Assert.NotNull(created.FormInfo);
-                Assert.Equal(moduleId, created.FormInfo.ModuleID);
-                Assert.Equal("New Form", created.FormInfo.FormName);
-                Assert.Equal("admin@example.com", created.FormInfo.FromAddress);
-                Assert.Equal(1, created.FormInfo.CreatedByID);
-                Assert.Equal(1, created.Pages.Count);
-            }
-            finally
+            // Every screen of the menu opens without an error message, the report too while it has no submissions.
+            var screens = new System.Collections.Generic.HashSet<string>();
+            foreach (System.Text.RegularExpressions.Match link in System.Text.RegularExpressions.Regex.Matches(after.Html, "mctl=(\\w+)"))
             {
-                Site.DeleteForm(moduleId);
+                screens.Add(link.Groups[1].Value);
             }
-        }
+            Assert.Equal(13, screens.Count);
+            foreach (string screen in screens)
+            {
+                admin.Get(WebClientSession.ModuleUrl(moduleId, "Dispatcher", "mctl=" + screen)).AssertServed();
+            }
+
+            Site.Request();
+            FormController created = new FormController(moduleId);
+            Assert.NotNull(created.FormInfo);
+            Assert.Equal(moduleId, created.FormInfo.ModuleID);
+            Assert.Equal("New Form", created.FormInfo.FormName);
+            Assert.Equal("admin@example.com", created.FormInfo.FromAddress);
+            Assert.Equal(1, created.FormInfo.CreatedByID);
+            Assert.Equal(1, created.Pages.Count);
+        });
     }
 }

@@ -96,6 +96,20 @@ namespace VelsaLia.FormMaster.Tests
             }
         }
 
+        // Runs a test with a module id of its own and removes that module's form afterwards.
+        public static void WithModule(Action<int> test)
+        {
+            int moduleId = NewModuleId();
+            try
+            {
+                test(moduleId);
+            }
+            finally
+            {
+                DeleteForm(moduleId);
+            }
+        }
+
         // A stored post as the module writes it (FormDataController.GetFormPostResults).
         public static FormDataInfo NewPost(FormInfo form, string answer)
         {

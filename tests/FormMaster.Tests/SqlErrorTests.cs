@@ -21,24 +21,16 @@ namespace VelsaLia.FormMaster.Tests
         }
 
         [Fact]
-        public void FormQueryTestShowsTheErrorThenResults()
+        public void FormQueryTestShowsTheErrorThenResults() => Site.WithModule(moduleId =>
         {
-            int moduleId = Site.NewModuleId();
-            try
-            {
-                FormController controller = Site.AddForm(Site.NewForm(moduleId));
+            FormController controller = Site.AddForm(Site.NewForm(moduleId));
 
-                DataTable refused = controller.GetQueryData("", "Select FormName From PELNEREL_Form Where NoSuchColumn = 1");
-                Assert.Equal("Results", refused.Columns[0].ColumnName);
-                Assert.Contains("NoSuchColumn", (string)refused.Rows[0]["Results"], StringComparison.OrdinalIgnoreCase);
+            DataTable refused = controller.GetQueryData("", "Select FormName From PELNEREL_Form Where NoSuchColumn = 1");
+            Assert.Equal("Results", refused.Columns[0].ColumnName);
+            Assert.Contains("NoSuchColumn", (string)refused.Rows[0]["Results"], StringComparison.OrdinalIgnoreCase);
 
-                DataTable answered = controller.GetQueryData("", "Select FormName From PELNEREL_Form");
-                Assert.Contains("Contact", answered.Rows.Cast<DataRow>().Select(r => r["FormName"]));
-            }
-            finally
-            {
-                Site.DeleteForm(moduleId);
-            }
-        }
+            DataTable answered = controller.GetQueryData("", "Select FormName From PELNEREL_Form");
+            Assert.Contains("Contact", answered.Rows.Cast<DataRow>().Select(r => r["FormName"]));
+        });
     }
 }

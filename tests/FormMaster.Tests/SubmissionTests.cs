@@ -14,35 +14,27 @@ namespace VelsaLia.FormMaster.Tests
     public class SubmissionTests
     {
         [Fact]
-        public void PostsListPageByPageWithTheirTotal()
+        public void PostsListPageByPageWithTheirTotal() => Site.WithModule(moduleId =>
         {
-            int moduleId = Site.NewModuleId();
-            try
-            {
-                FormInfo form = Site.AddForm(Site.NewForm(moduleId)).FormInfo;
-                FormDataController posts = new FormDataController();
-                int[] ids = { posts.Add(Site.NewPost(form, "Ann")), posts.Add(Site.NewPost(form, "Bob")), posts.Add(Site.NewPost(form, "Cy")) };
+            FormInfo form = Site.AddForm(Site.NewForm(moduleId)).FormInfo;
+            FormDataController posts = new FormDataController();
+            int[] ids = { posts.Add(Site.NewPost(form, "Ann")), posts.Add(Site.NewPost(form, "Bob")), posts.Add(Site.NewPost(form, "Cy")) };
 
-                // The report's range is whole days around now (the database's clock: the form's creation date).
-                DateTime from = form.CreatedDate.Date, to = form.CreatedDate.Date.AddDays(2).AddSeconds(-1);
-                DataSet page1 = List(moduleId, from, to, 1, 2);
-                Assert.Equal(new[] { ids[0], ids[1] }, PostIds(page1));
-                Assert.Equal(new[] { "Ann", "Bob" }, page1.Tables[0].Rows.Cast<DataRow>().Select(r => (string)r["Name"]));
-                Assert.Equal(3, Total(page1));
-                DataSet page2 = List(moduleId, from, to, 2, 2);
-                Assert.Equal(new[] { ids[2] }, PostIds(page2));
-                Assert.Equal(3, Total(page2));
+            // The report's range is whole days around now (the database's clock: the form's creation date).
+            DateTime from = form.CreatedDate.Date, to = form.CreatedDate.Date.AddDays(2).AddSeconds(-1);
+            DataSet page1 = List(moduleId, from, to, 1, 2);
+            Assert.Equal(new[] { ids[0], ids[1] }, PostIds(page1));
+            Assert.Equal(new[] { "Ann", "Bob" }, page1.Tables[0].Rows.Cast<DataRow>().Select(r => (string)r["Name"]));
+            Assert.Equal(3, Total(page1));
+            DataSet page2 = List(moduleId, from, to, 2, 2);
+            Assert.Equal(new[] { ids[2] }, PostIds(page2));
+            Assert.Equal(3, Total(page2));
 
-                FormDataInfo stored = posts.Get(ids[1], moduleId);
-                Assert.Equal(form.FormID, stored.FormID);
-                Assert.Equal("Bob", XElement.Parse(stored.FormData).Descendants("Answer").Single().Value);
-                Assert.Null(posts.Get(ids[1], Site.NewModuleId()));
-            }
-            finally
-            {
-                Site.DeleteForm(moduleId);
-            }
-        }
+            FormDataInfo stored = posts.Get(ids[1], moduleId);
+            Assert.Equal(form.FormID, stored.FormID);
+            Assert.Equal("Bob", XElement.Parse(stored.FormData).Descendants("Answer").Single().Value);
+            Assert.Null(posts.Get(ids[1], Site.NewModuleId()));
+        });
 
         [Fact]
         public void DateRangeLimitsPostsAndTotal()

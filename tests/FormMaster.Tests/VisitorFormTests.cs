@@ -21,7 +21,7 @@ namespace VelsaLia.FormMaster.Tests
         private static readonly string MailFolder = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../../../../host/App_Data/Mail"));
 
         [Fact]
-        public void VisitorPostIsStoredAndMailedWithTheTemplate() => WithModule(moduleId =>
+        public void VisitorPostIsStoredAndMailedWithTheTemplate() => Site.WithModule(moduleId =>
         {
             FormInfo form = Site.NewForm(moduleId);
             form.EmailSendAction = 3;
@@ -51,7 +51,7 @@ namespace VelsaLia.FormMaster.Tests
         });
 
         [Fact]
-        public void CustomTemplateCcMeDirectLinkAndAutoResponse() => WithModule(moduleId =>
+        public void CustomTemplateCcMeDirectLinkAndAutoResponse() => Site.WithModule(moduleId =>
         {
             FormInfo form = Site.NewForm(moduleId);
             form.EmailSendAction = FormInfo.SendActions.Always;
@@ -94,7 +94,7 @@ namespace VelsaLia.FormMaster.Tests
         });
 
         [Fact]
-        public void ReCaptchaIsCheckedAndThePostHandedOnBySilentPostAndRedirect() => WithModule(moduleId =>
+        public void ReCaptchaIsCheckedAndThePostHandedOnBySilentPostAndRedirect() => Site.WithModule(moduleId =>
         {
             // The host's web.config checks reCAPTCHA answers at 127.0.0.1:8079; silent post and redirect go there too.
             using (LoopbackSite site = new LoopbackSite("http://127.0.0.1:8079/", (path, body) =>
@@ -128,7 +128,7 @@ namespace VelsaLia.FormMaster.Tests
         });
 
         [Fact]
-        public void PostRegistersTheUserWithTheMappedFieldsAndRoles() => WithModule(moduleId =>
+        public void PostRegistersTheUserWithTheMappedFieldsAndRoles() => Site.WithModule(moduleId =>
         {
             AddFields(Site.NewForm(moduleId), out FormControlInfo[] fields, "User", "Password", "First", "Last", "Mail");
             Utility.SaveFormSettings(moduleId, new FormSettings
@@ -148,7 +148,7 @@ namespace VelsaLia.FormMaster.Tests
         });
 
         [Fact]
-        public void MultiPageFormIsAWizardAndSavesEveryPage() => WithModule(moduleId =>
+        public void MultiPageFormIsAWizardAndSavesEveryPage() => Site.WithModule(moduleId =>
         {
             FormController controller = Site.AddForm(Site.NewForm(moduleId));
             FormControlInfo[] first = AddPage(controller, 1, false, "First*");
@@ -176,7 +176,7 @@ namespace VelsaLia.FormMaster.Tests
         });
 
         [Fact]
-        public void AnonymousVisitorUploadsOnlyWhenAllowedAndTheUploadIsAttached() => WithModule(moduleId =>
+        public void AnonymousVisitorUploadsOnlyWhenAllowedAndTheUploadIsAttached() => Site.WithModule(moduleId =>
         {
             FormInfo form = Site.NewForm(moduleId);
             form.EmailSendAction = 3;
@@ -204,7 +204,7 @@ namespace VelsaLia.FormMaster.Tests
         });
 
         [Fact]
-        public void CascadingListsLoadTheChildsItemsOfTheParentsChoice() => WithModule(moduleId =>
+        public void CascadingListsLoadTheChildsItemsOfTheParentsChoice() => Site.WithModule(moduleId =>
         {
             FormController controller = AddFields(Site.NewForm(moduleId), out FormControlInfo[] fields, "Country", "City");
             ChangeField(controller, fields[0].ID, f =>
@@ -235,7 +235,7 @@ namespace VelsaLia.FormMaster.Tests
         });
 
         [Fact]
-        public void RequiredFieldAndWrongCaptchaAreRefused() => WithModule(moduleId =>
+        public void RequiredFieldAndWrongCaptchaAreRefused() => Site.WithModule(moduleId =>
         {
             FormInfo form = Site.NewForm(moduleId);
             form.UseCaptcha = true;
@@ -257,7 +257,7 @@ namespace VelsaLia.FormMaster.Tests
         });
 
         [Fact]
-        public void FieldHiddenByRuleHasItsValidatorOffAndStaysOutOfTheMail() => WithModule(moduleId =>
+        public void FieldHiddenByRuleHasItsValidatorOffAndStaysOutOfTheMail() => Site.WithModule(moduleId =>
         {
             FormInfo form = Site.NewForm(moduleId);
             form.EmailSendAction = 3;
@@ -286,7 +286,7 @@ namespace VelsaLia.FormMaster.Tests
         });
 
         [Fact]
-        public void SurveyModeTakesOnePostPerUser() => WithModule(moduleId =>
+        public void SurveyModeTakesOnePostPerUser() => Site.WithModule(moduleId =>
         {
             AddFields(Site.NewForm(moduleId), out FormControlInfo[] fields, "Name");
             Utility.SaveFormSettings(moduleId, new FormSettings { InSurveyMode = true });
@@ -391,19 +391,6 @@ namespace VelsaLia.FormMaster.Tests
         }
 
         // Runs a test with a module of its own; its form is deleted afterwards.
-        private static void WithModule(Action<int> test)
-        {
-            int moduleId = Site.NewModuleId();
-            try
-            {
-                test(moduleId);
-            }
-            finally
-            {
-                Site.DeleteForm(moduleId);
-            }
-        }
-
         // The visitor's form of the module.
         private static HostPage Open(WebClientSession session, int moduleId)
         {
