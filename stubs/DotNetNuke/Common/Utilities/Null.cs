@@ -1,20 +1,15 @@
-// Stand-in for the CMS host's API: Null, the host's "no value" for each simple type, and its DBNull mapping.
+// Stand-in for the CMS host's API: Null, the host's "no value" for the simple types the module's objects hold, and its DBNull mapping.
 using System;
 
 namespace DotNetNuke.Common.Utilities
 {
     public class Null
     {
-        public static short NullShort { get { return -1; } }
         public static int NullInteger { get { return -1; } }
         public static byte NullByte { get { return 255; } }
-        public static float NullSingle { get { return float.MinValue; } }
-        public static double NullDouble { get { return double.MinValue; } }
-        public static decimal NullDecimal { get { return decimal.MinValue; } }
         public static DateTime NullDate { get { return DateTime.MinValue; } }
         public static string NullString { get { return ""; } }
         public static bool NullBoolean { get { return false; } }
-        public static Guid NullGuid { get { return Guid.Empty; } }
 
         /// <summary>The host's null value for a property type (what a DBNull column becomes).</summary>
         public static object SetNull(Type type)
@@ -23,15 +18,9 @@ namespace DotNetNuke.Common.Utilities
             if (type.IsEnum) return Enum.ToObject(type, 0);
             if (type == typeof(string)) return NullString;
             if (type == typeof(int)) return NullInteger;
-            if (type == typeof(short)) return NullShort;
             if (type == typeof(byte)) return NullByte;
-            if (type == typeof(long)) return (long)NullInteger;
-            if (type == typeof(float)) return NullSingle;
-            if (type == typeof(double)) return NullDouble;
-            if (type == typeof(decimal)) return NullDecimal;
             if (type == typeof(DateTime)) return NullDate;
             if (type == typeof(bool)) return NullBoolean;
-            if (type == typeof(Guid)) return NullGuid;
             return null;
         }
 
@@ -45,15 +34,10 @@ namespace DotNetNuke.Common.Utilities
         {
             if (objField == null || objField == DBNull.Value) return true;
             if (objField is int) return (int)objField == NullInteger;
-            if (objField is short) return (short)objField == NullShort;
             if (objField is byte) return (byte)objField == NullByte;
-            if (objField is float) return (float)objField == NullSingle;
-            if (objField is double) return (double)objField == NullDouble;
-            if (objField is decimal) return (decimal)objField == NullDecimal;
             if (objField is DateTime) return ((DateTime)objField).Date == NullDate.Date;
             if (objField is string) return (string)objField == NullString;
             if (objField is bool) return (bool)objField == NullBoolean;
-            if (objField is Guid) return (Guid)objField == NullGuid;
             return false;
         }
     }
