@@ -18,17 +18,6 @@ namespace Telerik.Web.UI
     [ToolboxData("<{0}:RadGrid runat=\"server\"></{0}:RadGrid>")]
     public class RadGrid : WebControl, INamingContainer
     {
-        private static readonly object EventNeedDataSource = new object();
-        private static readonly object EventItemCreated = new object();
-        private static readonly object EventItemDataBound = new object();
-        private static readonly object EventItemCommand = new object();
-        private static readonly object EventEditCommand = new object();
-        private static readonly object EventDeleteCommand = new object();
-        private static readonly object EventSortCommand = new object();
-        private static readonly object EventPageIndexChanged = new object();
-        private static readonly object EventGridExporting = new object();
-        private static readonly object EventPdfExporting = new object();
-
         private readonly GridTableView _masterTableView;
         private readonly GridExportSettings _exportSettings = new GridExportSettings();
         private readonly GridSortingSettings _sortingSettings;
@@ -147,100 +136,45 @@ namespace Telerik.Web.UI
 
         #region Events
 
-        public event GridNeedDataSourceEventHandler NeedDataSource
-        {
-            add { Events.AddHandler(EventNeedDataSource, value); }
-            remove { Events.RemoveHandler(EventNeedDataSource, value); }
-        }
-
-        public event GridItemEventHandler ItemCreated
-        {
-            add { Events.AddHandler(EventItemCreated, value); }
-            remove { Events.RemoveHandler(EventItemCreated, value); }
-        }
-
-        public event GridItemEventHandler ItemDataBound
-        {
-            add { Events.AddHandler(EventItemDataBound, value); }
-            remove { Events.RemoveHandler(EventItemDataBound, value); }
-        }
-
-        public event GridCommandEventHandler ItemCommand
-        {
-            add { Events.AddHandler(EventItemCommand, value); }
-            remove { Events.RemoveHandler(EventItemCommand, value); }
-        }
-
-        public event GridCommandEventHandler EditCommand
-        {
-            add { Events.AddHandler(EventEditCommand, value); }
-            remove { Events.RemoveHandler(EventEditCommand, value); }
-        }
-
-        public event GridCommandEventHandler DeleteCommand
-        {
-            add { Events.AddHandler(EventDeleteCommand, value); }
-            remove { Events.RemoveHandler(EventDeleteCommand, value); }
-        }
-
-        public event GridSortCommandEventHandler SortCommand
-        {
-            add { Events.AddHandler(EventSortCommand, value); }
-            remove { Events.RemoveHandler(EventSortCommand, value); }
-        }
-
-        public event GridPageChangedEventHandler PageIndexChanged
-        {
-            add { Events.AddHandler(EventPageIndexChanged, value); }
-            remove { Events.RemoveHandler(EventPageIndexChanged, value); }
-        }
-
-        public event OnGridExportingEventHandler GridExporting
-        {
-            add { Events.AddHandler(EventGridExporting, value); }
-            remove { Events.RemoveHandler(EventGridExporting, value); }
-        }
-
-        public event GridPdfExportingEventHandler PdfExporting
-        {
-            add { Events.AddHandler(EventPdfExporting, value); }
-            remove { Events.RemoveHandler(EventPdfExporting, value); }
-        }
+        public event GridNeedDataSourceEventHandler NeedDataSource;
+        public event GridItemEventHandler ItemCreated;
+        public event GridItemEventHandler ItemDataBound;
+        public event GridCommandEventHandler ItemCommand;
+        public event GridCommandEventHandler EditCommand;
+        public event GridCommandEventHandler DeleteCommand;
+        public event GridSortCommandEventHandler SortCommand;
+        public event GridPageChangedEventHandler PageIndexChanged;
+        public event OnGridExportingEventHandler GridExporting;
+        public event GridPdfExportingEventHandler PdfExporting;
 
         protected virtual void OnNeedDataSource(GridNeedDataSourceEventArgs e)
         {
-            GridNeedDataSourceEventHandler h = (GridNeedDataSourceEventHandler)Events[EventNeedDataSource];
-            if (h != null) h(this, e);
+            if (NeedDataSource != null) NeedDataSource(this, e);
         }
 
         protected virtual void OnItemCreated(GridItemEventArgs e)
         {
-            GridItemEventHandler h = (GridItemEventHandler)Events[EventItemCreated];
-            if (h != null) h(this, e);
+            if (ItemCreated != null) ItemCreated(this, e);
         }
 
         protected virtual void OnItemDataBound(GridItemEventArgs e)
         {
-            GridItemEventHandler h = (GridItemEventHandler)Events[EventItemDataBound];
-            if (h != null) h(this, e);
+            if (ItemDataBound != null) ItemDataBound(this, e);
         }
 
         protected virtual void OnItemCommand(GridCommandEventArgs e)
         {
-            GridCommandEventHandler h = (GridCommandEventHandler)Events[EventItemCommand];
-            if (h != null) h(this, e);
+            if (ItemCommand != null) ItemCommand(this, e);
         }
 
         internal void OnGridExporting(GridExportingArgs e)
         {
-            OnGridExportingEventHandler h = (OnGridExportingEventHandler)Events[EventGridExporting];
-            if (h != null) h(this, e);
+            if (GridExporting != null) GridExporting(this, e);
         }
 
         internal void OnPdfExporting(GridPdfExportingArgs e)
         {
-            GridPdfExportingEventHandler h = (GridPdfExportingEventHandler)Events[EventPdfExporting];
-            if (h != null) h(this, e);
+            if (PdfExporting != null) PdfExporting(this, e);
         }
 
         #endregion
@@ -524,8 +458,7 @@ namespace Telerik.Web.UI
             switch (name)
             {
                 case "Sort":
-                    GridSortCommandEventHandler sortHandler = (GridSortCommandEventHandler)Events[EventSortCommand];
-                    if (sortHandler != null) sortHandler(this, sortArgs);
+                    if (SortCommand != null) SortCommand(this, sortArgs);
                     if (!sortArgs.Canceled)
                     {
                         ApplySort(sortArgs.SortExpression, sortArgs.NewSortOrder);
@@ -533,8 +466,7 @@ namespace Telerik.Web.UI
                     }
                     break;
                 case "Page":
-                    GridPageChangedEventHandler pageHandler = (GridPageChangedEventHandler)Events[EventPageIndexChanged];
-                    if (pageHandler != null) pageHandler(this, pageArgs);
+                    if (PageIndexChanged != null) PageIndexChanged(this, pageArgs);
                     if (!pageArgs.Canceled)
                     {
                         CurrentPageIndex = pageArgs.NewPageIndex;
@@ -542,8 +474,7 @@ namespace Telerik.Web.UI
                     }
                     break;
                 case "Edit":
-                    GridCommandEventHandler editHandler = (GridCommandEventHandler)Events[EventEditCommand];
-                    if (editHandler != null) editHandler(this, args);
+                    if (EditCommand != null) EditCommand(this, args);
                     if (!args.Canceled)
                     {
                         _editIndexes.Add(args.Item.ItemIndexHierarchical);
@@ -551,8 +482,7 @@ namespace Telerik.Web.UI
                     }
                     break;
                 case "Delete":
-                    GridCommandEventHandler deleteHandler = (GridCommandEventHandler)Events[EventDeleteCommand];
-                    if (deleteHandler != null) deleteHandler(this, args);
+                    if (DeleteCommand != null) DeleteCommand(this, args);
                     rebind = !args.Canceled;
                     break;
             }
@@ -615,7 +545,7 @@ namespace Telerik.Web.UI
             {
                 Rebind(GridRebindReason.PostBackEvent);
             }
-            else if (_bindCount == 0 && ViewState["ItemCount"] == null && Events[EventNeedDataSource] != null)
+            else if (_bindCount == 0 && ViewState["ItemCount"] == null && NeedDataSource != null)
             {
                 Rebind(Page != null && Page.IsPostBack ? GridRebindReason.PostbackViewStateNotPersisted : GridRebindReason.InitialLoad);
             }
@@ -723,7 +653,7 @@ namespace Telerik.Web.UI
             try
             {
                 if (_exportSettings.IgnorePaging) CurrentPageIndex = 0;
-                if (Events[EventNeedDataSource] != null) Rebind(GridRebindReason.PostBackEvent);
+                if (NeedDataSource != null) Rebind(GridRebindReason.PostBackEvent);
                 else if (_dataSource != null) DataBind();
                 else EnsureChildControls();
             }
