@@ -23,16 +23,7 @@ namespace Microsoft.ApplicationBlocks.Data
 
         public static int ExecuteNonQuery(string connectionString, CommandType commandType, string commandText, params SqlParameter[] commandParameters)
         {
-            using (SqlConnection cn = new SqlConnection(connectionString))
-            {
-                cn.Open();
-                using (SqlCommand cmd = PrepareCommand(cn, null, commandType, commandText, commandParameters))
-                {
-                    int n = cmd.ExecuteNonQuery();
-                    cmd.Parameters.Clear();
-                    return n;
-                }
-            }
+            return Execute(connectionString, null, commandType, commandText, commandParameters, cmd => cmd.ExecuteNonQuery());
         }
 
         public static int ExecuteNonQuery(string connectionString, string spName, params object[] parameterValues)
@@ -43,28 +34,14 @@ namespace Microsoft.ApplicationBlocks.Data
         public static int ExecuteNonQuery(SqlTransaction transaction, string spName, params object[] parameterValues)
         {
             CheckTransaction(transaction);
-            using (SqlCommand cmd = PrepareCommand(transaction.Connection, transaction, CommandType.StoredProcedure, spName, ToParameters(parameterValues)))
-            {
-                int n = cmd.ExecuteNonQuery();
-                cmd.Parameters.Clear();
-                return n;
-            }
+            return Execute(null, transaction, CommandType.StoredProcedure, spName, ToParameters(parameterValues), cmd => cmd.ExecuteNonQuery());
         }
 
         // ---- ExecuteScalar ----
 
         public static object ExecuteScalar(string connectionString, CommandType commandType, string commandText, params SqlParameter[] commandParameters)
         {
-            using (SqlConnection cn = new SqlConnection(connectionString))
-            {
-                cn.Open();
-                using (SqlCommand cmd = PrepareCommand(cn, null, commandType, commandText, commandParameters))
-                {
-                    object o = cmd.ExecuteScalar();
-                    cmd.Parameters.Clear();
-                    return o;
-                }
-            }
+            return Execute(connectionString, null, commandType, commandText, commandParameters, cmd => cmd.ExecuteScalar());
         }
 
         public static object ExecuteScalar(string connectionString, string spName, params object[] parameterValues)
@@ -75,12 +52,7 @@ namespace Microsoft.ApplicationBlocks.Data
         public static object ExecuteScalar(SqlTransaction transaction, string spName, params object[] parameterValues)
         {
             CheckTransaction(transaction);
-            using (SqlCommand cmd = PrepareCommand(transaction.Connection, transaction, CommandType.StoredProcedure, spName, ToParameters(parameterValues)))
-            {
-                object o = cmd.ExecuteScalar();
-                cmd.Parameters.Clear();
-                return o;
-            }
+            return Execute(null, transaction, CommandType.StoredProcedure, spName, ToParameters(parameterValues), cmd => cmd.ExecuteScalar());
         }
 
         // ---- ExecuteReader ----
@@ -118,26 +90,35 @@ namespace Microsoft.ApplicationBlocks.Data
 
         public static DataSet ExecuteDataset(string connectionString, CommandType commandType, string commandText)
         {
-            return ExecuteDataset(connectionString, commandType, commandText, (SqlParameter[])null);
-        }
-
-        private static DataSet ExecuteDataset(string connectionString, CommandType commandType, string commandText, SqlParameter[] commandParameters)
-        {
-            using (SqlConnection cn = new SqlConnection(connectionString))
+            return Execute(connectionString, null, commandType, commandText, null, cmd =>
             {
-                cn.Open();
-                using (SqlCommand cmd = PrepareCommand(cn, null, commandType, commandText, commandParameters))
-                using (SqlDataAdapter da = new SqlDataAdapter(cmd))
-                {
-                    DataSet ds = new DataSet();
-                    da.Fill(ds);
-                    cmd.Parameters.Clear();
-                    return ds;
-                }
-            }
+                DataSet ds = new DataSet();
+                using (SqlDataAdapter da = new SqlDataAdapter(cmd)) da.Fill(ds);
+                return ds;
+            });
         }
 
         // ---- helpers ----
+
+        // Runs the command on a connection of its own, or in the transaction when one is given.
+        private static T Execute<T>(string connectionString, SqlTransaction transaction, CommandType commandType, string commandText, SqlParameter[] commandParameters, Func<SqlCommand, T> execute)
+        {
+            SqlConnection own = transaction == null ? new SqlConnection(connectionString) : null;
+            try
+            {
+                if (own != null) own.Open();
+                using (SqlCommand cmd = PrepareCommand(own ?? transaction.Connection, transaction, commandType, commandText, commandParameters))
+                {
+                    T result = execute(cmd);
+                    cmd.Parameters.Clear();
+                    return result;
+                }
+            }
+            finally
+            {
+                if (own != null) own.Dispose();
+            }
+        }
 
         private static void CheckTransaction(SqlTransaction transaction)
         {
