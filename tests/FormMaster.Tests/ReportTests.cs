@@ -131,12 +131,15 @@ namespace VelsaLia.FormMaster.Tests
             FormInfo form = NewForm(moduleId).FormInfo;
             FormDataController posts = new FormDataController();
             int ann = posts.Add(Site.NewPost(form, "Ann")), bob = posts.Add(Site.NewPost(form, "Bob"));
+            FormFileDataController files = new FormFileDataController();
+            files.Add(Site.NewFile(form, ann));
             WebClientSession admin = WebClientSession.SignIn("admin", "admin");
             HostPage report = admin.Get(ReportUrl(moduleId)).AssertServed();
 
             HostPage after = admin.PostBack(report, "__EVENTTARGET", Report + "dgFormReport$r0$btn", "__EVENTARGUMENT", "").AssertServed();
             Assert.Equal(new[] { "Bob" }, Column(after, "Name"));
             Assert.Null(posts.Get(ann, moduleId));
+            Assert.Empty(files.GetByFormData(ann));
             Assert.NotNull(posts.Get(bob, moduleId));
         });
 
@@ -151,6 +154,8 @@ namespace VelsaLia.FormMaster.Tests
                 FormDataController posts = new FormDataController();
                 int[] ids = { posts.Add(Site.NewPost(form, "Ann")), posts.Add(Site.NewPost(form, "Bob")) };
                 int kept = posts.Add(Site.NewPost(other, "Cy"));
+                FormFileDataController files = new FormFileDataController();
+                files.Add(Site.NewFile(form, ids[0]));
                 WebClientSession admin = WebClientSession.SignIn("admin", "admin");
                 HostPage report = admin.Get(ReportUrl(moduleId)).AssertServed();
                 string today = form.CreatedDate.ToString("yyyy-MM-dd"), yesterday = form.CreatedDate.AddDays(-1).ToString("yyyy-MM-dd");
@@ -167,6 +172,7 @@ namespace VelsaLia.FormMaster.Tests
                     "__EVENTTARGET", Report + "cmdDelete", "__EVENTARGUMENT", "");
                 Assert.Equal(200, after.StatusCode);
                 Assert.All(ids, id => Assert.Null(posts.Get(id, moduleId)));
+                Assert.Empty(files.GetByFormData(ids[0]));
                 Assert.NotNull(posts.Get(kept, otherModuleId));
             }
             finally
