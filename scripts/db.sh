@@ -1,7 +1,7 @@
 #!/usr/bin/env bash
 # Starts (or stops) the database on 127.0.0.1: PostgreSQL 15 (Debian cluster 15/main, port 5432) with the
-# role and database "formmaster", the database script loaded, and the SQL Server stand-in (stubs/SqlServer)
-# that the module's SqlClient talks to. "stop" stops the stand-in and leaves PostgreSQL running.
+# role and database "formmaster", the database script loaded once (the data is kept between starts), and the
+# SQL Server stand-in (stubs/SqlServer) that the module's SqlClient talks to. "stop" stops the stand-in and leaves PostgreSQL running.
 # Usage: bash scripts/db.sh start|stop
 set -u
 cd "$(dirname "$0")/.."
@@ -29,8 +29,11 @@ start)
     END IF; END \$\$;" || exit 1
   runuser -u postgres -- psql -tAc "SELECT 1 FROM pg_database WHERE datname = 'formmaster'" | grep -q 1 \
     || runuser -u postgres -- createdb -O formmaster formmaster || exit 1
-  if [ -f "$script" ]; then
-    PGPASSWORD=formmaster psql -q -h 127.0.0.1 -p 5432 -U formmaster -d formmaster -v ON_ERROR_STOP=1 \
+  # The script drops and makes every table: it is loaded only into a database without the module's tables.
+  export PGPASSWORD=formmaster
+  if [ -f "$script" ] && ! psql -h 127.0.0.1 -p 5432 -U formmaster -d formmaster -tAc \
+      "SELECT to_regclass('pelnerel_form')" | grep -q .; then
+    psql -q -h 127.0.0.1 -p 5432 -U formmaster -d formmaster -v ON_ERROR_STOP=1 \
       -f "$script" >run/db-load.log 2>&1 || { cat run/db-load.log; echo "db.sh: loading $script failed"; exit 1; }
   fi
   [ -f "$exe" ] || { echo "db.sh: $exe is not built (dotnet build VelsaLia.slnx)"; exit 1; }

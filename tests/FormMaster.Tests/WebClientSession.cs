@@ -15,7 +15,7 @@ namespace VelsaLia.FormMaster.Tests
     // pages posted back as a browser posts them, with every field of the form and its hidden state.
     internal sealed class WebClientSession
     {
-        public static readonly Uri Host = new Uri(Environment.GetEnvironmentVariable("FORMMASTER_HOST_URL") ?? "http://127.0.0.1:8080/");
+        public static readonly Uri Host = new Uri("http://127.0.0.1:8080/");
 
         private readonly CookieContainer _cookies = new CookieContainer();
 
