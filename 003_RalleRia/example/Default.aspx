@@ -2,6 +2,7 @@
 <%@ Register TagPrefix="rr" Namespace="RalleRia" Assembly="RalleRia" %>
 <%@ Register TagPrefix="rrmenu" Namespace="RalleRia.DHTMLMenu" Assembly="RalleRia" %>
 <%@ Register TagPrefix="rrtabs" Namespace="RalleRia.DHTMLTabs" Assembly="RalleRia" %>
+<%@ Register TagPrefix="ex" Namespace="RalleRia.Example" Assembly="RalleRia.Example" %>
 <!DOCTYPE html>
 <html>
 <head><title>RalleRia controls</title></head>
@@ -32,7 +33,7 @@
         <rrtabs:TabPage runat="server" Caption="Third">The third tab.</rrtabs:TabPage>
       </rrtabs:Tabs></td></tr>
     <tr><td>Button, ConfirmButton</td><td>
-      <rr:Button id="SaveButton" runat="server" Text="Save" ShowIdiotMessage="true" />
+      <ex:Box id="Box" runat="server"><rr:Button id="SaveButton" runat="server" Text="Save" ShowIdiotMessage="true" /></ex:Box>
       <rr:ConfirmButton id="DeleteButton" runat="server" Text="Delete" /></td></tr>
   </table>
 </form>

@@ -83,3 +83,11 @@ Public Class DefaultPage
     End Sub
 
 End Class
+
+''' <summary>
+''' A naming container, as a user control is one: the Save button sits in it.
+''' </summary>
+Public Class Box
+    Inherits System.Web.UI.WebControls.PlaceHolder
+    Implements System.Web.UI.INamingContainer
+End Class

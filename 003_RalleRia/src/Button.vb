@@ -239,7 +239,7 @@ Public Class Button
             ' written at the end.
             writer.WriteBeginTag("input")
             writer.WriteAttribute("type", "submit")
-            writer.WriteAttribute("name", Me.ClientID)
+            writer.WriteAttribute("name", Me.UniqueID)
             writer.WriteAttribute("value", Me.Text)
 
             Dim strStyle As String = ""

@@ -94,7 +94,7 @@ Public Class TextBox
         s &= "    }" & vbCrLf
         s &= "    else" & vbCrLf
         s &= "    {" & vbCrLf
-        s &= "        o.value  = text;" & vbCrLf
+        s &= "        o.setRangeText(text, o.selectionStart, o.selectionEnd, 'end');" & vbCrLf
         s &= "    }" & vbCrLf
         s &= "}" & vbCrLf
         s &= vbCrLf

@@ -16,7 +16,7 @@ Public Class ControlTests
         Assert.Contains(cell, page.Html)
         Assert.Contains("(40%)", page.Html)
 
-        Dim after As ExamplePage = page.PostBack("SaveButton", "Save")
+        Dim after As ExamplePage = page.PostBack("Box$SaveButton", "Save")
         Assert.Contains(cell, after.Html)
         Assert.Contains("(40%)", after.Html)
     End Sub
@@ -49,15 +49,16 @@ Public Class ControlTests
 
     <Fact>
     Public Sub Button_guards_against_a_second_submission_and_raises_Click()
+        ' Box is a naming container: the button is named by its UniqueID, which post backs are routed by.
         Dim page As ExamplePage = ExamplePage.Open()
-        Assert.Equal("return __disableSaveButton(this);", page.Tag("input", "name", "SaveButton")("onclick"))
-        Assert.Contains("function __disableSaveButton(InputButton)", page.Html)
-        Assert.Contains("var __SaveButtonStatus = 0;", page.Html)
+        Assert.Equal("return __disableBox_SaveButton(this);", page.Tag("input", "name", "Box$SaveButton")("onclick"))
+        Assert.Contains("function __disableBox_SaveButton(InputButton)", page.Html)
+        Assert.Contains("var __Box_SaveButtonStatus = 0;", page.Html)
 
-        Dim after As ExamplePage = page.PostBack("SaveButton", "Save")
+        Dim after As ExamplePage = page.PostBack("Box$SaveButton", "Save")
         Assert.True(Logged(after, "Button.Click"), after.EventLog())
         ' The handler comes back from view state and is not added a second time.
-        Assert.Equal("return __disableSaveButton(this);", after.Tag("input", "name", "SaveButton")("onclick"))
+        Assert.Equal("return __disableBox_SaveButton(this);", after.Tag("input", "name", "Box$SaveButton")("onclick"))
     End Sub
 
     <Fact>
@@ -99,7 +100,7 @@ Public Class ControlTests
         Dim called As Integer = page.Html.IndexOf("RalleRia_preloadImages(['images/on.svg', 'images/off.svg']);")
         Assert.True(defined >= 0 AndAlso called > defined, "the preload script is missing or comes after its call")
 
-        Dim after As ExamplePage = page.PostBack("SaveButton", "Save")
+        Dim after As ExamplePage = page.PostBack("Box$SaveButton", "Save")
         Assert.Contains("RalleRia_preloadImages(['images/on.svg', 'images/off.svg']);", after.Html)
     End Sub
 
