@@ -379,6 +379,7 @@ namespace VelsaLia.FormMaster
                     menu = new MenuItem();
                     menu.Text = strTitle;
                     menu.NavigateUrl = strURL;
+                    menu.Selectable = strURL != string.Empty;
                     mnuASPMenu.Items.Add(menu);
 
                     //second level

@@ -601,7 +601,8 @@ namespace VelsaLia.FormMaster
             FormControlInfo objFormControlInfo = GetFormControlInfo(oCtlLoc.Row.ToString(), oCtlLoc.Col.ToString());
             if (objFormControlInfo == null)
             {
-                objFormControlInfo = new FormControlInfo { Type = ControlType.TextBox, Enabled = true, CssClass = "NormalTextBox", TableRow = oCtlLoc.Row.ToString(), TableCol = oCtlLoc.Col.ToString() };
+                // a field not saved yet has no ID (no other field's parent or child)
+                objFormControlInfo = new FormControlInfo { ID = null, Type = ControlType.TextBox, Enabled = true, CssClass = "NormalTextBox", TableRow = oCtlLoc.Row.ToString(), TableCol = oCtlLoc.Col.ToString() };
             }
             if (bFormChange)
             {

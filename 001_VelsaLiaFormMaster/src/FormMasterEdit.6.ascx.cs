@@ -547,7 +547,7 @@ namespace VelsaLia.FormMaster
                 if (!objFormSettings.ResponsiveLayout)
                 {
                     DropDownList lstColSpan = new DropDownList();
-                    lstColSpan.ID = "lstColSpan" + row.ToString() + "_" + col.ToString();
+                    lstColSpan.ID = "lstColSpan" + objFormInfo.CurrentPage.PageNum + "_" + row.ToString() + "_" + col.ToString();
                     lstColSpan.AutoPostBack = true;
                     lstColSpan.CssClass = "tinyDropdown";
                     lstColSpan.ToolTip = Localization.GetString("ColSpanToolTip", LocalResourceFile);
@@ -570,7 +570,7 @@ namespace VelsaLia.FormMaster
                 if (!objFormSettings.ResponsiveLayout)
                 {
                     DropDownList lstRowSpan = new DropDownList();
-                    lstRowSpan.ID = "lstRowSpan" + row.ToString() + "_" + col.ToString();
+                    lstRowSpan.ID = "lstRowSpan" + objFormInfo.CurrentPage.PageNum + "_" + row.ToString() + "_" + col.ToString();
                     lstRowSpan.AutoPostBack = true;
                     lstRowSpan.CssClass = "tinyDropdown";
                     lstRowSpan.ToolTip = Localization.GetString("RowSpanToolTip", LocalResourceFile);
@@ -592,7 +592,7 @@ namespace VelsaLia.FormMaster
                 if (objFormControlInfo.Type != ControlType.Label)
                 {
                     DropDownList lstTabIndex = new DropDownList();
-                    lstTabIndex.ID = "lstTabIndex" + row.ToString() + "_" + col.ToString();
+                    lstTabIndex.ID = "lstTabIndex" + objFormInfo.CurrentPage.PageNum + "_" + row.ToString() + "_" + col.ToString();
                     lstTabIndex.AutoPostBack = true;
                     lstTabIndex.CssClass = "tinyDropdown";
                     lstTabIndex.ToolTip = Localization.GetString("TabIndexToolTip", LocalResourceFile);

@@ -360,6 +360,7 @@ namespace VelsaLia.FormMaster
 
                 if (!Page.IsPostBack)
                 {
+                    currentPage.Value = _curPage.ToString();
                     BindDesignForm();
                     ctlImage.FileFilter = "jpg,jpeg,jpe,gif,bmp,png,swf";
                 }

@@ -106,8 +106,8 @@ namespace VelsaLia.FormMaster.Tests
                 HostPage page = d.Do("cmdInsDelRowCol", "hdnManagerLoc", "1,1,0", "RowCol", "rdoDelete", "lstNumToDelete", "1");
                 Assert.Equal("Name@1:1,1 Email@1:2,2", d.Cells());
                 Assert.Equal(201, Regex.Matches(Regex.Match(page.Html, "lstNumToInsert\".*?</select>", RegexOptions.Singleline).Value, "<option").Count);
-                d.Do("lstColSpan1_1", "lstColSpan1_1", "1;1;2");
-                d.Do("lstTabIndex2_2", "lstTabIndex2_2", "2;2;2");
+                d.Do("lstColSpan1_1_1", "lstColSpan1_1_1", "1;1;2");
+                d.Do("lstTabIndex1_2_2", "lstTabIndex1_2_2", "2;2;2");
 
                 FormPageInfo stored = d.Form().Pages.Single();
                 Assert.Equal(new[] { 2, 2 }, new[] { stored.TableRows, stored.TableColumns });
@@ -121,19 +121,26 @@ namespace VelsaLia.FormMaster.Tests
         {
             using (Designer d = new Designer())
             {
+                d.Do("cmdUpdate", "lstTableColumns", "2");
                 d.AddField("1_1", "Name");
+                d.Do("lstColSpan1_1_1", "lstColSpan1_1_1", "1;1;2");
                 d.Do("lstFormPage", "lstFormPage", "new");
                 d.Do("cmdUpdate", "txtPageShortName", "Second");
                 Assert.DoesNotContain("cmdEdit1_1", d.Page.Html);
+                d.AddField("1_1", "Phone");
+                // page 2's span lists do not change page 1's fields
                 Assert.Contains("cmdEdit1_1", d.Do("lstFormPage", "lstFormPage", "1").Html);
+                Assert.Equal("2", d.Field("Name").Attribute("ColSpan").Value);
                 d.Do("lstFormPage", "lstFormPage", "copy");
                 Assert.Equal(new[] { "Page 1", "Second", "Copy of Page 1" }, d.Form().Pages.OrderBy(p => p.PageNum).Select(p => p.ShortName));
-                Assert.Equal("Name@1:1,1 CopyofName@3:1,1", d.Cells());
+                Assert.Equal("Name@1:1,1 Phone@2:1,1 CopyofName@3:1,1", d.Cells());
 
+                // right after the designer opens (on page 1)
+                d.Page = d.Admin.Get(WebClientSession.ModuleUrl(d.ModuleId, "Dispatcher", "mctl=edit")).AssertServed();
                 HostPage page = d.Do("lstFormPage", "lstFormPage", "delete");
-                Assert.Equal(new[] { "Page 1", "Second" }, d.Form().Pages.OrderBy(p => p.PageNum).Select(p => p.ShortName));
-                Assert.Equal("Name@1:1,1", d.Cells());
-                Assert.Contains("<option selected=\"selected\" value=\"2\">Second</option>", page.Html);
+                Assert.Equal(new[] { "Second", "Copy of Page 1" }, d.Form().Pages.OrderBy(p => p.PageNum).Select(p => p.ShortName));
+                Assert.Equal("Phone@1:1,1 CopyofName@2:1,1", d.Cells());
+                Assert.Contains("<option selected=\"selected\" value=\"1\">Second</option>", page.Html);
             }
         }
 
@@ -192,13 +199,13 @@ namespace VelsaLia.FormMaster.Tests
                 d.AddField("1_1", "Name");
                 d.AddField("1_2", "Email");
                 d.AddField("2_1", "Country", "2");
-                d.AddField("2_2", "City", "2");
                 d.AddField("3_1", "Phone");
                 d.AddRule("Name", "Email");
                 FormController form = d.Form();
                 new FormMappingController().Add(new List<FormMappingInfo> { new FormMappingInfo {
                     FormID = form.FormInfo.FormID, FormField = d.Field("Phone").Attribute("ID").Value, TableField = "Phone", DataType = "nvarchar", Length = 50, PageNum = 1 } });
-                d.Do("cmdEdit2_2");
+                d.Do("cmdAdd2_2");
+                d.Do("lstType", "lstType", "2", "txtLabel", "City", "txtFieldName", "City");
                 d.Do("chkCascadingList", "chkCascadingList", "on");
                 d.Do("cmdControlUpdate", "lstCascadeParent", d.Field("Country").Attribute("ID").Value, "txtPromptText", "Choose",
                     "txtNotFoundText", "None", "txtSelectText", "Select");
@@ -219,8 +226,8 @@ namespace VelsaLia.FormMaster.Tests
                 d.Do("cmdUpdate", "lstTableRows", "3", "lstTableColumns", "2");
                 d.AddField("1_1", "Name");
                 d.AddField("2_2", "Email");
-                d.Do("lstColSpan1_1", "lstColSpan1_1", "1;1;2");
-                d.Do("lstRowSpan2_2", "lstRowSpan2_2", "2;2;2");
+                d.Do("lstColSpan1_1_1", "lstColSpan1_1_1", "1;1;2");
+                d.Do("lstRowSpan1_2_2", "lstRowSpan1_2_2", "2;2;2");
 
                 Assert.Contains("dnnFormWarning", d.Try("cmdUpdate", "lstTableRows", "2").Html);
                 Assert.Contains("dnnFormWarning", d.Try("cmdUpdate", "lstTableRows", "3", "lstTableColumns", "1").Html);

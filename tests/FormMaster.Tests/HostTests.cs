@@ -28,6 +28,7 @@ namespace VelsaLia.FormMaster.Tests
             HostPage after = admin.PostBack(page, page.NameOf("btnCreateForm"), "Create Form").AssertServed();
             Assert.Contains("mctl=edit", after.Html);
             Assert.Contains("mid=" + moduleId, after.Url.Query);
+            Assert.DoesNotContain("FormDispatcher$mnuASPMenu", after.Html); // the headings have no URL and do not post back
 
             // Every screen of the menu opens without an error message, the report too while it has no submissions.
             var screens = new System.Collections.Generic.HashSet<string>();
