@@ -2,6 +2,7 @@
 # Serves an ASP.NET site folder on 127.0.0.1:PORT: nginx (Debian nginx-light) in front of
 # fastcgi-mono-server4 (Debian mono-fastcgi-server4) over a unix socket. Its run files (nginx conf,
 # pids, logs, socket) go to run/NAME/. "start" restarts a running one and returns once the site answers.
+# nginx declares UTF-8 on text answers without a charset, as ASP.NET does on Windows (Mono leaves it out).
 #   bash scripts/web.sh start|stop NAME SITE_DIR PORT
 set -u
 cd "$(dirname "$0")/.."
@@ -50,6 +51,7 @@ error_log $run/nginx-error.log;
 events { worker_connections 64; }
 http {
   include /etc/nginx/mime.types;
+  charset utf-8;
   access_log $run/nginx-access.log;
   client_body_temp_path $run/tmp/body;
   fastcgi_temp_path $run/tmp/fastcgi;

@@ -243,6 +243,13 @@ namespace VelsaLia.FormMaster
             {
                 _objFormCtl.CreateForm(ModuleId, container, false);
             }
+            // the page's heading (FormHeadingEdit) into the header cell the FormController leaves empty
+            Control headerCell = Utility.GetChildsRecursive(container).FirstOrDefault(c => c.ID == "tdFormMasterHeaderCell" + _objFormCtl.FormInfo.CurrentPage.PageNum);
+            XElement xHeading = XDocument.Parse(_objFormCtl.FormInfo.CurrentPage.PageData).Root.Element("Heading");
+            if (headerCell != null && xHeading != null)
+            {
+                headerCell.Controls.Add(new LiteralControl(Server.HtmlDecode(xHeading.Value)));
+            }
         }
 
         /// <summary>
@@ -423,7 +430,7 @@ namespace VelsaLia.FormMaster
                 subject = _objFormSettings.AppendToSubject ? subject + " - " + fieldSubject : fieldSubject;
             }
 
-            bool html = _objFormSettings.SendHtmlEmail;
+            bool html = _objFormSettings.SendHtmlEmail || _objFormSettings.SendMultipart;
             XDocument oMailResult = new XDocument(oFormResult);
             if (_objFormSettings.ExcludeFieldsHiddenByFieldRulesInEmails)
             {
@@ -519,8 +526,10 @@ namespace VelsaLia.FormMaster
             }
             XElement xAutoResponse = XDocument.Parse(_objFormCtl.FormInfo.FormDefinition).Root.Element("AutoResponse");
             string body = ReplaceTokens(oFormResult, xAutoResponse == null ? string.Empty : Server.HtmlDecode(xAutoResponse.Value), true);
+            string attachmentUrl = GetFileUrl(_objFormSettings.ARAttachment);
+            List<Attachment> attachments = attachmentUrl == null ? new List<Attachment>() : new List<Attachment> { new Attachment(Server.MapPath(attachmentUrl)) };
             string result = Mail.SendMail(_objFormSettings.AutoRespFromEmail, mailTo, "", "", "", MailPriority.Normal, _objFormSettings.AutoRespSubject,
-                MailFormat.Html, GetEncoding(), body, new List<Attachment>(), "", "", "", "", false);
+                MailFormat.Html, GetEncoding(), body, attachments, "", "", "", "", false);
             if (!string.IsNullOrEmpty(result))
             {
                 Skin.AddModuleMessage(this, Localization.GetString("FailedEmail", LocalResourceFile) + " " + result, ModuleMessage.ModuleMessageType.YellowWarning);

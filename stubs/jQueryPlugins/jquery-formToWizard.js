@@ -26,6 +26,7 @@
 			return ok;
 		}
 		$.fn.formToWizard = function (o) {
+			$.each(o = $.extend({}, o), function (k, v) { if (v === '') delete o[k]; }); // an empty option keeps its default
 			o = $.extend({ submitButton: '', startStep: '', validationGroup: '', stepName: '', stepClass: '', stepsClass: '', width: '', buttonType: 'Button', startText: '', nextText: 'Next', prevText: 'Back', startImg: '', nextImg: '', prevImg: '' }, o);
 			return this.each(function () {
 				var $f = $(this), $sets = $f.children('fieldset');

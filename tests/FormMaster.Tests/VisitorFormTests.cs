@@ -18,7 +18,8 @@ namespace VelsaLia.FormMaster.Tests
     // through Utility.SaveFormSettings into the host's settings file (App.config: DotNetNuke.DataFolder).
     public class VisitorFormTests
     {
-        private static readonly string MailFolder = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../../../../host/App_Data/Mail"));
+        private static readonly string HostFolder = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../../../../host"));
+        private static readonly string MailFolder = Path.Combine(HostFolder, "App_Data/Mail");
 
         [Fact]
         public void VisitorPostIsStoredAndMailedWithTheTemplate() => Site.WithModule(moduleId =>
@@ -33,10 +34,12 @@ namespace VelsaLia.FormMaster.Tests
             form = controller.FormInfo;
             form.ReplyToControl = fields[1].ID;
             controller.Update(form);
+            SetHeading(controller, 1, "<h2>Welcome</h2>");
             Utility.SaveFormSettings(moduleId, new FormSettings { TemplateType = TemplateType.Text, UseFieldForSubject = true, AppendToSubject = true, SubjectFieldValue = fields[0].ID });
 
             WebClientSession visitor = new WebClientSession();
             HostPage page = Open(visitor, moduleId);
+            Assert.Matches("<td id=\"[^\"]*tdFormMasterHeaderCell1\"><h2>Welcome</h2></td>", page.Html);
             HostPage after = Submit(visitor, page, fields, "Alice " + moduleId, "alice@example.com").AssertServed();
             Assert.Contains("Thank you", after.Text());
             Assert.Equal(new[] { "Alice " + moduleId, "alice@example.com" }, Posts(moduleId).Descendants("Answer").Select(a => a.Value));
@@ -66,10 +69,18 @@ namespace VelsaLia.FormMaster.Tests
             controller.Update(form);
             controller.UpdateFormDefinition(moduleId, new XElement("Form", new XElement("CustomTemplate", new XCData("<p>Hello [NAME] of [EMAIL]</p>")),
                 new XElement("AutoResponse", new XCData("<p>Dear [NAME], thank you.</p>"))).ToString(), 1);
+
+            // The reply's attachment is a file of the portal, as the options' link picker lists it ("FileID=N").
+            Directory.CreateDirectory(Path.Combine(HostFolder, "Portals/0"));
+            File.WriteAllText(Path.Combine(HostFolder, "Portals/0/terms.txt"), "our terms");
+            WebClientSession admin = WebClientSession.SignIn("admin", "admin");
+            HostPage options = admin.Get(WebClientSession.ModuleUrl(moduleId, "Dispatcher", "mctl=voptions")).AssertServed();
+            options = admin.PostBack(options, options.NameOf("ctlARAttachment$optType"), "F").AssertServed();
+            string termsId = Regex.Match(options.Html, "value=\"FileID=(\\d+)\"[^>]*>terms.txt</option>").Groups[1].Value;
             Utility.SaveFormSettings(moduleId, new FormSettings
             {
-                TemplateType = TemplateType.Custom, SendHtmlEmail = true, DataDirectLink = true, SendAutoResponder = true,
-                AutoRespToField = fields[1].ID, AutoRespFromEmail = "noreply@example.com", AutoRespSubject = "Thanks " + moduleId
+                TemplateType = TemplateType.Custom, SendHtmlEmail = true, SendMultipart = true, DataDirectLink = true, SendAutoResponder = true,
+                AutoRespToField = fields[1].ID, AutoRespFromEmail = "noreply@example.com", AutoRespSubject = "Thanks " + moduleId, ARAttachment = termsId
             });
 
             WebClientSession visitor = new WebClientSession();
@@ -82,15 +93,18 @@ namespace VelsaLia.FormMaster.Tests
             Assert.Matches("(?m)^From: carol@example.com", mail);
             Assert.Matches("(?m)^To: admin@example.com", mail);
             Assert.Matches("(?m)^Cc: carol@example.com", mail);
-            Assert.Matches("(?m)^Content-Type: text/html", mail);
-            Assert.Contains("Hello Carol " + moduleId + " of carol@example.com", mail);
+            Assert.Matches("(?m)^Content-Type: multipart/alternative", mail);
             int fdid = (int)Posts(moduleId).Descendants("FormDataID").Single();
-            Assert.Contains("ctl=Dispatcher&amp;mid=" + moduleId + "&amp;mctl=report&amp;fdid=" + fdid, mail);
+            Assert.StartsWith("Hello Carol " + moduleId + " of carol@example.com\r\n", Part(mail, "text/plain"));
+            Assert.Contains("fdid=" + fdid, Part(mail, "text/plain"));
+            Assert.StartsWith("<p>Hello Carol " + moduleId + " of carol@example.com</p>", Part(mail, "text/html"));
+            Assert.Contains("ctl=Dispatcher&amp;mid=" + moduleId + "&amp;mctl=report&amp;fdid=" + fdid, Part(mail, "text/html"));
 
             string response = MailFor("Thanks " + moduleId);
             Assert.Matches("(?m)^To: carol@example.com", response);
             Assert.Matches("(?m)^From: noreply@example.com", response);
-            Assert.Contains("Dear Carol " + moduleId + ", thank you.", response);
+            Assert.Equal("<p>Dear Carol " + moduleId + ", thank you.</p>", Part(response, "text/html"));
+            Assert.Contains("content-disposition: attachment; filename=terms.txt\r\n\r\n" + Convert.ToBase64String(Encoding.UTF8.GetBytes("our terms")), response);
         });
 
         [Fact]
@@ -153,6 +167,8 @@ namespace VelsaLia.FormMaster.Tests
             FormController controller = Site.AddForm(Site.NewForm(moduleId));
             FormControlInfo[] first = AddPage(controller, 1, false, "First*");
             FormControlInfo[] second = AddPage(controller, 2, true, "Second*");
+            SetHeading(controller, 1, "<h2>Welcome</h2>");
+            SetHeading(controller, 2, "<h2>Almost done</h2>");
             Utility.SaveFormSettings(moduleId, new FormSettings { ResponsiveLayout = true, WizardFinishText = "Finish" });
 
             WebClientSession visitor = new WebClientSession();
@@ -164,6 +180,8 @@ namespace VelsaLia.FormMaster.Tests
             Assert.Contains("C5SLLC_FormWizard_" + formId + "();", page.Html);
             Assert.Equal(2, Regex.Matches(page.Html, "<fieldset id=\"[^\"]*C5SLLC_Step\\d\"").Count);
             Assert.Contains("C5SLLC_MainFormTable", page.Html);
+            Assert.Matches("<div id=\"[^\"]*tdFormMasterHeaderCell1\"><h2>Welcome</h2></div>", page.Html);
+            Assert.Matches("<div id=\"[^\"]*tdFormMasterHeaderCell2\"><h2>Almost done</h2></div>", page.Html);
 
             // The responsive layout leaves the designer's button out of a wizard: the view's finish button submits.
             Assert.DoesNotContain(second[1].ID, page.Html);
@@ -246,14 +264,16 @@ namespace VelsaLia.FormMaster.Tests
 
             HostPage refused = Submit(visitor, page, fields, "").AssertServed();
             Assert.Contains("A value is required", refused.Text());
-            refused = Submit(visitor, refused, fields, "Bob").AssertServed();
+            // Text beyond ASCII comes back as typed, and is stored so.
+            refused = Submit(visitor, refused, fields, "Zoë Müller").AssertServed();
             Assert.Contains("The code you entered is not correct", refused.Text());
+            Assert.Equal("Zoë Müller", refused.FormFields()[page.NameOf(fields[0].ID)]);
             Assert.Empty(Posts(moduleId).Descendants("Answer"));
 
             string code = Regex.Match(refused.Html, "class=\"captchaText\"[^>]*>([^<]+)<").Groups[1].Value;
-            HostPage accepted = visitor.PostBack(refused, captcha, code.ToLowerInvariant(), page.NameOf(fields[0].ID), "Bob", page.NameOf(fields[1].ID), "Send");
+            HostPage accepted = visitor.PostBack(refused, captcha, code.ToLowerInvariant(), page.NameOf(fields[1].ID), "Send");
             Assert.Contains("Thank you", accepted.AssertServed().Text());
-            Assert.Equal("Bob", Posts(moduleId).Descendants("Answer").Single().Value);
+            Assert.Equal("Zoë Müller", Posts(moduleId).Descendants("Answer").Single().Value);
         });
 
         [Fact]
@@ -340,6 +360,16 @@ namespace VelsaLia.FormMaster.Tests
             return fields;
         }
 
+        // Sets a page's heading as FormHeadingEdit saves it.
+        private static void SetHeading(FormController controller, int pageNum, string html)
+        {
+            FormPageInfo page = controller.Pages.Single(p => p.PageNum == pageNum);
+            XDocument xDoc = XDocument.Parse(page.PageData);
+            xDoc.Root.Element("Heading").Add(new XCData(html));
+            page.PageData = xDoc.ToString();
+            new FormPageController().UpdateFormPage(page);
+        }
+
         // Changes a field of page 1 as the designer saves it.
         private static void ChangeField(FormController controller, string id, Action<FormControlInfo> change)
         {
@@ -416,6 +446,15 @@ namespace VelsaLia.FormMaster.Tests
             {
                 return new XElement("Report");
             }
+        }
+
+        // The body of a mail's part of the content type, its quoted-printable decoded.
+        private static string Part(string mail, string contentType)
+        {
+            Match part = Regex.Match(mail, "content-type: " + contentType + "[^\r\n]*\r\ncontent-transfer-encoding: quoted-printable\r\n\r\n(.*?)\r\n--", RegexOptions.Singleline);
+            Assert.True(part.Success, "no " + contentType + " part in " + mail);
+            string bytes = Regex.Replace(part.Groups[1].Value.Replace("=\r\n", ""), "=([0-9A-F]{2})", m => ((char)Convert.ToByte(m.Groups[1].Value, 16)).ToString());
+            return Encoding.UTF8.GetString(Encoding.GetEncoding("iso-8859-1").GetBytes(bytes));
         }
 
         // The mail dropped into the host's mail folder that holds the text.

@@ -6,13 +6,15 @@ using System.Linq;
 using System.Net;
 using System.Text;
 using System.Text.RegularExpressions;
+using System.Web;
 using Xunit;
 
 namespace VelsaLia.FormMaster.Tests
 {
     // One browser's session with the example host (host/, served on 127.0.0.1:8080 by scripts/services.sh):
     // its cookies (the forms sign-in), a browser's User-Agent (the module reads it), redirects followed, and
-    // pages posted back as a browser posts them, with every field of the form and its hidden state.
+    // pages posted back as a browser posts them, with every field of the form and its hidden state, in the
+    // charset the page declares (windows-1252 when it declares none, as browsers take such a page).
     internal sealed class WebClientSession
     {
         public static readonly Uri Host = new Uri("http://127.0.0.1:8080/");
@@ -63,17 +65,18 @@ namespace VelsaLia.FormMaster.Tests
             }
             Dictionary<string, string> form = page.FormTag();
             Uri action = new Uri(page.Url, form.ContainsKey("action") ? WebUtility.HtmlDecode(form["action"]) : page.Url.ToString());
+            Encoding encoding = page.Encoding;
             bool multipart = (files != null && files.Count > 0)
                 || (form.ContainsKey("enctype") && form["enctype"].Equals("multipart/form-data", StringComparison.OrdinalIgnoreCase));
             if (!multipart)
             {
                 string body = string.Join("&", fields.AllKeys.SelectMany(k => fields.GetValues(k)
-                    .Select(v => Uri.EscapeDataString(k) + "=" + Uri.EscapeDataString(v))));
-                return Send(action, "POST", "application/x-www-form-urlencoded", Encoding.UTF8.GetBytes(body));
+                    .Select(v => HttpUtility.UrlEncode(k, encoding) + "=" + HttpUtility.UrlEncode(v, encoding))));
+                return Send(action, "POST", "application/x-www-form-urlencoded", Encoding.ASCII.GetBytes(body));
             }
             string boundary = "----boundary" + Guid.NewGuid().ToString("N");
             MemoryStream stream = new MemoryStream();
-            Action<string> write = s => { byte[] b = Encoding.UTF8.GetBytes(s); stream.Write(b, 0, b.Length); };
+            Action<string> write = s => { byte[] b = encoding.GetBytes(s); stream.Write(b, 0, b.Length); };
             foreach (string key in fields.AllKeys)
             {
                 foreach (string value in fields.GetValues(key))
@@ -135,7 +138,7 @@ namespace VelsaLia.FormMaster.Tests
                         body = null;
                         continue;
                     }
-                    using (StreamReader reader = new StreamReader(response.GetResponseStream(), Encoding.UTF8))
+                    using (StreamReader reader = new StreamReader(response.GetResponseStream(), new HostPage(url, status, "", response.Headers).Encoding))
                     {
                         return new HostPage(url, status, reader.ReadToEnd(), response.Headers);
                     }
@@ -158,6 +161,16 @@ namespace VelsaLia.FormMaster.Tests
             StatusCode = statusCode;
             Html = html;
             Headers = headers ?? new WebHeaderCollection();
+        }
+
+        // The charset the page declares, else windows-1252, as a browser reads a page that declares none.
+        public Encoding Encoding
+        {
+            get
+            {
+                string charset = Regex.Match(Headers["Content-Type"] ?? "", "charset=([^;\\s]+)").Groups[1].Value;
+                return Encoding.GetEncoding(charset == "" ? "windows-1252" : charset);
+            }
         }
 
         // Fails unless the page was served (200) with no error: no server error page, no module error message.

@@ -5,9 +5,11 @@ using System;
 using System.Collections.Generic;
 using System.Configuration;
 using System.Linq;
+using System.Net;
 using System.Net.Configuration;
 using System.Net.Mail;
 using System.Text;
+using System.Text.RegularExpressions;
 
 namespace DotNetNuke.Services.Mail
 {
@@ -43,8 +45,9 @@ namespace DotNetNuke.Services.Mail
                     message.Priority = priority == MailPriority.High ? System.Net.Mail.MailPriority.High
                         : priority == MailPriority.Low ? System.Net.Mail.MailPriority.Low : System.Net.Mail.MailPriority.Normal;
                     message.Subject = subject ?? "";
-                    message.Body = body ?? "";
-                    message.IsBodyHtml = bodyFormat == MailFormat.Html;
+                    // as the host sends it, an HTML body goes with a text part: the text as the body, the HTML as its alternate view
+                    message.Body = bodyFormat == MailFormat.Html ? ConvertToText(body ?? "") : body ?? "";
+                    if (bodyFormat == MailFormat.Html) message.AlternateViews.Add(AlternateView.CreateAlternateViewFromString(body ?? "", bodyEncoding, "text/html"));
                     if (bodyEncoding != null)
                     {
                         message.BodyEncoding = bodyEncoding;
@@ -75,6 +78,15 @@ namespace DotNetNuke.Services.Mail
             {
                 return exc.Message;
             }
+        }
+
+        /// <summary>The text of an HTML body: white space collapsed as HTML shows it, a line break or the end of a block
+        /// a new line, other tags a space, entities decoded.</summary>
+        private static string ConvertToText(string html)
+        {
+            string text = Regex.Replace(Regex.Replace(html, @"\s+", " "), @"<br\s*/?>|</(p|div|tr|h\d)>", "\n", RegexOptions.IgnoreCase);
+            text = Regex.Replace(Regex.Replace(text, "<[^>]*>", " "), " {2,}", " ");
+            return WebUtility.HtmlDecode(Regex.Replace(text, " ?\n ?", Environment.NewLine)).Trim();
         }
 
         private static void AddAddresses(MailAddressCollection addresses, string list)
