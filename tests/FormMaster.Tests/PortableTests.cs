@@ -6,8 +6,8 @@ using Xunit;
 
 namespace VelsaLia.FormMaster.Tests
 {
-    // The module's content as the host moves it (FormDataController as IPortable): ExportModule of one module,
-    // ImportModule of that text into another, in-process as the host calls them.
+    // The module's content as the host moves it (FormDataController as IPortable): the administrator exports one
+    // module (ctl=ExportModule) and imports that text into another (ctl=ImportModule), through HTTP requests to the host.
     public class PortableTests
     {
         [Fact]
@@ -35,9 +35,7 @@ namespace VelsaLia.FormMaster.Tests
                     FormID = formId, FormField = "Region", TableField = "RegionCode", DataType = "nvarchar", Length = 20, Nullable = true, PageNum = 1
                 } });
 
-                Site.Request();
-                string content = ((DotNetNuke.Entities.Modules.IPortable)new FormDataController()).ExportModule(moduleId);
-                ((DotNetNuke.Entities.Modules.IPortable)new FormDataController()).ImportModule(copyId, content, "01.00.00", 2);
+                Copy(moduleId, copyId);
 
                 FormController copy = new FormController(copyId);
                 Assert.NotEqual(formId, copy.FormInfo.FormID);
@@ -75,9 +73,7 @@ namespace VelsaLia.FormMaster.Tests
                 int oldFormId = Site.AddForm(old).FormInfo.FormID;
                 new FormFieldRulesController().Add(new FormFieldRulesInfo(0, oldFormId, "ctl_x", "X", "1", 2, "ctl_y"));
 
-                Site.Request();
-                string content = new FormDataController().ExportModule(moduleId);
-                new FormDataController().ImportModule(targetId, content, "01.00.00", 2);
+                Copy(moduleId, targetId);
 
                 FormController target = new FormController(targetId);
                 Assert.Equal(oldFormId, target.FormInfo.FormID);
@@ -91,6 +87,20 @@ namespace VelsaLia.FormMaster.Tests
                 Site.DeleteForm(moduleId);
                 Site.DeleteForm(targetId);
             }
+        }
+
+        // Exports module from and imports the content into module to as the administrator does in a browser.
+        private static void Copy(int from, int to)
+        {
+            string export = WebClientSession.ModuleUrl(from, "ExportModule");
+            Assert.EndsWith("/Login.aspx", new WebClientSession().Get(export).Url.AbsolutePath);
+            WebClientSession admin = WebClientSession.SignIn("admin", "admin");
+            HostPage exported = admin.Get(export).AssertServed();
+            string content = exported.FormFields()[exported.NameOf("txtContent")];
+            HostPage import = admin.Get(WebClientSession.ModuleUrl(to, "ImportModule")).AssertServed();
+            HostPage imported = admin.PostBack(import, import.NameOf("txtContent"), content, import.NameOf("cmdImport"), "Import").AssertServed();
+            Assert.Contains("Imported into module " + to, imported.Html);
+            Site.Request();
         }
     }
 }

@@ -2,7 +2,8 @@
 // The manifest is the file named by appSetting "DotNetNuke.ModuleManifest" (a virtual path such as
 // "~/DesktopModules/Name/Name.dnn"). Each element holding <moduleControls> is one module definition, numbered
 // from 1 in document order (ModuleDefID); each <moduleControl> gives <controlKey>, <controlSrc>, <controlTitle>,
-// <controlType> and <supportsPartialRendering> (true/false).
+// <controlType> and <supportsPartialRendering> (true/false); the <businessControllerClass> around a definition names its
+// business controller class.
 using System;
 using System.Collections.Generic;
 using System.IO;
@@ -33,11 +34,8 @@ namespace DotNetNuke.Entities.Modules
         public static List<ModuleControlInfo> GetModuleControls()
         {
             var controls = new List<ModuleControlInfo>();
-            string path = HostData.MapPath(HostData.Setting("DotNetNuke.ModuleManifest", ""));
-            if (string.IsNullOrEmpty(path) || !File.Exists(path)) return controls;
-            XDocument manifest = XDocument.Load(path);
             int defId = 0;
-            foreach (XElement list in manifest.Descendants().Where(e => e.Name.LocalName == "moduleControls"))
+            foreach (XElement list in Definitions())
             {
                 defId++;
                 foreach (XElement control in list.Elements().Where(e => e.Name.LocalName == "moduleControl"))
@@ -54,6 +52,20 @@ namespace DotNetNuke.Entities.Modules
                 }
             }
             return controls;
+        }
+
+        /// <summary>The business controller class ("Type, Assembly") of a module definition, or null.</summary>
+        public static string GetBusinessControllerClass(int moduleDefID)
+        {
+            XElement list = Definitions().ElementAtOrDefault(moduleDefID - 1);
+            return list == null ? null : list.Ancestors().Select(a => Child(a, "businessControllerClass")).FirstOrDefault(c => c != "");
+        }
+
+        private static IEnumerable<XElement> Definitions()
+        {
+            string path = HostData.MapPath(HostData.Setting("DotNetNuke.ModuleManifest", ""));
+            if (string.IsNullOrEmpty(path) || !File.Exists(path)) return new XElement[0];
+            return XDocument.Load(path).Descendants().Where(e => e.Name.LocalName == "moduleControls");
         }
 
         private static string Child(XElement element, string name)
