@@ -462,7 +462,7 @@ namespace VelsaLia.FormMaster
             }
 
             string result = Mail.SendMail(mailFrom, mailTo, cc, objFormInfo.BccAddress, replyTo, MailPriority.Normal, subject,
-                html ? MailFormat.Html : MailFormat.Text, GetEncoding(), body, attachments, "", "", "", "", false);
+                _objFormSettings.SendMultipart ? MailFormat.Multipart : html ? MailFormat.Html : MailFormat.Text, GetEncoding(), body, attachments, "", "", "", "", false);
             if (!string.IsNullOrEmpty(result))
             {
                 Skin.AddModuleMessage(this, Localization.GetString("FailedEmail", LocalResourceFile) + " " + result, ModuleMessage.ModuleMessageType.YellowWarning);

@@ -103,7 +103,7 @@ namespace VelsaLia.FormMaster.Tests
             string response = MailFor("Thanks " + moduleId);
             Assert.Matches("(?m)^To: carol@example.com", response);
             Assert.Matches("(?m)^From: noreply@example.com", response);
-            Assert.Equal("<p>Dear Carol " + moduleId + ", thank you.</p>", Part(response, "text/html"));
+            Assert.Contains("<p>Dear Carol " + moduleId + ", thank you.</p>", response);
             Assert.Contains("content-disposition: attachment; filename=terms.txt\r\n\r\n" + Convert.ToBase64String(Encoding.UTF8.GetBytes("our terms")), response);
         });
 

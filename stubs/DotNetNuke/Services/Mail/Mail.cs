@@ -16,7 +16,8 @@ namespace DotNetNuke.Services.Mail
     public enum MailFormat
     {
         Text,
-        Html
+        Html,
+        Multipart // an HTML body sent with a text part (the module's Multipart Email setting)
     }
 
     public enum MailPriority
@@ -45,9 +46,15 @@ namespace DotNetNuke.Services.Mail
                     message.Priority = priority == MailPriority.High ? System.Net.Mail.MailPriority.High
                         : priority == MailPriority.Low ? System.Net.Mail.MailPriority.Low : System.Net.Mail.MailPriority.Normal;
                     message.Subject = subject ?? "";
-                    // as the host sends it, an HTML body goes with a text part: the text as the body, the HTML as its alternate view
-                    message.Body = bodyFormat == MailFormat.Html ? ConvertToText(body ?? "") : body ?? "";
-                    if (bodyFormat == MailFormat.Html) message.AlternateViews.Add(AlternateView.CreateAlternateViewFromString(body ?? "", bodyEncoding, "text/html"));
+                    message.Body = body ?? "";
+                    message.IsBodyHtml = bodyFormat == MailFormat.Html;
+                    if (bodyFormat == MailFormat.Multipart)
+                    {
+                        // the text as the body (UTF-8 unless given: Mono would send it as us-ascii), the HTML as its alternate view
+                        message.Body = ConvertToText(message.Body);
+                        message.BodyEncoding = Encoding.UTF8;
+                        message.AlternateViews.Add(AlternateView.CreateAlternateViewFromString(body, bodyEncoding, "text/html"));
+                    }
                     if (bodyEncoding != null)
                     {
                         message.BodyEncoding = bodyEncoding;
