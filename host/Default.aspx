@@ -1,7 +1,7 @@
 <%@ Page Language="C#" AutoEventWireup="false" Inherits="VelsaLia.Host.DefaultPage" %>
 <!DOCTYPE html>
 <html>
-<head runat="server">
+<head id="Head" runat="server">
   <title>FormMaster example host</title>
   <asp:PlaceHolder ID="ClientDependencyHeadCss" runat="server" />
 </head>

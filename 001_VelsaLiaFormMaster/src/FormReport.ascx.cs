@@ -175,7 +175,7 @@ namespace VelsaLia.FormMaster
                 _validationGroup = _objFormCtl.FormInfo.ValidationGroup;
 
                 _isMultiPage = true;
-                phForm.CssClass = string.Format("PELNEREL_wizard_{0}", _objFormInfo.FormID);
+                phForm.CssClass = string.Format("C5SLLC_wizard_{0}", _objFormInfo.FormID);
 
                 // Set the width of the panel that contains the wizard
                 if (!string.IsNullOrWhiteSpace(_objFormSettings.TableWidth))
@@ -1040,6 +1040,9 @@ namespace VelsaLia.FormMaster
                     locSkinText = argExc.Message;
                 }
                 Skin.AddModuleMessage(LoaderCtl, locSkinText, ModuleMessage.ModuleMessageType.YellowWarning);
+                dgFormReport.DataSource = new DataTable();
+                dgFormReport.VirtualItemCount = 0;
+                dgFormReport.DataBind();
             }
             catch (SqlException exc)
             {

@@ -32,6 +32,7 @@ namespace VelsaLia.FormMaster.Tests
             HostPage none = admin.PostBack(list, Report + "txtStartDate", yesterday, Report + "txtEndDate", yesterday,
                 "__EVENTTARGET", Report + "cmdView", "__EVENTARGUMENT", "").AssertServed();
             Assert.Contains("There are no submissions in this date range.", none.Text());
+            Assert.Empty(Column(none, "Name"));
 
             HostPage one = admin.Get(ReportUrl(moduleId, "fdid=" + bob)).AssertServed();
             Assert.Equal(new[] { "Bob" }, Column(one, "Name"));
@@ -108,6 +109,9 @@ namespace VelsaLia.FormMaster.Tests
             HostPage edit = admin.PostBack(report, "__EVENTTARGET", Report + "dgFormReport$r1$edit", "__EVENTARGUMENT", "").AssertServed();
             string nameField = edit.NameOf(ControlId(controller, "Name"));
             Assert.Equal("Bob", edit.FormFields()[nameField]);
+            // shown as a wizard: its script in the page's head, the panel under the class the wizard script selects
+            Assert.Contains("assets/js/jquery-formToWizard.js", edit.Html);
+            Assert.Contains("class=\"C5SLLC_wizard_" + controller.FormInfo.FormID + "\"", edit.Html);
             var upload = new Dictionary<string, KeyValuePair<string, byte[]>>
             {
                 { Report + ControlId(controller, "CV"), new KeyValuePair<string, byte[]>("cv.txt", Encoding.ASCII.GetBytes("Bob's CV")) }
@@ -171,6 +175,7 @@ namespace VelsaLia.FormMaster.Tests
                 HostPage after = admin.PostBack(report, Report + "txtStartDate", today, Report + "txtEndDate", today,
                     "__EVENTTARGET", Report + "cmdDelete", "__EVENTARGUMENT", "");
                 Assert.Equal(200, after.StatusCode);
+                Assert.Empty(Column(after, "Name"));
                 Assert.All(ids, id => Assert.Null(posts.Get(id, moduleId)));
                 Assert.Empty(files.GetByFormData(ids[0]));
                 Assert.NotNull(posts.Get(kept, otherModuleId));
