@@ -50,15 +50,7 @@ namespace Telerik.Web.UI
 
     public class GridBoundColumn : GridColumn
     {
-        private string _sortExpression;
-
         public string DataField { get; set; }
-
-        public string SortExpression
-        {
-            get { return _sortExpression ?? DataField; }
-            set { _sortExpression = value; }
-        }
 
         // The data column's type (numbers go to ExcelML as numbers); string when not known.
         internal Type DataType { get; set; }
@@ -70,7 +62,7 @@ namespace Telerik.Web.UI
 
         internal override string SortField
         {
-            get { return SortExpression; }
+            get { return DataField; }
         }
 
         internal override bool IsDataColumn
@@ -96,7 +88,6 @@ namespace Telerik.Web.UI
     {
         public string Text { get; set; }
         public string CommandName { get; set; }
-        public string CommandArgument { get; set; }
 
         internal override string DefaultUniqueName
         {
@@ -113,7 +104,6 @@ namespace Telerik.Web.UI
             {
                 link.Text = Text ?? CommandName;
                 link.CommandName = CommandName;
-                link.CommandArgument = CommandArgument;
             }
         }
     }

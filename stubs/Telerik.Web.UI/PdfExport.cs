@@ -24,17 +24,6 @@ namespace Telerik.Web.UI
             document.Info.Author = settings.Author ?? string.Empty;
             document.Info.Creator = settings.Creator ?? string.Empty;
             if (!string.IsNullOrEmpty(settings.Producer)) document.Info.Elements.SetString("/Producer", settings.Producer);
-            if (!(settings.AllowAdd && settings.AllowCopy && settings.AllowModify && settings.AllowPrinting))
-            {
-                // Permissions hold only in an encrypted file: an owner password no one knows locks them.
-                document.SecuritySettings.OwnerPassword = Guid.NewGuid().ToString("N");
-                document.SecuritySettings.PermitAnnotations = settings.AllowAdd;
-                document.SecuritySettings.PermitFormsFill = settings.AllowAdd;
-                document.SecuritySettings.PermitExtractContent = settings.AllowCopy;
-                document.SecuritySettings.PermitModifyDocument = settings.AllowModify;
-                document.SecuritySettings.PermitPrint = settings.AllowPrinting;
-                document.SecuritySettings.PermitFullQualityPrint = settings.AllowPrinting;
-            }
 
             XPdfFontOptions options = new XPdfFontOptions(PdfFontEncoding.Unicode);
             XFont font = new XFont(PdfFontResolver.FamilyName, FontSize, XFontStyle.Regular, options);

@@ -1,6 +1,6 @@
 // Stand-in for Telerik.Web.UI's RadDatePicker: a date field rendered as a text input (or a browser date
 // input when the page sets the attribute type="date"), read back on postback. SelectedDate is null
-// when the field is empty, not a date, or outside MinDate..MaxDate.
+// when the field is empty, not a date, or before MinDate.
 
 using System;
 using System.Collections.Specialized;
@@ -33,12 +33,6 @@ namespace Telerik.Web.UI
         {
             get { object o = ViewState["MinDate"]; return o == null ? new DateTime(1980, 1, 1) : (DateTime)o; }
             set { ViewState["MinDate"] = value; }
-        }
-
-        public DateTime MaxDate
-        {
-            get { object o = ViewState["MaxDate"]; return o == null ? new DateTime(2099, 12, 31) : (DateTime)o; }
-            set { ViewState["MaxDate"] = value; }
         }
 
         // What validators read: the date as yyyy-MM-dd (which a CompareValidator of Type Date takes), or empty.
@@ -78,7 +72,6 @@ namespace Telerik.Web.UI
             if (browserDate)
             {
                 writer.AddAttribute("min", MinDate.ToString(IsoFormat, CultureInfo.InvariantCulture));
-                writer.AddAttribute("max", MaxDate.ToString(IsoFormat, CultureInfo.InvariantCulture));
             }
             base.AddAttributesToRender(writer);
         }
@@ -106,7 +99,7 @@ namespace Telerik.Web.UI
             {
                 return null;
             }
-            if (value < MinDate || value > MaxDate) return null;
+            if (value < MinDate) return null;
             return value;
         }
     }

@@ -1,6 +1,6 @@
 // Stand-in for Telerik.Web.UI's RadGrid: a data grid that makes its columns from the data (or takes
 // them from the markup), pages (also with custom paging: the data source holds one page and
-// VirtualItemCount the total), sorts by its sort expressions, raises NeedDataSource, ItemCreated,
+// VirtualItemCount the total), sorts by its sort expressions, raises NeedDataSource,
 // ItemDataBound and the Edit, Delete, Sort and Page commands from the links and buttons it renders,
 // keeps its rows in view state across postbacks, and exports to Excel, CSV, Word and PDF.
 
@@ -137,9 +137,7 @@ namespace Telerik.Web.UI
         #region Events
 
         public event GridNeedDataSourceEventHandler NeedDataSource;
-        public event GridItemEventHandler ItemCreated;
         public event GridItemEventHandler ItemDataBound;
-        public event GridCommandEventHandler ItemCommand;
         public event GridCommandEventHandler EditCommand;
         public event GridCommandEventHandler DeleteCommand;
         public event GridSortCommandEventHandler SortCommand;
@@ -152,19 +150,9 @@ namespace Telerik.Web.UI
             if (NeedDataSource != null) NeedDataSource(this, e);
         }
 
-        protected virtual void OnItemCreated(GridItemEventArgs e)
-        {
-            if (ItemCreated != null) ItemCreated(this, e);
-        }
-
         protected virtual void OnItemDataBound(GridItemEventArgs e)
         {
             if (ItemDataBound != null) ItemDataBound(this, e);
-        }
-
-        protected virtual void OnItemCommand(GridCommandEventArgs e)
-        {
-            if (ItemCommand != null) ItemCommand(this, e);
         }
 
         internal void OnGridExporting(GridExportingArgs e)
@@ -181,11 +169,6 @@ namespace Telerik.Web.UI
 
         #region Binding
 
-        public void Rebind()
-        {
-            Rebind(GridRebindReason.ExplicitRebind);
-        }
-
         private void Rebind(GridRebindReason reason)
         {
             OnNeedDataSource(new GridNeedDataSourceEventArgs(reason));
@@ -198,7 +181,7 @@ namespace Telerik.Web.UI
             _bindCount++;
             _needRebind = false;
 
-            System.Collections.IEnumerable data = DataItemAccess.ToEnumerable(_dataSource);
+            System.Data.DataView data = DataItemAccess.ToView(_dataSource);
             List<GridBoundColumn> previous = _autoColumns;
             _autoColumns = new List<GridBoundColumn>();
             if (AutoGenerateColumns)
@@ -332,7 +315,6 @@ namespace Telerik.Web.UI
 
         private void RaiseItemEvents(GridItem item, bool dataBinding)
         {
-            OnItemCreated(new GridItemEventArgs(item));
             if (dataBinding) OnItemDataBound(new GridItemEventArgs(item));
         }
 
@@ -450,9 +432,6 @@ namespace Telerik.Web.UI
             {
                 args = pageArgs = new GridPageChangedEventArgs(e.Item, e.CommandSource, e, NewPageIndex(argument));
             }
-
-            OnItemCommand(args);
-            if (args.Canceled) return;
 
             bool rebind = false;
             switch (name)

@@ -85,7 +85,6 @@ namespace Telerik.Web.UI
         private Unit _pageBottomMargin = Unit.Pixel(48);
         private Unit _pageLeftMargin = Unit.Pixel(48);
         private Unit _pageRightMargin = Unit.Pixel(48);
-        private bool _allowAdd = true, _allowCopy = true, _allowModify = true, _allowPrinting = true;
 
         public Unit PageWidth { get { return _pageWidth; } set { _pageWidth = value; } }
         public Unit PageHeight { get { return _pageHeight; } set { _pageHeight = value; } }
@@ -100,10 +99,11 @@ namespace Telerik.Web.UI
         public string Creator { get; set; }
         public string Producer { get; set; }
 
-        public bool AllowAdd { get { return _allowAdd; } set { _allowAdd = value; } }
-        public bool AllowCopy { get { return _allowCopy; } set { _allowCopy = value; } }
-        public bool AllowModify { get { return _allowModify; } set { _allowModify = value; } }
-        public bool AllowPrinting { get { return _allowPrinting; } set { _allowPrinting = value; } }
+        // set by the module (all allowed), not read: the export locks nothing
+        public bool AllowAdd { get; set; }
+        public bool AllowCopy { get; set; }
+        public bool AllowModify { get; set; }
+        public bool AllowPrinting { get; set; }
 
         public FontType FontType { get; set; }
     }

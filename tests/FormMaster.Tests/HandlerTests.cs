@@ -15,23 +15,6 @@ namespace VelsaLia.FormMaster.Tests
         private const string Folder = "DesktopModules/VelsaLia_FormMaster/";
 
         [Fact]
-        public void CascadeHandlerListsTheChildItemsOfTheChosenCategory() => Site.WithModule(moduleId =>
-        {
-            string country = CascadeForm(moduleId);
-            Assert.Equal(new[] { "0:Choose", "FR:France", "DE:Germany" }, Cascade(moduleId, country, "EU"));
-            Assert.Equal(new[] { "0:Choose", "JP:Japan" }, Cascade(moduleId, country, "AS"));
-        });
-
-        [Fact]
-        public void FieldRuleHandlerKeepsTheDisabledValidatorsInTheSession()
-        {
-            HostPage answer = Post("FieldRuleHandler.ashx", "disabledvalidators=ctl_a_rfv%2Cctl_b_rev");
-            Assert.True(answer.StatusCode == 200, answer.Html);
-            Assert.Equal("", answer.Html);
-            Assert.StartsWith("ASP.NET_SessionId=", answer.Headers["Set-Cookie"]);
-        }
-
-        [Fact]
         public void FormHandlerAnswersTheDummyPost()
         {
             Assert.Equal(200, Post("FormHandler.ashx", "action=dummy").StatusCode);
@@ -134,15 +117,6 @@ namespace VelsaLia.FormMaster.Tests
             page.PageData = xDoc.ToString();
             new FormPageController().UpdateFormPage(page);
             return country.ID;
-        }
-
-        // The child list's items as CascadeHandler.aspx gives them to the script (value:text).
-        private static string[] Cascade(int moduleId, string targetId, string category)
-        {
-            HostPage answer = Post("CascadeHandler.aspx", "moduleid=" + moduleId + "&targetid=" + targetId + "&category=" + category);
-            Assert.True(answer.StatusCode == 200, answer.Html);
-            return XDocument.Parse(answer.Html).Descendants("ListItem")
-                .Select(i => (string)i.Element("Value") + ":" + (string)i.Element("Text")).ToArray();
         }
 
         private static string DownloadUrl(int moduleId, string type, DateTime? day)

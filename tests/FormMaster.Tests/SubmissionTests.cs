@@ -2,7 +2,6 @@ using System;
 using System.Data;
 using System.Linq;
 using System.Threading;
-using System.Xml.Linq;
 using VelsaLia.FormMaster.Business;
 using Xunit;
 
@@ -13,29 +12,6 @@ namespace VelsaLia.FormMaster.Tests
     // and the number of posts in the date range (second result set), which List hands on in the "Records" table.
     public class SubmissionTests
     {
-        [Fact]
-        public void PostsListPageByPageWithTheirTotal() => Site.WithModule(moduleId =>
-        {
-            FormInfo form = Site.AddForm(Site.NewForm(moduleId)).FormInfo;
-            FormDataController posts = new FormDataController();
-            int[] ids = { posts.Add(Site.NewPost(form, "Ann")), posts.Add(Site.NewPost(form, "Bob")), posts.Add(Site.NewPost(form, "Cy")) };
-
-            // The report's range is whole days around now (the database's clock: the form's creation date).
-            DateTime from = form.CreatedDate.Date, to = form.CreatedDate.Date.AddDays(2).AddSeconds(-1);
-            DataSet page1 = List(moduleId, from, to, 1, 2);
-            Assert.Equal(new[] { ids[0], ids[1] }, PostIds(page1));
-            Assert.Equal(new[] { "Ann", "Bob" }, page1.Tables[0].Rows.Cast<DataRow>().Select(r => (string)r["Name"]));
-            Assert.Equal(3, Total(page1));
-            DataSet page2 = List(moduleId, from, to, 2, 2);
-            Assert.Equal(new[] { ids[2] }, PostIds(page2));
-            Assert.Equal(3, Total(page2));
-
-            FormDataInfo stored = posts.Get(ids[1], moduleId);
-            Assert.Equal(form.FormID, stored.FormID);
-            Assert.Equal("Bob", XElement.Parse(stored.FormData).Descendants("Answer").Single().Value);
-            Assert.Null(posts.Get(ids[1], Site.NewModuleId()));
-        });
-
         [Fact]
         public void DateRangeLimitsPostsAndTotal()
         {
@@ -61,6 +37,8 @@ namespace VelsaLia.FormMaster.Tests
                 Assert.Equal(new[] { early, late }, PostIds(List(moduleId, between.AddDays(-1), between.AddDays(1), 1, 10)));
                 ArgumentException none = Assert.Throws<ArgumentException>(() => List(moduleId, between.AddDays(-10), between.AddDays(-9), 1, 10));
                 Assert.Equal("NoDataAvailable", none.Message);
+                // A post is read within its own module only.
+                Assert.Null(posts.Get(late, clockModuleId));
             }
             finally
             {

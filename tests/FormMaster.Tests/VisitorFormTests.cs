@@ -191,6 +191,13 @@ namespace VelsaLia.FormMaster.Tests
             HostPage after = visitor.PostBack(page, page.NameOf(first[0].ID), "one", page.NameOf(second[0].ID), "two", page.NameOf("cmdSubmit"), "Finish");
             Assert.Contains("Thank you", after.AssertServed().Text());
             Assert.Equal(new[] { "one", "two" }, Posts(moduleId).Descendants("Answer").Select(a => a.Value));
+
+            // A wizard has no hidden list of the validators the field rules switched off: the rules' script sends it to
+            // FieldRuleHandler.ashx, the session keeps it, and the next post may leave that field empty.
+            Assert.Equal(200, visitor.Post("DesktopModules/VelsaLia_FormMaster/FieldRuleHandler.ashx", "application/x-www-form-urlencoded",
+                "disabledvalidators=FormMasterView_" + second[0].Validators[0].ID).StatusCode);
+            Assert.Contains("Thank you", visitor.PostBack(page, page.NameOf(first[0].ID), "three", page.NameOf("cmdSubmit"), "Finish").AssertServed().Text());
+            Assert.Equal(2, Posts(moduleId).Elements("Post").Count());
         });
 
         [Fact]
@@ -420,7 +427,6 @@ namespace VelsaLia.FormMaster.Tests
             }
         }
 
-        // Runs a test with a module of its own; its form is deleted afterwards.
         // The visitor's form of the module.
         private static HostPage Open(WebClientSession session, int moduleId)
         {

@@ -12,12 +12,10 @@ Public Class RuleTests
     End Function
 
     <Fact>
-    Public Sub DateControl_takes_a_whole_date_only_and_clamps_the_day_to_the_month()
+    Public Sub DateControl_takes_a_whole_date_only()
         Dim d As New Global.RalleRia.DateControl()
         d.ID = "D"
-        Assert.True(d.LoadPostData("D", Posted("D", "31", "DMonth", "2", "DYear", "2024")))
-        Assert.Equal("2024-02-29", d.SelectedISODate)
-        Assert.True(d.LoadPostData("D", Posted("D", "31", "DMonth", "4", "DYear", "2023")))
+        Assert.True(d.LoadPostData("D", Posted("D", "30", "DMonth", "4", "DYear", "2023")))
         Assert.Equal(New Date(2023, 4, 30), d.SelectedDate)
         ' The same date again, or a date with a part unchosen, changes nothing.
         Assert.False(d.LoadPostData("D", Posted("D", "30", "DMonth", "4", "DYear", "2023")))

@@ -23,12 +23,6 @@ namespace DotNetNuke.Entities.Modules
         /// <summary>The module definition: its position (from 1) in the host's module manifest.</summary>
         public int ModuleDefID { get; set; }
         public string ModuleTitle { get; set; }
-
-        /// <summary>The module's stored settings (name to value).</summary>
-        public Hashtable ModuleSettings
-        {
-            get { return new ModuleController().GetModuleSettings(ModuleID); }
-        }
     }
 
     public class ModuleController

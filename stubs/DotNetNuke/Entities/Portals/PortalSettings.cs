@@ -1,5 +1,5 @@
 // Stand-in for the CMS host's API: the one portal of the host. Its settings are web.config appSettings:
-// "DotNetNuke.PortalName", "DotNetNuke.PortalEmail" (default: the first administrator's e-mail) and
+// "DotNetNuke.PortalEmail" (default: the first administrator's e-mail) and
 // "DotNetNuke.HomeDirectory" (the portal's file folder under the site, default "Portals/0/").
 using System.Linq;
 using DotNetNuke.Common;
@@ -10,11 +10,6 @@ namespace DotNetNuke.Entities.Portals
 {
     public class PortalSettings
     {
-        public PortalSettings()
-            : this(0)
-        {
-        }
-
         public PortalSettings(int portalId)
         {
             PortalId = portalId;
@@ -26,11 +21,6 @@ namespace DotNetNuke.Entities.Portals
         }
 
         public int PortalId { get; private set; }
-
-        public string PortalName
-        {
-            get { return HostData.Setting("DotNetNuke.PortalName", "Portal"); }
-        }
 
         /// <summary>The portal's file folder as a virtual path ending in "/" (e.g. "/Portals/0/").</summary>
         public string HomeDirectory

@@ -11,7 +11,6 @@ namespace DotNetNuke.Security.Permissions
 {
     public class ModulePermissionInfo
     {
-        public int ModuleID { get; set; }
         public string PermissionKey { get; set; }
         public string RoleName { get; set; }
         public int UserID { get; set; }
@@ -27,8 +26,8 @@ namespace DotNetNuke.Security.Permissions
         public static ModulePermissionCollection GetModulePermissions(int moduleId, int tabId)
         {
             var permissions = new ModulePermissionCollection();
-            Add(permissions, moduleId, "VIEW", HostData.Setting("DotNetNuke.ModuleViewRoles", "All Users"));
-            Add(permissions, moduleId, "EDIT", HostData.Setting("DotNetNuke.ModuleEditRoles", "Administrators"));
+            Add(permissions, "VIEW", HostData.Setting("DotNetNuke.ModuleViewRoles", "All Users"));
+            Add(permissions, "EDIT", HostData.Setting("DotNetNuke.ModuleEditRoles", "Administrators"));
             return permissions;
         }
 
@@ -39,10 +38,6 @@ namespace DotNetNuke.Security.Permissions
             if (user.IsSuperUser) return true;
             switch (accessLevel)
             {
-                case SecurityAccessLevel.Anonymous:
-                    return true;
-                case SecurityAccessLevel.Host:
-                    return false;
                 case SecurityAccessLevel.Admin:
                     return user.IsInRole("Administrators");
                 case SecurityAccessLevel.View:
@@ -61,13 +56,12 @@ namespace DotNetNuke.Security.Permissions
                 && ((p.UserID != Null.NullInteger && p.UserID == user.UserID) || (p.RoleName != null && user.IsInRole(p.RoleName))));
         }
 
-        private static void Add(ModulePermissionCollection permissions, int moduleId, string key, string roles)
+        private static void Add(ModulePermissionCollection permissions, string key, string roles)
         {
             foreach (string role in roles.Split(',').Select(r => r.Trim()).Where(r => r != ""))
             {
                 permissions.Add(new ModulePermissionInfo
                 {
-                    ModuleID = moduleId,
                     PermissionKey = key,
                     RoleName = role,
                     UserID = Null.NullInteger,

@@ -22,9 +22,7 @@ namespace DotNetNuke.Services.Mail
 
     public enum MailPriority
     {
-        Normal,
-        Low,
-        High
+        Normal
     }
 
     public class Mail
@@ -43,8 +41,6 @@ namespace DotNetNuke.Services.Mail
                     AddAddresses(message.CC, cc);
                     AddAddresses(message.Bcc, bcc);
                     AddAddresses(message.ReplyToList, replyTo);
-                    message.Priority = priority == MailPriority.High ? System.Net.Mail.MailPriority.High
-                        : priority == MailPriority.Low ? System.Net.Mail.MailPriority.Low : System.Net.Mail.MailPriority.Normal;
                     message.Subject = subject ?? "";
                     message.Body = body ?? "";
                     message.IsBodyHtml = bodyFormat == MailFormat.Html;
