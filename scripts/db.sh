@@ -1,7 +1,8 @@
 #!/usr/bin/env bash
 # Starts (or stops) the database on 127.0.0.1: PostgreSQL 15 (Debian cluster 15/main, port 5432) with the
 # role and database "formmaster", the database script loaded once (the data is kept between starts), and the
-# SQL Server stand-in (stubs/SqlServer) that the module's SqlClient talks to. "stop" stops the stand-in and leaves PostgreSQL running.
+# SQL Server stand-in (stubs/SqlServer) that the module's SqlClient talks to. "stop" stops the stand-in and
+# leaves PostgreSQL running.
 # Usage: bash scripts/db.sh start|stop
 set -u
 cd "$(dirname "$0")/.."
