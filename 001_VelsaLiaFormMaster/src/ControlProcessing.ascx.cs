@@ -434,7 +434,8 @@ namespace VelsaLia.FormMaster
             }
             catch (Exception ex)
             {
-                var errors = ex.Message;
+                Skin.AddModuleMessage(_loaderCtl, ex.Message, ModuleMessage.ModuleMessageType.RedError);
+                Exceptions.LogException(ex);
             }
         }
 
@@ -604,7 +605,7 @@ namespace VelsaLia.FormMaster
                     {
                         if (oFormControl.IsChildList || oFormControl.IsParentList)
                         {
-                            if (lstType.SelectedValue != ControlType.DropDownList.ToString())
+                            if (lstType.SelectedValue.ToEnum<ControlType>() != ControlType.DropDownList)
                             {
                                 throw new Exception(Localization.GetString("FieldCascadeChangeTypeViolation", LocalResourceFile));
                             }

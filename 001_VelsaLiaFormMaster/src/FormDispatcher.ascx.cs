@@ -335,7 +335,7 @@ namespace VelsaLia.FormMaster
             phNewForm.Visible = false;
 
             //Load the menu document.  Copy it to the portal specific folder if it doesn't exist
-            string strMenuTemplatePath = Server.MapPath(ControlPath + "assets/xml/DispatchMenu.xml");
+            string strMenuTemplatePath = Server.MapPath(ControlPath + "assets/xml/" + PortalId + "/DispatchMenu.xml");
             if (!System.IO.File.Exists(strMenuTemplatePath))
             {
                 string strPortalFolder = Server.MapPath(ControlPath + "assets/xml/" + PortalId);
@@ -423,7 +423,7 @@ namespace VelsaLia.FormMaster
 
         private void BindNewForm()
         {
-            btnCreateForm.OnClientClick = "if(confirm('" + Localization.GetString("CreateFormMessage", LocalResourceFile) + "') == false) return ";
+            btnCreateForm.OnClientClick = "if(confirm('" + Localization.GetString("CreateFormMessage", LocalResourceFile) + "') == false) return false;";
             mnuASPMenu.Visible = false;
             phNewForm.Visible = true;
         }
@@ -440,7 +440,7 @@ namespace VelsaLia.FormMaster
             XmlDocument objDoc = new XmlDocument();
 
             //Load the menu document.  Copy it to the portal specific folder if it doesn't exist
-            string strMenuTemplatePath = Server.MapPath(ControlPath + "assets/xml/DispatchMenu.xml");
+            string strMenuTemplatePath = Server.MapPath(ControlPath + "assets/xml/" + PortalId + "/DispatchMenu.xml");
             if (!System.IO.File.Exists(strMenuTemplatePath))
             {
                 string strPortalFolder = Server.MapPath(ControlPath + "assets/xml/" + PortalId);

@@ -163,7 +163,7 @@ namespace VelsaLia.FormMaster
                     if (objRow.Cells[3].Text.Contains(objFieldRule.SourceFieldName))
                     {
                         ListItem objFoundItem = lstSourceField.Items.FindByText(objRow.Cells[1].Text);
-                        if (objFieldRule.FormFields.Contains(objFoundItem.Value))
+                        if (objFoundItem != null && Array.IndexOf(objFieldRule.FormFields.Split(','), objFoundItem.Value) >= 0)
                         {
                             throw new Exception(DotNetNuke.Services.Localization.Localization.GetString("CirularRuleViolaton.Text", LocalResourceFile));
                         }

@@ -98,6 +98,7 @@ namespace VelsaLia.FormMaster
             try
             {
                 xel = _xDoc.Root.Element("Heading");
+                if (xel == null) { _xDoc.Root.Add(xel = new XElement("Heading")); }
                 if (xel != null)
                 {
                     xel.RemoveAll();
@@ -147,7 +148,7 @@ namespace VelsaLia.FormMaster
                 }
                 else
                 {
-                    htmlEditor.Text = Server.HtmlDecode(xel.Value);
+                    htmlEditor.Text = xel.Value;
                 }
             }
 

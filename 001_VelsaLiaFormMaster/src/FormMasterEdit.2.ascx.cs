@@ -235,7 +235,7 @@ namespace VelsaLia.FormMaster
                     if (dgListItems.EditItemIndex == e.Item.ItemIndex)
                     {
                         DropDownList lstCategory = (DropDownList)e.Item.FindControl("lstCategory");
-                        if (lstCategory != null)
+                        if (lstCategory != null && parentFormControlInfo != null)
                         {
                             lstCategory.DataSource = parentFormControlInfo.ListItems;
                             lstCategory.DataBind();
@@ -253,7 +253,7 @@ namespace VelsaLia.FormMaster
                 {
                     FormControlInfo parentFormControlInfo = objFormCtl.GetFormControlInfo(_objFormControlInfo.ParentControlID);
                     DropDownList lstNewCategory = (DropDownList)e.Item.FindControl("lstNewCategory");
-                    if (lstNewCategory != null)
+                    if (lstNewCategory != null && parentFormControlInfo != null)
                     {
                         lstNewCategory.DataSource = parentFormControlInfo.ListItems;
                         lstNewCategory.DataBind();

@@ -55,7 +55,7 @@ namespace VelsaLia.FormMaster
             }
 
             wbCtl = (WebControl)e.Item.FindControl(mode + "SetFocusOnError");
-            if (wbCtl != null)
+            if (wbCtl != null && objCurValidatorControlInfo != null)
             {
                 ((CheckBox)wbCtl).Checked = objCurValidatorControlInfo.SetFocusOnError;
             }

@@ -358,11 +358,11 @@ namespace VelsaLia.FormMaster
         {
             bool Result = false;
             FormControlInfo objCascadeCtrl = thisCtrl;
-            while (objCascadeCtrl.IsChildList)
+            while (objCascadeCtrl != null && objCascadeCtrl.IsChildList)
             {
                 objCascadeCtrl = objFormCtl.GetFormControlInfo(objCascadeCtrl.ParentControlID);
             }
-            if (objCascadeCtrl.IsParentList)
+            if (objCascadeCtrl != null && objCascadeCtrl.IsParentList)
             {
                 while (objCascadeCtrl.ID != candidateID)
                 {

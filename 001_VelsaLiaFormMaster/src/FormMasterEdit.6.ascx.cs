@@ -609,6 +609,10 @@ namespace VelsaLia.FormMaster
 
                     cell.Controls.Add(new LiteralControl("&#160;" + Localization.GetString("TabIndex", LocalResourceFile) + "&#160;"));
                     cell.Controls.Add(lstTabIndex);
+                }
+
+                if (!objFormSettings.ResponsiveLayout)
+                {
                     cell.Controls.Add(new LiteralControl("</div>"));
                 }
             }

@@ -165,6 +165,7 @@ namespace VelsaLia.FormMaster
                 StreamReader fp;
                 fp = File.OpenText(Server.MapPath(base.ControlPath + "editcss.txt"));
                 string sCSS = fp.ReadToEnd();
+                fp.Close();
                 sCSS = sCSS.Replace("[TEMPLATEPATH]", this.TemplateSourceDirectory);
 
                 var objHTMLG = (System.Web.UI.HtmlControls.HtmlGenericControl)Page.FindControl("StylePlaceholder");

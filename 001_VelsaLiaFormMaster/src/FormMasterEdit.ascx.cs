@@ -415,7 +415,7 @@ namespace VelsaLia.FormMaster
                 if (Page.IsValid)
                 {
                     objFormInfo = objFormCtl.FormInfo;
-                    objFormInfo.LastModifiedByID = objFormInfo.CreatedByID;
+                    objFormInfo.LastModifiedByID = this.UserId;
                     
                     objFormInfo.CurrentPage.TableColumns = Convert.ToByte(lstTableColumns.SelectedValue);
                     objFormInfo.CurrentPage.TableRows = Convert.ToByte(lstTableRows.SelectedValue);

@@ -416,7 +416,7 @@ namespace VelsaLia.FormMaster
                 }
             }
             ctlRedirectURL.UrlType = objFormSettings.RedirectType;
-            if (objFormSettings.RedirectType == "F")
+            if (objFormSettings.RedirectType == "F" && objFormSettings.RedirectUrl != string.Empty)
             {
                 _objFileInfo = _objFileCtl.GetFileById(int.Parse(objFormSettings.RedirectUrl), PortalId);
                 if (_objFileInfo != null)
@@ -683,6 +683,10 @@ namespace VelsaLia.FormMaster
                         if (fileData.Length == 2)
                         {
                             objModules.UpdateModuleSetting(ModuleId, "RedirectUrl", fileData[1]);
+                        }
+                        else
+                        {
+                            objModules.UpdateModuleSetting(ModuleId, "RedirectUrl", "");
                         }
                     }
                     else

@@ -248,7 +248,7 @@ namespace VelsaLia.FormMaster
             XElement xHeading = XDocument.Parse(_objFormCtl.FormInfo.CurrentPage.PageData).Root.Element("Heading");
             if (headerCell != null && xHeading != null)
             {
-                headerCell.Controls.Add(new LiteralControl(Server.HtmlDecode(xHeading.Value)));
+                headerCell.Controls.Add(new LiteralControl(xHeading.Value));
             }
         }
 

@@ -513,7 +513,7 @@ namespace VelsaLia.FormMaster.Data
                         eSqlDbType = SqlDbType.SmallDateTime;
                         if (!string.IsNullOrEmpty(mapping.Value))
                         {
-                            aParms[i].Value = System.Data.SqlTypes.SqlDateTime.Parse(mapping.Value);
+                            aParms[i].Value = DateTime.Parse(mapping.Value, userCulture);
                         }
                         break;
                     case "bit":
@@ -683,8 +683,14 @@ namespace VelsaLia.FormMaster.Data
                 var sqlAdapter = new System.Data.OleDb.OleDbDataAdapter { SelectCommand = sqlCommand };
                 var dataSet = new DataSet();
 
-                sqlAdapter.Fill(dataSet, "AdHocQuery");
-                conn.Close();
+                try
+                {
+                    sqlAdapter.Fill(dataSet, "AdHocQuery");
+                }
+                finally
+                {
+                    conn.Close();
+                }
 
                 result = dataSet.Tables[0];
             }

@@ -87,6 +87,14 @@ namespace VelsaLia.FormMaster.Tests
                 Assert.Contains("cmdEdit2_1", page.Html);
                 Assert.Contains("cmdEdit3_2", page.Html);
                 Assert.Contains("cmdAdd1_1", page.Html);
+
+                // a formula that names the moved field by its place ($ column letter, page, row) follows it to another page
+                d.AddField("3_1", "Total");
+                d.SetField("Total", f => f.SetElementValue("Formula", "$A12*2"));
+                d.Do("lstFormPage", "lstFormPage", "new");
+                d.Do("lstFormPage", "lstFormPage", "1");
+                d.Do("cmdMoveToCell2_1_1", "hdnMoveFrom", "1,2,1|m");
+                Assert.Equal("$A21*2", d.Field("Total").Element("Formula").Value);
             }
         }
 
@@ -215,6 +223,12 @@ namespace VelsaLia.FormMaster.Tests
                     Assert.Contains("dnnFormValidationSummary", d.Try("cmdDel" + cell).Html);
                 }
                 Assert.Equal("Name@1:1,1 Email@1:1,2 Country@1:2,1 City@1:2,2 Phone@1:3,1", d.Cells());
+
+                // a list of a cascade keeps the drop-down type; a child whose parent is gone still opens
+                d.Do("cmdEdit2_1");
+                d.Do("lstType", "lstType", "2");
+                d.SetField("City", f => f.SetAttributeValue("ParentControlID", "0"));
+                Assert.Contains("lstCascadeParent", d.Do("cmdEdit2_2").Html);
             }
         }
 
@@ -303,6 +317,16 @@ namespace VelsaLia.FormMaster.Tests
             public List<XElement> Fields()
             {
                 return Form().Pages.OrderBy(p => p.PageNum).SelectMany(p => XDocument.Parse(p.PageData).Root.Element("Controls").Elements("Control")).ToList();
+            }
+
+            // Changes a stored field of page 1 as the designer would have saved it.
+            public void SetField(string name, Action<XElement> change)
+            {
+                FormPageInfo page = Form().Pages.Single(p => p.PageNum == 1);
+                XDocument xDoc = XDocument.Parse(page.PageData);
+                change(xDoc.Root.Element("Controls").Elements("Control").Single(f => f.Attribute("FieldName").Value == name));
+                page.PageData = xDoc.ToString();
+                new FormPageController().UpdateFormPage(page);
             }
 
             public XElement Field(string name)

@@ -17,6 +17,7 @@ namespace VelsaLia.FormMaster.Tests
 
             HostPage page = WebClientSession.SignIn("admin", "admin").Get(console).AssertServed();
             page.NameOf("btnCreateForm");
+            Assert.Contains("== false) return false;", page.Html); // cancelling the confirmation cancels the post
             Assert.DoesNotContain("mctl=edit", page.Html);
         }
 

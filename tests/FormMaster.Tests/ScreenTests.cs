@@ -82,7 +82,8 @@ namespace VelsaLia.FormMaster.Tests
         public void ModuleOptionsAreSavedWithTheUploadedXslt()
         {
             string xslt = "<xsl:stylesheet version=\"1.0\" xmlns:xsl=\"http://www.w3.org/1999/XSL/Transform\"><xsl:template match=\"/\">Sent</xsl:template></xsl:stylesheet>";
-            Screen(moduleId => true, "voptions", "FormMasterOptions", (admin, page, moduleId) =>
+            Screen(moduleId => { Utility.SaveFormSettings(moduleId, new FormSettings { RedirectType = "U", RedirectUrl = "http://example.com/done" }); return true; },
+                "voptions", "FormMasterOptions", (admin, page, moduleId) =>
             {
                 HostPage after = admin.PostBack(page, Upload(page, "mail.xslt", xslt), "__EVENTTARGET", Target(page, "cmdUpdateOptions"),
                     page.NameOf("txtFormName"), "Options form", page.NameOf("txtTableWidth"), "600px", page.NameOf("lstTableAlignment"), "2",
@@ -101,6 +102,11 @@ namespace VelsaLia.FormMaster.Tests
                 Assert.Equal("Registered Users", settings["WsAccessRoles"]);
                 Assert.Equal(xslt, File.ReadAllText(Path.Combine(XsltFolder(moduleId), "EmailSend.xslt")));
                 Assert.Single(Regex.Matches(after.Html, "<option[^>]*>Bottom</option>").Cast<Match>());
+
+                // a redirect switched from an address to a file with none chosen keeps no address, and the screen opens again
+                admin.PostBack(after, Upload(after, "", ""), "__EVENTTARGET", Target(after, "cmdUpdateOptions"), after.NameOf("ctlRedirectURL$optType"), "F").AssertServed();
+                Assert.Equal(new[] { "F", "" }, new[] { Settings(moduleId)["RedirectType"], Settings(moduleId)["RedirectUrl"] });
+                admin.Get(page.Url.PathAndQuery).AssertServed();
             });
         }
 
@@ -127,8 +133,19 @@ namespace VelsaLia.FormMaster.Tests
         public void FieldRuleIsAddedAndDeleted()
         {
             FormControlInfo[] fields = null;
-            Screen(moduleId => (fields = AddFields(moduleId, "Alpha", "Gamma")) != null, "rules", "FormFieldRules", (admin, page, moduleId) =>
+            Screen(moduleId => (fields = AddFields(moduleId, "Alpha", "Gamma", "Town")) != null, "rules", "FormFieldRules", (admin, page, moduleId) =>
             {
+                // a child list of a cascade (its parent's rule shows or hides it) is no field of its own here
+                FormController controller = new FormController(moduleId);
+                XDocument xDoc = XDocument.Parse(controller.FormInfo.CurrentPage.PageData);
+                fields[2].Type = ControlType.DropDownList;
+                fields[2].IsChildList = true;
+                controller.UpdateControlValues(xDoc, fields[2]);
+                controller.FormInfo.CurrentPage.PageData = xDoc.ToString();
+                new FormPageController().UpdateFormPage(controller.FormInfo.CurrentPage);
+                page = admin.Get(page.Url.PathAndQuery).AssertServed();
+                Assert.DoesNotContain(fields[2].ID, page.Html);
+
                 HostPage after = AddRule(admin, page, fields[0], "yes", fields[1]);
                 FormFieldRulesInfo rule = Assert.Single(Rules(moduleId));
                 Assert.Equal(new[] { fields[0].ID, "Alpha", "yes", fields[1].ID }, new[] { rule.SourceField, rule.SourceFieldName, rule.ContainsValue, rule.FormFields });
@@ -164,6 +181,12 @@ namespace VelsaLia.FormMaster.Tests
                 HostPage after = admin.PostBack(page, "__EVENTTARGET", Target(page, "cmdUpdate"), page.NameOf("txtQuery"), query);
                 Assert.Equal("Your changes have been saved.", Message(after));
                 Assert.Equal(query, Form(moduleId).FormQuery);
+
+                // a session item named in any case (the designer keeps its preview mode in the session)
+                HostPage designer = admin.Get(WebClientSession.ModuleUrl(moduleId, "Dispatcher", "mctl=edit")).AssertServed();
+                admin.PostBack(designer, "__EVENTTARGET", designer.NameOf("lstMode"), designer.NameOf("lstMode"), "0").AssertServed();
+                tested = admin.PostBack(page, "__EVENTTARGET", Target(page, "cmdTestQuery"), page.NameOf("txtQuery"), "SELECT '#Session:PreviewMode#' AS Mode");
+                Assert.Contains("<td>True</td>", tested.AssertServed().Html);
             });
         }
 

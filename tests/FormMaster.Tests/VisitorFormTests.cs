@@ -254,6 +254,16 @@ namespace VelsaLia.FormMaster.Tests
             string cities = visitor.Get("DesktopModules/VelsaLia_FormMaster/CascadeHandler.aspx?moduleid=" + moduleId + "&targetid=" + fields[1].ID + "&category=IT").Html;
             Assert.Contains("Rome", cities);
             Assert.DoesNotContain("Paris", cities);
+            ChangeField(controller, fields[1].ID, f =>
+            {
+                f.FillListItemText = "City";
+                f.FillListItemValue = "Code";
+                f.FieldQuery = "SELECT 'Milan' AS City, 'milan' AS Code, 'IT' AS Category WHERE 'IT' = '#Cascade:DO_NOT_EDIT#'";
+            });
+            cities = visitor.Post("DesktopModules/VelsaLia_FormMaster/CascadeHandler.aspx", "application/x-www-form-urlencoded",
+                "moduleid=" + moduleId + "&targetid=" + fields[1].ID + "&category=IT").Html;
+            Assert.Contains("Milan", cities);
+            ChangeField(controller, fields[1].ID, f => f.FillListItemText = "");
             HostPage after = visitor.PostBack(page, page.NameOf(fields[0].ID), "IT", page.NameOf(fields[1].ID), "rome", page.NameOf(fields[2].ID), "Send");
             Assert.Contains("Thank you", after.AssertServed().Text());
             Assert.Equal(new[] { "Italy", "Rome" }, Posts(moduleId).Descendants("Answer").Select(a => a.Value));
@@ -310,6 +320,30 @@ namespace VelsaLia.FormMaster.Tests
             HostPage refused = visitor.PostBack(page, page.NameOf(hidden), "", page.NameOf(fields[0].ID), "yes", page.NameOf(fields[2].ID), "Send");
             Assert.Contains("A value is required", refused.AssertServed().Text());
             Assert.Single(Posts(moduleId).Elements("Post"));
+        });
+
+        [Fact]
+        public void PresetValuesRulesAndAlignmentAreShown() => Site.WithModule(moduleId =>
+        {
+            FormController controller = AddFields(Site.NewForm(moduleId), out FormControlInfo[] fields, "Pick", "Tags", "Note");
+            ChangeField(controller, fields[0].ID, f =>
+            {
+                f.Type = ControlType.RadioButtonList;
+                f.ListItemToSave = FormController.ListItemToSave.Value;
+                f.AutoFillType = FormController.AutoFillType.Url;
+                f.AutoFillFrom = "pick";
+                f.ListItems.AddRange(new[] { new FMListItem("Apple", "a"), new FMListItem("Pear", "p") });
+            });
+            ChangeField(controller, fields[1].ID, f => { f.Type = ControlType.ListBox; f.ListItems.Add(new FMListItem("Red", "r")); });
+            ChangeField(controller, fields[2].ID, f => f.Text = "preset");
+            new FormFieldRulesController().Add(new FormFieldRulesInfo(0, controller.FormInfo.FormID, fields[1].ID, "Tags", "*.*", (byte)ControlType.ListBox, fields[2].ID));
+            Utility.SaveFormSettings(moduleId, new FormSettings { ResponsiveLayout = true, FormTableAlignment = System.Web.UI.WebControls.HorizontalAlign.Center });
+
+            HostPage page = new WebClientSession().Get(WebClientSession.ModuleUrl(moduleId, "") + "&pick=p").AssertServed();
+            Assert.Matches("value=\"p\" checked=\"checked\"", page.Html);
+            // Nothing chosen in the rule's source list: the target is hidden, whatever its own value.
+            Assert.Matches(fields[2].ID + "div\"[^>]*style=\"[^\"]*display:none;", page.Html);
+            Assert.Matches("class=\"c5sFormMain C5SLLC_width C5SLLC_center\"", page.Html);
         });
 
         [Fact]

@@ -39,7 +39,8 @@ namespace VelsaLia.FormMaster.Business
 
         public override bool Equals(object o)
         {
-            return _listItem.Equals(o);
+            FMListItem item = o as FMListItem;
+            return _listItem.Equals(item != null ? item._listItem : o);
         }
 
         public static ListItem FromString(string s)

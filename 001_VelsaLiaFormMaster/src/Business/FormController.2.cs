@@ -168,7 +168,7 @@ namespace VelsaLia.FormMaster.Business
 
                         if (fileSizeFormatHTML == string.Empty)
                         {
-                            fileSizeFormatHTML = "<br /><span class=\"Normal\"><strong>File Size:</strong> [MAXFILESIZE]KB Maximum<br /><strong></span>";
+                            fileSizeFormatHTML = "<br /><span class=\"Normal\"><strong>File Size:</strong> [MAXFILESIZE]KB Maximum<br /></span>";
                         }
                         fileSizeFormatHTML = fileSizeFormatHTML.Replace("[MAXFILESIZE]", objFormControlInfo.MaxFileSize.ToString());
                     }
@@ -327,7 +327,7 @@ namespace VelsaLia.FormMaster.Business
                             chk.Checked = objFormControlInfo.Checked;
                             chk.TabIndex = Int16.Parse(objFormControlInfo.TabIndex);
                             chk.Attributes.Add("style", "display:inline-block");
-                            chk.CssClass = objFormControlInfo.CssClass;
+                            chk.CssClass = class_Name;
                             
                             if (!objFormControlInfo.HideLabel)
                             {
@@ -432,7 +432,7 @@ namespace VelsaLia.FormMaster.Business
                             if (objFormControlInfo.AutoFillType != AutoFillType.None)
                             {
                                 string autoFillValue = GetAutoFillValue(objFormControlInfo);
-                                rbl.SelectedIndex = rbl.Items.IndexOf(rbl.Items.FindByText(autoFillValue));
+                                rbl.SelectedIndex = rbl.Items.IndexOf(objFormControlInfo.ListItemToSave == ListItemToSave.Text ? rbl.Items.FindByText(autoFillValue) : rbl.Items.FindByValue(autoFillValue));
                             }
 
                             if (!String.IsNullOrEmpty(clientOnClickFunctionName))
@@ -462,7 +462,7 @@ namespace VelsaLia.FormMaster.Business
                                     datepicker.SelectedDate = preSelectedDate;
                                 }
 
-                                datepicker.CssClass = objFormControlInfo.CssClass;
+                                datepicker.CssClass = class_Name;
                                 int iWidth;
 
                                 if (!(String.IsNullOrWhiteSpace(objFormControlInfo.Width)))
@@ -548,7 +548,7 @@ namespace VelsaLia.FormMaster.Business
                             if (objFormControlInfo.AutoFillType != AutoFillType.None)
                             {
                                 string autoFillValue = GetAutoFillValue(objFormControlInfo);
-                                lb.SelectedIndex = lb.Items.IndexOf(lb.Items.FindByText(autoFillValue));
+                                lb.SelectedIndex = lb.Items.IndexOf(objFormControlInfo.ListItemToSave == ListItemToSave.Text ? lb.Items.FindByText(autoFillValue) : lb.Items.FindByValue(autoFillValue));
                             }
 
                             literal = new Literal();
@@ -660,7 +660,7 @@ namespace VelsaLia.FormMaster.Business
                     FormFieldRulesInfo sf = GetSourceFieldByTarget(objFormControlInfo.ID);
                     if (sf != null)
                     {
-                        string sourceValue = GetAutoFillValue(objFormControlInfo);
+                        string sourceValue = string.Empty;
 
                         FormControlInfo objFormControlInfo2 = GetFormControlInfo(sf.SourceField);
                         if (objFormControlInfo2 != null)

@@ -215,7 +215,7 @@ namespace VelsaLia.FormMaster.Business
                                     XElement vldElm = vld;
                                     if (vldElm.Attributes("Type").First().Value == "RequiredFieldValidator")
                                     {
-                                        ctl.Attributes("Required").First().Value = "true";
+                                        ctl.SetAttributeValue("Required", "true");
                                     }
 
                                     // handle capital/lower case booleans

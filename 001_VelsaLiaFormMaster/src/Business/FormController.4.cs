@@ -352,7 +352,7 @@ namespace VelsaLia.FormMaster.Business
                     colInt += 64;
                 }
                 // Page + Alpha/Num Position
-                newAlias = string.Format("${0}{1}{2}", (char)colInt, sourceElement.Attribute("Page").Value, oMoveTarget.Row.ToString());
+                newAlias = string.Format("${0}{1}{2}", (char)colInt, oMoveTarget.Page.ToString(), oMoveTarget.Row.ToString());
                 FormPageInfo page1 = Pages.Where(p => p.PageNum == oMoveTarget.Page).FirstOrDefault();
                 XDocument xDoc1 = XDocument.Parse(page1.PageData);
                 targetElement = GetControlElement(xDoc1, oMoveTarget.Row.ToString(), oMoveTarget.Col.ToString());

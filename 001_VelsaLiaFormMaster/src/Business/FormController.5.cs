@@ -105,7 +105,7 @@ namespace VelsaLia.FormMaster.Business
 
 				foreach (Match match in rx.Matches(strQuery)) {
 					urlParam = match.Value;
-					urlParam = urlParam.Replace("#SESSION:", "");
+					urlParam = Regex.Replace(urlParam, "#SESSION:", "", RegexOptions.IgnoreCase);
 					urlParam = urlParam.Replace("#", "");
 
 					if (HttpContext.Current.Session[urlParam] != null) {
@@ -123,7 +123,8 @@ namespace VelsaLia.FormMaster.Business
 
 				foreach (Match match in rx.Matches(strQuery)) {
 					urlParam = match.Value;
-					urlParam = urlParam.Replace("#CASCADE:DO_NOT_EDIT#", "category");
+					urlParam = Regex.Replace(urlParam, "#CASCADE:DO_NOT_EDIT#", "category", RegexOptions.IgnoreCase);
+					urlParam = Regex.Replace(urlParam, "#CASCADE:", "", RegexOptions.IgnoreCase).Replace("#", "");
 
 					if (HttpContext.Current.Request.Form[urlParam] != null) {
 						paramValue = EscapeQueryValue(Utility.CleanInputAll(HttpContext.Current.Request.Form[urlParam]), escapeQuotes);

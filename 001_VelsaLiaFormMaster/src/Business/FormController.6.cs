@@ -183,7 +183,7 @@ namespace VelsaLia.FormMaster.Business
             string tabcss = string.Empty;
             string cntrlCss = string.Empty;
 
-            int captchaRowPosition = 0;
+            int captchaRowPosition = -1;
 
             FormCreationSetup();
 
@@ -351,7 +351,7 @@ namespace VelsaLia.FormMaster.Business
                             tabcellLabel.VerticalAlign = VerticalAlign.Top;
                             if (currentCell.ColSpan > 1)
                             {
-                                tabCell.ColumnSpan = currentCell.ColSpan + 1;
+                                tabCell.ColumnSpan = currentCell.ColSpan * 2 - 1;
                             }
 
                             tabcellLabel.RowSpan = currentCell.RowSpan;
@@ -485,9 +485,9 @@ namespace VelsaLia.FormMaster.Business
                     ccMeBox.Text = Localization.GetString("ControlCcMe", _sharedResourceFile);
                     tabCell.Controls.Add(ccMeBox);
                     tabRow.Cells.Add(tabCell);
-                    if (captchaRowPosition > 0)
+                    if (captchaRowPosition >= 0)
                     {
-                        formTable.Rows.AddAt(captchaRowPosition, tabRow);
+                        formTable.Rows.AddAt(captchaRowPosition++, tabRow);
                     }
                     else
                     {
@@ -517,7 +517,7 @@ namespace VelsaLia.FormMaster.Business
                                 tabCell.Attributes.Add("class", "C5SCaptchaCell");
 
                                 tabRow.Cells.Add(tabCell);
-                                if (captchaRowPosition > 0)
+                                if (captchaRowPosition >= 0)
                                 {
                                     formTable.Rows.AddAt(captchaRowPosition, tabRow);
                                 }
@@ -546,7 +546,7 @@ namespace VelsaLia.FormMaster.Business
                                 tabCell.Controls.Add(div);
 
                                 tabRow.Cells.Add(tabCell);
-                                if (captchaRowPosition > 0)
+                                if (captchaRowPosition >= 0)
                                 {
                                     formTable.Rows.AddAt(captchaRowPosition, tabRow);
                                 }

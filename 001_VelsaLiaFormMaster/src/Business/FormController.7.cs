@@ -208,7 +208,7 @@ namespace VelsaLia.FormMaster.Business
                                         {
                                             ctrlList.Add(new ListItem(control.FieldName, control.ID));
                                         }
-                                        else
+                                        else if (!control.IsChildList)
                                         {
                                             ctrlList.Add(new ListItem(control.FieldName, control.ID));
                                         }
@@ -398,6 +398,7 @@ namespace VelsaLia.FormMaster.Business
                 FormPageController objFormPageController = new FormPageController();
                 foreach (FormPageInfo pInfo in this.Pages)
                 {
+                    if (string.IsNullOrEmpty(pInfo.PageData)) { continue; }
                     //parse to xml
                     xDoc = XDocument.Parse(pInfo.PageData);
                     var ctrls = xDoc.Root.Descendants("Control");
@@ -423,7 +424,7 @@ namespace VelsaLia.FormMaster.Business
                                         if (e.Attributes("Type").First().Value == ControlType.RequiredFieldValidator.ToString())
                                         {
                                             //make sure the Required property is set...
-                                            ctrlElement.Attributes("Required").First().Value = "true";
+                                            ctrlElement.SetAttributeValue("Required", "true");
                                         }
                                         foreach (var attrib in e.Attributes())
                                         {

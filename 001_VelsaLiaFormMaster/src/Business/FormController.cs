@@ -113,11 +113,11 @@ namespace VelsaLia.FormMaster.Business
             }
 
             if (!string.IsNullOrEmpty(oSettings.TableClass)) {
-                tableClass += $"{oSettings.TableClass};";
+                tableClass += $" {oSettings.TableClass}";
             }
 
-            if (string.IsNullOrWhiteSpace(tableClass)) {
-                trMain.Attributes.Add("class", tableClass);
+            if (!string.IsNullOrWhiteSpace(tableClass)) {
+                trMain.Attributes.Add("class", $"{trMain.Attributes["class"]} {tableClass}");
             }
 
             if (!string.IsNullOrEmpty(oForm.TableClass))
@@ -136,7 +136,7 @@ namespace VelsaLia.FormMaster.Business
             tableForm.ID = Utility.GetValidControlID(oForm.FormName) + FormInfo.CurrentPage.PageNum;
             if (_formInfo.CurrentPage.TableColumns > 1)
             {
-                tableForm.Attributes.Add("class", "C5LLC_form-horizontal");
+                tableForm.Attributes.Add("class", $"{tableForm.Attributes["class"]} C5LLC_form-horizontal".Trim());
             }                
 
             matrix = GetTableMatrix(oForm, oForm.CurrentPage.PageNum);
