@@ -18,7 +18,7 @@
     <tr><td>DateControl</td><td><rr:DateControl id="DateBox" runat="server" MinimumYear="2000" MaximumYear="2030" /></td></tr>
     <tr><td>ColourPicker</td><td><rr:ColourPicker id="Colour" runat="server" ColourIncrement="20" /></td></tr>
     <tr><td>TextBox</td><td><rr:TextBox id="Notes" runat="server" TextMode="MultiLine" AcceptsTab="true" /></td></tr>
-    <tr><td>DropDownListSearch</td><td><rr:DropDownListSearch id="CountrySearch" runat="server" />
+    <tr><td>DropDownListSearch</td><td><rr:DropDownListSearch id="CountrySearch" runat="server" onkeyup="this.title = this.value;" />
       <asp:DropDownList id="Countries" runat="server">
         <asp:ListItem>Austria</asp:ListItem><asp:ListItem>California</asp:ListItem>
         <asp:ListItem>Canada</asp:ListItem><asp:ListItem>Denmark</asp:ListItem>
@@ -33,7 +33,7 @@
         <rrtabs:TabPage runat="server" Caption="Third">The third tab.</rrtabs:TabPage>
       </rrtabs:Tabs></td></tr>
     <tr><td>Button, ConfirmButton</td><td>
-      <ex:Box id="Box" runat="server"><rr:Button id="SaveButton" runat="server" Text="Save" ShowIdiotMessage="true" /></ex:Box>
+      <ex:Box id="Box" runat="server"><rr:Button id="SaveButton" runat="server" Text="Save" CssClass="Save" ShowIdiotMessage="true" /></ex:Box>
       <rr:ConfirmButton id="DeleteButton" runat="server" Text="Delete" /></td></tr>
   </table>
 </form>

@@ -42,11 +42,10 @@ Public Class DefaultPage
     Private Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Load
         If Not IsPostBack Then
             Bar.Percentage = 40
-            DateBox.Year = 2024
-            DateBox.Month = 2
-            DateBox.Day = 10
             DateBox.SelectedDate = New Date(2024, 2, 10)
             Colour.SelectedColour = "#336699"
+            ' A handler of the page's own, which the Save button keeps and runs first.
+            SaveButton.Attributes("onclick") = "this.title = 'Saving'"
         End If
     End Sub
 

@@ -43,9 +43,9 @@ Public Class AdvancedStyle
         ' Hashtable order is not insertion order, so properties render in no fixed sequence.
         For Each strParam In MyBase.Keys
             Try
-                ' Values are HTML-encoded. A value whose conversion fails becomes a comment line
-                ' instead.
-                strValue = System.Web.HttpUtility.HtmlEncode(System.Convert.ToString(Me.Item(strParam)))
+                ' Values are written as given: a style block decodes no entities. A value whose
+                ' conversion fails becomes a comment line instead.
+                strValue = System.Convert.ToString(Me.Item(strParam))
                 i.Append("   " + strParam + ": " + strValue + ";" + System.Environment.NewLine)
             Catch
                 i.Append("   " + "/* Bad style property found */" + System.Environment.NewLine)

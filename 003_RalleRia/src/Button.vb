@@ -180,7 +180,7 @@ Public Class Button
                 For Each SubPart As String In str.Split(Char.Parse(";"))
                     strbefore = SubPart
                     strafter = "if (typeof(Page_ClientValidate) == 'function') Page_ClientValidate(); "
-                    If strbefore = strafter Then
+                    If strbefore.Trim + "; " = strafter Then
                         Me.Attributes.Item(Key) = InsensitiveReplace(Me.Attributes.Item(Key), strafter, "")
                     End If
                 Next
@@ -191,6 +191,7 @@ Public Class Button
             If bfound = True Then
                 ' The call is appended, so the existing handler runs first. If that handler ends
                 ' in a return, this call is never reached.
+                If Not Me.Attributes.Item(Key).Trim.EndsWith(";") Then Me.Attributes.Item(Key) += ";"
                 Me.Attributes.Item(Key) = Me.Attributes.Item(Key) + " return __disable" + Me.ClientID + "(this);"
             Else
                 '// If not, We add our own, safe in the knowledge that ours will run last.
@@ -214,7 +215,7 @@ Public Class Button
 
     ''' <summary>
     ''' Builds a pattern from character classes, so "Ab1" gives "[aA][bB]1". Caseless characters
-    ''' pass through as regex syntax, and an empty input returns Nothing.
+    ''' are escaped, so "(" matches itself, and an empty input returns Nothing.
     ''' </summary>
     Private Function GetCaseInsensitiveSearch(ByVal strSearch As String) As String
         For i As Integer = 0 To strSearch.Length - 1
@@ -223,7 +224,7 @@ Public Class Button
             Dim upperChar As Char = Char.ToUpper(theChar)
 
             If upperChar = lowerChar Then
-                GetCaseInsensitiveSearch += theChar
+                GetCaseInsensitiveSearch += System.Text.RegularExpressions.Regex.Escape(theChar)
             Else
                 GetCaseInsensitiveSearch += "[" + lowerChar + upperChar + "]"
             End If
@@ -241,6 +242,10 @@ Public Class Button
             writer.WriteAttribute("type", "submit")
             writer.WriteAttribute("name", Me.UniqueID)
             writer.WriteAttribute("value", Me.Text)
+            If Me.ID <> "" Then writer.WriteAttribute("id", Me.ClientID)
+            If Me.CssClass <> "" Then writer.WriteAttribute("class", Me.CssClass)
+            If Me.ToolTip <> "" Then writer.WriteAttribute("title", Me.ToolTip, True)
+            If Me.TabIndex <> 0 Then writer.WriteAttribute("tabindex", Me.TabIndex.ToString)
 
             Dim strStyle As String = ""
             Dim Key As String = ""

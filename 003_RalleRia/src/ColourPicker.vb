@@ -493,10 +493,12 @@ Imports System.ComponentModel
 			sb.Append("	// This handles the mouse over event of the colour chart area." & Environment.NewLine)
 			sb.Append("	function __z" & Me.ClientID & "MouseOverHandler(sValue) " & Environment.NewLine)
 			sb.Append("	{" & Environment.NewLine)
-			' Hovering previews a colour only while unlocked. Because it also writes the text box,
-			' the last hovered colour is what posts back.
+			' Hovering previews a colour only while unlocked. Because it also writes the text box
+			' and the stored value, the last hovered colour is what posts back and what a lock by
+			' the status link keeps.
 			sb.Append("		if(__z" & Me.ClientID & "bLocked == false) " & Environment.NewLine)
 			sb.Append("		{" & Environment.NewLine)
+			sb.Append("			__z" & Me.ClientID & "GlobalValue = sValue;" & Environment.NewLine)
 			sb.Append("			document.getElementById('" & Me.UniqueID & "').value = sValue;" & Environment.NewLine)
 			sb.Append("			document.getElementById('__z" & Me.ClientID & "ColourPreview').style.backgroundColor = sValue;" & Environment.NewLine)
 			sb.Append("		}" & Environment.NewLine)
@@ -536,7 +538,7 @@ Imports System.ComponentModel
 			sb.Append("	{" & Environment.NewLine)
 			' Typing locks the picker even when the text is not a colour, so hovering no longer
 			' replaces it.
-			sb.Append("		__z" & Me.ClientID & "bLocked = true;" & Environment.NewLine)
+			sb.Append("		__z" & Me.ClientID & "Lock();" & Environment.NewLine)
 			sb.Append("		var NewBackgroundColour = objTextBox.value;" & Environment.NewLine)
 			' Only a 7-character value starting with '#' repaints the preview. Anything else is
 			' still posted as typed.

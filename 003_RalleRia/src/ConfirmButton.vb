@@ -30,9 +30,10 @@ Public Class ConfirmButton
     End Sub
 
     Private Sub Button_PreRender(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.PreRender
-        ' Text is not known in the constructor, so unless ConfirmationMessage was set, the
-        ' message is rebuilt here. Text "Delete" gives "Are you sure you want to delete?".
-        If Not _MessageChanged Then
+        ' Text is not known in the constructor, so unless ConfirmationMessage was set or there
+        ' is no Text, the message is rebuilt here. Text "Delete" gives "Are you sure you want to
+        ' delete?".
+        If Not _MessageChanged And Me.Text.Length > 0 Then
             _ConfirmationMessage = "Are you sure you want to " & Me.Text.ToLower & "?"
         End If
         ' A false return from confirm cancels the click and its postback.

@@ -18,6 +18,10 @@ DefaultProperty("SelectedDate")> Public Class DateControl
            End Get
            Set(ByVal Value As Date)
                Me.ViewState("SelectedDate") = Value
+               ' The lists show the parts, and a post back reads them back.
+               Day = Value.Day
+               Month = Value.Month
+               Year = Value.Year
            End Set
        End Property
 
@@ -132,7 +136,7 @@ DefaultProperty("SelectedDate")> Public Class DateControl
                Day = Now().Day
                Month = Now().Month
                Year = Now().Year
-               SelectedDate = Now()
+               SelectedDate = Today()
            Else
                Day = 0
                Month = 0

@@ -39,10 +39,10 @@ Public Class DropDownListSearch
 
     ''' <summary>
     ''' Copies the attribute keys into a Hashtable so the handlers below can test for an
-    ''' existing entry with ContainsKey.
+    ''' existing entry with ContainsKey, without regard to case, as HTML names are read.
     ''' </summary>
     Private Function ConvertKeysCollectionToHashtable(ByRef InputAttributeCollection As System.Web.UI.AttributeCollection) As Hashtable
-        Dim oInputHashTable As New Hashtable()
+        Dim oInputHashTable As New Hashtable(StringComparer.OrdinalIgnoreCase)
         Dim sKey As String = ""
         For Each sKey In InputAttributeCollection.Keys
             oInputHashTable.Add(sKey, InputAttributeCollection(sKey))
@@ -63,17 +63,19 @@ Public Class DropDownListSearch
         VarList = ConvertKeysCollectionToHashtable(Me.Attributes)
 
         ' Existing handler code is kept and the search call is appended after it, so the
-        ' page's own handler runs first.
+        ' page's own handler runs first. Attributes are kept in view state, so on a post back
+        ' the call is already there.
         If VarList.ContainsKey("onKeyUp") Then
             ExistingEventCode = Trim(Me.Attributes("onKeyUp"))
-            If ExistingEventCode.Length > 3 Then
-                If ExistingEventCode.Substring(ExistingEventCode.Length - 2, 1) <> ";" Then
+            If ExistingEventCode.IndexOf(sNewOnKeyUp) >= 0 Then
+            ElseIf ExistingEventCode.Length > 3 Then
+                If ExistingEventCode.Substring(ExistingEventCode.Length - 1, 1) <> ";" Then
                     Me.Attributes("onKeyUp") = Me.Attributes("onKeyUp") & "; " & sNewOnKeyUp
                 Else
                     Me.Attributes("onKeyUp") = Me.Attributes("onKeyUp") & " " & sNewOnKeyUp
                 End If
             Else
-                Me.Attributes("onKeyUp") = "JavaScript: " & sNewOnKeyUp
+                Me.Attributes("onKeyUp") = Me.Attributes("onKeyUp") & "; " & sNewOnKeyUp
             End If
         Else
             Me.Attributes("onKeyUp") = "JavaScript: " & sNewOnKeyUp
@@ -81,14 +83,15 @@ Public Class DropDownListSearch
 
         If VarList.ContainsKey("onBlur") Then
             ExistingEventCode = Trim(Me.Attributes("onBlur"))
-            If ExistingEventCode.Length > 3 Then
-                If ExistingEventCode.Substring(ExistingEventCode.Length - 2, 1) <> ";" Then
+            If ExistingEventCode.IndexOf(sNewOnBlur) >= 0 Then
+            ElseIf ExistingEventCode.Length > 3 Then
+                If ExistingEventCode.Substring(ExistingEventCode.Length - 1, 1) <> ";" Then
                     Me.Attributes("onBlur") = Me.Attributes("onBlur") & "; " & sNewOnBlur
                 Else
                     Me.Attributes("onBlur") = Me.Attributes("onBlur") & " " & sNewOnBlur
                 End If
             Else
-                Me.Attributes("onBlur") = "JavaScript: " & sNewOnBlur
+                Me.Attributes("onBlur") = Me.Attributes("onBlur") & "; " & sNewOnBlur
             End If
         Else
             Me.Attributes("onBlur") = "JavaScript: " & sNewOnBlur
@@ -142,7 +145,7 @@ Public Class DropDownListSearch
             oStringBuilder.Append("  var temp = value;" & Environment.NewLine)
             ' Strips leading and trailing spaces; the next step then collapses runs of inner
             ' spaces.
-            oStringBuilder.Append("  var obj = /^(\s*)([\W\w]*)(\b\s*$)/;" & Environment.NewLine)
+            oStringBuilder.Append("  var obj = /^(\s*)([\W\w]*?)(\s*$)/;" & Environment.NewLine)
             oStringBuilder.Append("" & Environment.NewLine)
             oStringBuilder.Append("  if (obj.test(temp)) " & Environment.NewLine)
             oStringBuilder.Append("  { " & Environment.NewLine)

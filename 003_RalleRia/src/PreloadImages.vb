@@ -39,6 +39,7 @@ Public Class PreloadImages
             s = a.GetManifestResourceStream("RalleRia.RalleRia_preloadImages.txt")
             sr = New IO.StreamReader(s)
             Page.RegisterClientScriptBlock("RalleRia_preloadImages", sr.ReadToEnd)
+            sr.Close()
         End If
 
         ' One call per instance, keyed by UniqueID. The URLs become a script array; for

@@ -126,14 +126,17 @@ Public Class TextBox
             AttributeCollectionValue = Me.Attributes(AttributeName)
 
             ' Need to check attribute ends in ;
-            If AttributeCollectionValue.Length > 3 Then
-                ' This tests the second-to-last character. For example, "x(); " becomes "x();
-                ' y" and "x();" becomes "x();; y".
-                If AttributeCollectionValue.Substring(AttributeCollectionValue.Length - 2, 1) <> ";" Then
+            If AttributeCollectionValue.IndexOf(AttributeValue) >= 0 Then
+                ' Attributes are kept in view state, so on a post back the value is already there.
+            ElseIf AttributeCollectionValue.Length > 3 Then
+                ' For example, "x(); " becomes "x();  y" and "x()" becomes "x(); y".
+                If Not AttributeCollectionValue.TrimEnd().EndsWith(";") Then
                     Me.Attributes(AttributeName) = Me.Attributes(AttributeName) & "; " & AttributeValue
                 Else
                     Me.Attributes(AttributeName) = Me.Attributes(AttributeName) & " " & AttributeValue
                 End If
+            Else
+                Me.Attributes(AttributeName) = Me.Attributes(AttributeName) & "; " & AttributeValue
             End If
         Else
             Me.Attributes.Add(AttributeName, AttributeValue)

@@ -23,6 +23,7 @@ Public Class ControlTests
 
     <Fact>
     Public Sub DateControl_posts_a_new_date_and_raises_SelectedDateChanged()
+        ' The page sets SelectedDate alone; the lists show its parts.
         Dim page As ExamplePage = ExamplePage.Open()
         Assert.Equal("10", page.FormFields()("DateBox"))
         Assert.Equal("2", page.FormFields()("DateBoxMonth"))
@@ -50,15 +51,19 @@ Public Class ControlTests
     <Fact>
     Public Sub Button_guards_against_a_second_submission_and_raises_Click()
         ' Box is a naming container: the button is named by its UniqueID, which post backs are routed by.
+        ' The page's own handler, which has no closing semicolon, runs first.
         Dim page As ExamplePage = ExamplePage.Open()
-        Assert.Equal("return __disableBox_SaveButton(this);", page.Tag("input", "name", "Box$SaveButton")("onclick"))
+        Dim button As Dictionary(Of String, String) = page.Tag("input", "name", "Box$SaveButton")
+        Assert.Equal("this.title = 'Saving'; return __disableBox_SaveButton(this);", button("onclick"))
+        Assert.Equal("Box_SaveButton", button("id"))
+        Assert.Equal("Save", button("class"))
         Assert.Contains("function __disableBox_SaveButton(InputButton)", page.Html)
         Assert.Contains("var __Box_SaveButtonStatus = 0;", page.Html)
 
         Dim after As ExamplePage = page.PostBack("Box$SaveButton", "Save")
         Assert.True(Logged(after, "Button.Click"), after.EventLog())
         ' The handler comes back from view state and is not added a second time.
-        Assert.Equal("return __disableBox_SaveButton(this);", after.Tag("input", "name", "Box$SaveButton")("onclick"))
+        Assert.Equal("this.title = 'Saving'; return __disableBox_SaveButton(this);", after.Tag("input", "name", "Box$SaveButton")("onclick"))
     End Sub
 
     <Fact>
@@ -79,18 +84,22 @@ Public Class ControlTests
 
         Dim after As ExamplePage = page.PostBack("Notes", "one" & vbTab & "two")
         Assert.True(Logged(after, "TextBox.TextChanged one" & vbTab & "two"), after.EventLog())
+        ' The handler comes back from view state and is not added a second time.
+        Assert.Equal("__RalleRia_TextBox_processKey(this);", after.Tag("textarea", "name", "Notes")("onkeydown"))
     End Sub
 
     <Fact>
     Public Sub DropDownListSearch_searches_its_list_and_raises_TextChanged()
+        ' The page's own key-up handler, set in lowercase, is kept and runs first.
         Dim page As ExamplePage = ExamplePage.Open()
-        Assert.Equal("JavaScript: __DropDownListSearch_findOption(this.value, 'Countries');",
-                     page.Tag("input", "name", "CountrySearch")("onKeyUp"))
+        Dim handler As String = "this.title = this.value; __DropDownListSearch_findOption(this.value, 'Countries');"
+        Assert.Equal(handler, page.Tag("input", "name", "CountrySearch")("onKeyUp"))
         page.Tag("select", "id", "Countries")
         Assert.Contains("function __DropDownListSearch_findOption(sInput, sComboBoxID)", page.Html)
 
         Dim after As ExamplePage = page.PostBack("CountrySearch", "ca", "Countries", "California")
         Assert.True(Logged(after, "DropDownListSearch.TextChanged ca"), after.EventLog())
+        Assert.Equal(handler, after.Tag("input", "name", "CountrySearch")("onKeyUp"))
     End Sub
 
     <Fact>

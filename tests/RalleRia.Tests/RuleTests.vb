@@ -1,5 +1,5 @@
 ''' <summary>
-''' The rules the controls apply to posted values, checked in process.
+''' The rules the controls apply to posted values, and a menu's cursor, checked in process.
 ''' </summary>
 Public Class RuleTests
 
@@ -22,6 +22,10 @@ Public Class RuleTests
         Assert.False(d.LoadPostData("D", Posted("D", "0", "DMonth", "5", "DYear", "2023")))
         Assert.Equal(New Date(2023, 4, 30), d.SelectedDate)
         Assert.Throws(Of Exception)(Sub() d.LoadPostData("D", Posted("D", "1", "DMonth", "13", "DYear", "2023")))
+        ' A new control shows today; posting it unchanged changes nothing.
+        Dim t As New Global.RalleRia.DateControl()
+        t.ID = "T"
+        Assert.False(t.LoadPostData("T", Posted("T", Today.Day.ToString(), "TMonth", Today.Month.ToString(), "TYear", Today.Year.ToString())))
     End Sub
 
     <Fact>
@@ -47,8 +51,24 @@ Public Class RuleTests
         t.ID = "T"
         Assert.True(t.LoadPostData("T", Posted("T", "2")))
         Assert.Equal(2, t.SelectedTabIndex)
+        Assert.False(t.LoadPostData("T", Posted("T", "2")))
         Assert.False(t.LoadPostData("T", Posted("T", "second")))
         Assert.Equal(2, t.SelectedTabIndex)
+    End Sub
+
+    <Fact>
+    Public Sub Menu_enumerates_from_its_first_item_and_moves_to_a_set_index()
+        Dim menu As New Global.RalleRia.DHTMLMenu.Menu("File")
+        menu.AddMenuItem("Default.aspx?menu=open", "Open")
+        menu.AddMenuItem("Default.aspx?menu=save", "Save")
+        Dim cursor As IEnumerator = menu
+        Assert.True(cursor.MoveNext())
+        Assert.Equal("Open", CType(cursor.Current, Global.RalleRia.DHTMLMenu.MenuItem).Label)
+        Assert.True(cursor.MoveNext())
+        Assert.False(cursor.MoveNext())
+        cursor.Reset()
+        menu.Index = 1
+        Assert.Equal("Save", CType(cursor.Current, Global.RalleRia.DHTMLMenu.MenuItem).Label)
     End Sub
 
 End Class

@@ -313,7 +313,7 @@ Namespace DHTMLMenu
 							SubMenus.Add(item.SubMenu)
 						Else
 							sbOutput.Append("	<table" & " name=""" & Menu.Name & """ width=""100%"" cellpadding=0 cellspacing=0><tr>" & vbNewLine)
-							sbOutput.Append("	<td width=""100%"" class=""RalleRia_Menu_MenuItem"" onMouseOver=""this.className = 'RalleRia_Menu_MenuItem_MouseOver';"" onMouseOut=""this.className = 'RalleRia_Menu_MenuItem';"" onClick=""document.location.href='" & HttpUtility.HtmlEncode(item.URL).Replace("'", "''").Replace("""", """""") & "';"">" & Environment.NewLine)
+							sbOutput.Append("	<td width=""100%"" class=""RalleRia_Menu_MenuItem"" onMouseOver=""this.className = 'RalleRia_Menu_MenuItem_MouseOver';"" onMouseOut=""this.className = 'RalleRia_Menu_MenuItem';"" onClick=""document.location.href='" & HttpUtility.HtmlEncode(item.URL.Replace("'", "\'")).Replace("""", """""") & "';"">" & Environment.NewLine)
 							If item.Label.IndexOf(Char.Parse(">")) >= 0 Then
 								sbOutput.Append("       <a class=""RalleRia_Menu_Anchor"" href=""" & HttpUtility.HtmlEncode(item.URL).Replace("""", "'") & """>" & item.Label & "</a>" & Environment.NewLine)
 							Else
@@ -401,7 +401,7 @@ Namespace DHTMLMenu
 					SubMenus.Add(item.SubMenu)
 				Else
 					sbOutput.Append("	<table" & " name=""" & Menu.Name & """ width=""100%"" cellpadding=0 cellspacing=0><tr>" & vbNewLine)
-					sbOutput.Append("	<td class=""RalleRia_Menu_MenuItem"" onMouseOver=""this.className = 'RalleRia_Menu_MenuItem_MouseOver';"" onMouseOut=""this.className = 'RalleRia_Menu_MenuItem';"" onClick=""document.location.href='" & HttpUtility.HtmlEncode(item.URL).Replace("'", "''").Replace("""", """""") & "';"">" & Environment.NewLine)
+					sbOutput.Append("	<td class=""RalleRia_Menu_MenuItem"" onMouseOver=""this.className = 'RalleRia_Menu_MenuItem_MouseOver';"" onMouseOut=""this.className = 'RalleRia_Menu_MenuItem';"" onClick=""document.location.href='" & HttpUtility.HtmlEncode(item.URL.Replace("'", "\'")).Replace("""", """""") & "';"">" & Environment.NewLine)
 					If item.Label.IndexOf(Char.Parse(">")) >= 0 Then
 						sbOutput.Append("       <a class=""RalleRia_Menu_Anchor"" href=""" & HttpUtility.HtmlEncode(item.URL).Replace("""", "'") & """>" & item.Label & "</a>" & Environment.NewLine)
 					Else
@@ -439,6 +439,7 @@ Namespace DHTMLMenu
 				Dim ScriptStream As System.IO.Stream = ScriptAssembly.GetManifestResourceStream("RalleRia.RalleRia_Menu_Script.txt")
 				Dim ScriptReader As New System.IO.StreamReader(ScriptStream)
 				Dim MenuScript As String = ScriptReader.ReadToEnd()
+				ScriptReader.Close()
 
 				MenuScript = MenuScript.Replace("##OFFSETX##", _OffsetX.ToString())
 				MenuScript = MenuScript.Replace("##OFFSETY##", _OffsetY.ToString())
@@ -468,6 +469,7 @@ Namespace DHTMLMenu
 		''' script blocks.
 		''' </summary>
 		Protected Overrides Sub OnPreRender(ByVal e As System.EventArgs)
+			MyBase.OnPreRender(e)
 			RegisterScriptBlocks()
 		End Sub
 	End Class

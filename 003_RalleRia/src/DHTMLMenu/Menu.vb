@@ -64,27 +64,27 @@ Namespace DHTMLMenu
             Return _MenuItems.GetEnumerator()
         End Function
 
-        Private _Index As Integer = 0
+        Private _Index As Integer = -1
         Public Property Index() As Integer
             Get
                 Return _Index
             End Get
             Set(ByVal Value As Integer)
-                _Index = 0
+                _Index = Value
             End Set
         End Property
 
         Public ReadOnly Property Current() As Object Implements System.Collections.IEnumerator.Current
             Get
-                ' Reads the item at the cursor, which starts on the first item. With no items the
-                ' lookup throws.
+                ' Reads the item at the cursor, which starts before the first item, so the first
+                ' MoveNext reaches it. Before that, or with no items, the lookup throws.
                 Return Me._MenuItems(_Index)
             End Get
         End Property
 
         ''' <summary>
-        ''' Advances only while a next item exists. With 3 items the index goes 0 to 1 to 2; the
-        ''' next call returns False and the index stays at 2.
+        ''' Advances only while a next item exists. With 3 items the index goes -1 to 0 to 1 to 2;
+        ''' the next call returns False and the index stays at 2.
         ''' </summary>
         Public Function MoveNext() As Boolean Implements System.Collections.IEnumerator.MoveNext
             If (_Index + 1) > (_MenuItems.Count - 1) Then Return False
@@ -93,7 +93,7 @@ Namespace DHTMLMenu
         End Function
 
         Public Sub Reset() Implements System.Collections.IEnumerator.Reset
-            _Index = 0
+            _Index = -1
         End Sub
 
     End Class

@@ -53,10 +53,9 @@ Namespace DHTMLTabs
 
             Try
                 ' The posted string is converted to Integer. A missing or non-numeric value throws
-                ' and is caught, giving False. Any value that converts returns True, so
-                ' SelectedTabChanged fires even when the index is unchanged.
+                ' and is caught, giving False. Only a changed index returns True.
                 SelectedTabIndex = Convert.ToString(postCollection.Item(GetUniqueID))
-                Return True
+                Return SelectedTabIndex <> presentValue
             Catch
                 Return False
             End Try
@@ -163,7 +162,7 @@ Namespace DHTMLTabs
                     writer.WriteLine()
 
                     writer.WriteBeginTag("a")
-                    writer.WriteAttribute("style", "TabLink")
+                    writer.WriteAttribute("class", "TabLink")
                     ' This must match the per-control object name declared in
                     ' RegisterScriptBlocks.
                     writer.WriteAttribute("onclick", "JavaScript: __RalleRia_TabControl" & GetUniqueID() & ".showTab(" & i.ToString & ");")
@@ -272,6 +271,7 @@ Namespace DHTMLTabs
                 s = a.GetManifestResourceStream("RalleRia.RalleRia_Tabs_Script.txt")
                 sr = New IO.StreamReader(s)
                 buf = sr.ReadToEnd()
+                sr.Close()
                 buf = buf.Replace("##TABCOUNT##", _TabPages.Count)
                 buf = buf.Replace("##UNIQUEID##", GetUniqueID)
 
@@ -310,11 +310,8 @@ Namespace DHTMLTabs
             End If
         End Sub
 
-        ''' <summary>
-        ''' MyBase.OnPreRender is not called here, so PreRender handlers attached to this control do
-        ''' not run.
-        ''' </summary>
         Protected Overrides Sub OnPreRender(ByVal e As System.EventArgs)
+            MyBase.OnPreRender(e)
             RegisterScriptBlocks()
         End Sub
 
