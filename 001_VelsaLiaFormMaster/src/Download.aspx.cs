@@ -156,7 +156,7 @@ namespace VelsaLia.FormMaster {
                 try {
 
                     Encoding encoding;
-                    encoding = Encoding.GetEncoding(System.Threading.Thread.CurrentThread.CurrentCulture.TextInfo.ANSICodePage);
+                    encoding = Encoding.UTF8;
                     string ofileName = null;
 
                     DataSet objDS = objFormCtl.List(_moduleID, dtStart, dtEnd, 1, int.MaxValue, this.TemplateSourceDirectory +"/", false);
@@ -189,7 +189,7 @@ namespace VelsaLia.FormMaster {
                             ofileName += ".xls";
 
                             Response.ContentType = "application/ms-excel";
-                            Response.ContentEncoding = System.Text.Encoding.UTF7;
+                            Response.ContentEncoding = System.Text.Encoding.UTF8;
                             Response.Charset = encoding.BodyName;
 
                             Response.AddHeader("Content-Disposition", "inline;filename=" + ofileName);

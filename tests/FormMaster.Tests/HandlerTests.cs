@@ -32,7 +32,7 @@ namespace VelsaLia.FormMaster.Tests
         {
             FormInfo form = Site.AddForm(Site.NewForm(moduleId)).FormInfo;
             new FormDataController().Add(Site.NewPost(form, "Ann \"A\""));
-            new FormDataController().Add(Site.NewPost(form, "Bob"));
+            new FormDataController().Add(Site.NewPost(form, "Zoë"));
             WebClientSession admin = WebClientSession.SignIn("admin", "admin");
 
             string csv = admin.Get(DownloadUrl(moduleId, "csv", form.CreatedDate)).Html;
@@ -40,11 +40,12 @@ namespace VelsaLia.FormMaster.Tests
             Assert.Equal(3, lines.Length);
             Assert.Contains("\"Name\"", lines[0]);
             Assert.Contains("\"Ann \"\"A\"\"\"", lines[1]);
-            Assert.Contains("\"Bob\"", lines[2]);
+            Assert.Contains("\"Zoë\"", lines[2]);
             // Without dates, every post.
-            Assert.EndsWith("\tBob", admin.Get(DownloadUrl(moduleId, "tab", null)).Html);
+            Assert.EndsWith("\tZoë", admin.Get(DownloadUrl(moduleId, "tab", null)).Html);
             string excel = admin.Get(DownloadUrl(moduleId, "xl7", form.CreatedDate)).Html;
-            Assert.Contains("<td>Bob</td>", excel);
+            Assert.Contains("<td>Zoë</td>", excel);
+            Assert.Contains("<td>Zoë</td>", admin.Get(DownloadUrl(moduleId, "xl", form.CreatedDate)).Html);
             // Another day's range holds no post.
             Assert.Contains("NoDataAvailable", admin.Get(DownloadUrl(moduleId, "csv", form.CreatedDate.AddDays(-3))).Html);
         });
@@ -87,6 +88,13 @@ namespace VelsaLia.FormMaster.Tests
             Assert.Empty(Names(refused));
             Assert.Contains("User admin has no access", GetFormData(moduleId, "admin", "wrong", 0).Descendants("faultstring").Single().Value);
             Assert.Equal(new[] { "Ann" }, Names(GetFormData(moduleId, "admin", "admin", 0)));
+            // The module is of portal 0: asked for as a module of portal 1, it is refused.
+            Assert.Contains("User admin has no access", GetFormData(moduleId, "admin", "admin", 0, 1).Descendants("faultstring").Single().Value);
+            // A role whose name only ends with the user's role gives no access.
+            FormSettings settings = Utility.GetFormSettings(moduleId);
+            settings.WsAccessRoles = "Unregistered Users";
+            Utility.SaveFormSettings(moduleId, settings);
+            Assert.Contains("User user has no access", GetFormData(moduleId, "user", "user", 0).Descendants("faultstring").Single().Value);
         });
 
         // A form with two lists: Country lists the items of the region chosen in Region (the designer's cascading
@@ -142,10 +150,10 @@ namespace VelsaLia.FormMaster.Tests
             admin.PostBack(page, "__EVENTTARGET", update, page.NameOf("cblAccessRoles$" + roleId), roleId).AssertServed();
         }
 
-        private static XDocument GetFormData(int moduleId, string user, string password, int formDataId)
+        private static XDocument GetFormData(int moduleId, string user, string password, int formDataId, int portalId = 0)
         {
             string body = "<?xml version=\"1.0\" encoding=\"utf-8\"?><soap:Envelope xmlns:soap=\"http://schemas.xmlsoap.org/soap/envelope/\">"
-                + "<soap:Body><GetFormData xmlns=\"http://forms.example/formmaster\"><PortalId>0</PortalId><TabId>1</TabId>"
+                + "<soap:Body><GetFormData xmlns=\"http://forms.example/formmaster\"><PortalId>" + portalId + "</PortalId><TabId>1</TabId>"
                 + "<UserID>" + user + "</UserID><Password>" + password + "</Password><FormDataID>" + formDataId + "</FormDataID>"
                 + "<ModuleID>" + moduleId + "</ModuleID><StartDate>2000-01-01T00:00:00</StartDate><EndDate>2100-01-01T00:00:00</EndDate>"
                 + "</GetFormData></soap:Body></soap:Envelope>";

@@ -44,12 +44,17 @@ namespace VelsaLia.FormMaster.WebService
 
             dr = (System.Data.SqlClient.SqlDataReader) DataProvider.Instance().GetWsFormData(formDataId, moduleIds, dtStart, dtEnd);
 
-            while (dr.Read())
+            try
             {
-                sbResults.Append(dr.GetValue(0));
+                while (dr.Read())
+                {
+                    sbResults.Append(dr.GetValue(0));
+                }
             }
-
-            dr.Close();
+            finally
+            {
+                dr.Close();
+            }
 
             if (sbResults.Length == 0)
             {

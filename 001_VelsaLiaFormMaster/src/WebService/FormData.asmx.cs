@@ -73,16 +73,22 @@ namespace VelsaLia.FormMaster.WebService
                 DotNetNuke.Entities.Modules.ModuleController moduleCtl = new DotNetNuke.Entities.Modules.ModuleController();
 
                 objUser = DotNetNuke.Entities.Users.UserController.GetUserByName(portalId, userId);
+                DotNetNuke.Entities.Modules.ModuleInfo objModule = moduleCtl.GetModule(moduleId, tabId);
 
+                // a user of another portal, or a module of another portal, has no access
+                if (objUser == null || objModule == null || objModule.PortalID != portalId)
+                {
+                    hasAccess = false;
+                }
                 // see if superuser first since UserController doesn't seem to recognize superuser in roles
-                if (objUser.IsSuperUser == true)
+                else if (objUser.IsSuperUser == true)
                 {
                     hasAccess = true;
                 }
                 else
                 {
 
-                     string rolenames = settings.WsAccessRoles + ",";
+                     string rolenames = "," + settings.WsAccessRoles + ",";
                      DotNetNuke.Security.Roles.RoleController rolectrl = new DotNetNuke.Security.Roles.RoleController();
 
                      string[] roles = rolectrl.GetRolesByUser(objUser.UserID, portalId);
@@ -91,7 +97,7 @@ namespace VelsaLia.FormMaster.WebService
                      {
                          foreach (string role in roles)
                          {
-                             if (rolenames.IndexOf(role + ",") > -1)
+                             if (rolenames.IndexOf("," + role + ",") > -1)
                              {
                                  hasAccess = true;
                                  break;
