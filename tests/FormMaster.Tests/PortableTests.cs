@@ -89,6 +89,27 @@ namespace VelsaLia.FormMaster.Tests
             }
         }
 
+        [Fact]
+        public void RuleValuesWithAnAmpersandOrAngleBracketsSurviveTheCopy()
+        {
+            int moduleId = Site.NewModuleId(), copyId = Site.NewModuleId();
+            try
+            {
+                int formId = Site.AddForm(Site.NewForm(moduleId)).FormInfo.FormID;
+                new FormFieldRulesController().Add(new FormFieldRulesInfo(0, formId, "ctl_x", "Dept <UK>", "R&D", 2, "ctl_y"));
+
+                Copy(moduleId, copyId);
+
+                FormFieldRulesInfo rule = Assert.Single(new FormFieldRulesController().GetByForm(new FormController(copyId).FormInfo.FormID));
+                Assert.Equal(new[] { "Dept <UK>", "R&D" }, new[] { rule.SourceFieldName, rule.ContainsValue });
+            }
+            finally
+            {
+                Site.DeleteForm(moduleId);
+                Site.DeleteForm(copyId);
+            }
+        }
+
         // Exports module from and imports the content into module to as the administrator does in a browser.
         private static void Copy(int from, int to)
         {

@@ -12,6 +12,7 @@ using System.Data.SqlClient;
 using System.Data;
 using System.IO;
 using System.Reflection;
+using System.Security;
 using System.Web;
 using System.Web.Caching;
 using System.Web.UI;
@@ -71,6 +72,7 @@ namespace VelsaLia.FormMaster.Business {
 				isDataAvailable = true;
 			}
 			else {
+				objResults.Close();
 				throw new ArgumentException("NoDataAvailable");
 			}
 			if (isDataAvailable) {
@@ -667,7 +669,7 @@ namespace VelsaLia.FormMaster.Business {
                         throw new ExtTableException(string.Format(Localization.GetString("InvalidDataType", Utility.GetSharedResourceFile()), localMapping.DataType, localMapping.FormFieldLabel), null, objFormCtl.FormInfo.CurrentPage.ExtTableName, oFormDataInfo.FormDataID);
                     }
 				}				
-				thisFormPage = xDoc.Root.Elements("Pages").Elements("Field").FirstOrDefault(c => c.Attributes("ID").First().Value == localMapping.FormField);
+				thisFormPage = xDoc.Root.Elements("Pages").Elements("Page").Elements("Field").FirstOrDefault(c => c.Attributes("ID").First().Value == localMapping.FormField);
                 if (thisFormPage == null) {
                     throw new ExtTableException(string.Format(Localization.GetString("MissingFormField", Utility.GetSharedResourceFile()), localMapping.TableField, localMapping.FormFieldLabel), null, objFormCtl.FormInfo.CurrentPage.ExtTableName, oFormDataInfo.FormDataID);
                 }
@@ -1600,8 +1602,8 @@ namespace VelsaLia.FormMaster.Business {
                 foreach (FormFieldRulesInfo oRule in alFormFieldRules) {
                     strXML.Append("<Rule>");
                     strXML.Append("<SourceField>" + oRule.SourceField + "</SourceField>");
-                    strXML.Append("<SourceFieldName>" + oRule.SourceFieldName + "</SourceFieldName>");
-                    strXML.Append("<ContainsValue>" + oRule.ContainsValue + "</ContainsValue>");
+                    strXML.Append("<SourceFieldName>" + SecurityElement.Escape(oRule.SourceFieldName) + "</SourceFieldName>");
+                    strXML.Append("<ContainsValue>" + SecurityElement.Escape(oRule.ContainsValue) + "</ContainsValue>");
                     strXML.Append("<FieldType>" + oRule.FieldType + "</FieldType>");
                     strXML.Append("<FormFields>" + oRule.FormFields + "</FormFields>");
                     strXML.Append("</Rule>");
@@ -1617,14 +1619,14 @@ namespace VelsaLia.FormMaster.Business {
                 foreach (FormMappingInfo oMapping in alMappings) {
                     strXML.Append("<Mapping>");
                     strXML.Append("<FormField>" + oMapping.FormField + "</FormField>");
-                    strXML.Append("<FormFieldLabel>" + oMapping.FormFieldLabel + "</FormFieldLabel>");
+                    strXML.Append("<FormFieldLabel>" + SecurityElement.Escape(oMapping.FormFieldLabel) + "</FormFieldLabel>");
                     strXML.Append("<TableField>" + oMapping.TableField + "</TableField>");
                     strXML.Append("<DataType>" + oMapping.DataType + "</DataType>");
                     strXML.Append("<Length>" + oMapping.Length.ToString() + "</Length>");
                     strXML.Append("<Prec>" + oMapping.Prec + "</Prec>");
                     strXML.Append("<Scale>" + oMapping.Scale + "</Scale>");
                     strXML.Append("<Nullable>" + oMapping.Nullable.ToString().ToLower() + "</Nullable>");
-                    strXML.Append("<Value>" + oMapping.Value + "</Value>");
+                    strXML.Append("<Value>" + SecurityElement.Escape(oMapping.Value) + "</Value>");
                     strXML.Append("<PageNum>" + oMapping.PageNum.ToString() + "</PageNum>"); // Support Multi-Pages
                     strXML.Append("</Mapping>");
                 }
