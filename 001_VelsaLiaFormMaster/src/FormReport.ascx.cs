@@ -282,7 +282,7 @@ namespace VelsaLia.FormMaster
                         {
                             //percentage
                             double width;
-                            if (double.TryParse(_objFormSettings.TableWidth, out width))
+                            if (double.TryParse(_objFormSettings.TableWidth.Replace("%", ""), out width))
                             {
                                 pnlForm.Width = Unit.Percentage(width);
                             }
@@ -481,7 +481,7 @@ namespace VelsaLia.FormMaster
                 dgFormReport.ExportSettings.OpenInNewWindow = true;
                 dgFormReport.ExportSettings.FileName = GetExportFileName();
                 dgFormReport.ExportSettings.Excel.Format = GridExcelExportFormat.ExcelML;
-                dgFormReport.ExportSettings.Excel.FileExtension = "xlsx";
+                dgFormReport.ExportSettings.Excel.FileExtension = "xls";
                 dgFormReport.MasterTableView.ExportToExcel();
             }
         }
@@ -1115,7 +1115,7 @@ namespace VelsaLia.FormMaster
             }
             var dt = ds.Tables[0];
             var strSubmittedName = "";
-            if (dt.Columns["Submitted_By"] != null) strSubmittedName = Convert.ToString(dt.Rows[0]["SubmittedBy"]);
+            if (dt.Columns["Submitted_By"] != null) strSubmittedName = Convert.ToString(dt.Rows[0]["Submitted_By"]);
             var oSubmitBy = new Label();
             oSubmitBy.ID = "lblSubmittedBy";
             oSubmitBy.Text = strSubmittedName;
@@ -1163,7 +1163,7 @@ namespace VelsaLia.FormMaster
                             }
                             if (oFormControlInfo.EncryptField)
                             {
-                                strColValue = Utility.EncryptString(strColValue);
+                                strColValue = Utility.DecryptString(strColValue);
                             }
                             //control may not exist anymore
                             switch (oFormControlInfo.Type)
@@ -1200,7 +1200,7 @@ namespace VelsaLia.FormMaster
                                            select s).SingleOrDefault();
                                     break;
                             }
-                            if (!(oWC == null) | (oDNNEditor != null))
+                            if (!(oWC == null) | (oDNNEditor != null) | (oHDN != null))
                             {
                                 switch (oFormControlInfo.Type)
                                 {
@@ -1347,7 +1347,10 @@ namespace VelsaLia.FormMaster
                                         }
                                         break;
                                     case ControlType.HiddenField:
-                                        oHDN.Value = strColValue;
+                                        if (oHDN != null)
+                                        {
+                                            oHDN.Value = strColValue;
+                                        }
                                         break;
                                     case ControlType.HTMLEditor:
                                         oDNNEditor.Text = strColValue;

@@ -53,7 +53,7 @@ namespace VelsaLia.FormMaster.Tests
             HostPage report = admin.Get(ReportUrl(moduleId)).AssertServed();
 
             string[] formats = { "cmdCsv:text/csv:.csv", "cmdTab:text/tab-separated-values:.txt", "cmdExcel:application/vnd.ms-excel:.xls",
-                "cmdExcel2007:application/vnd.ms-excel:.xlsx", "cmdWord:application/msword:.doc", "cmdPDF:application/pdf:.pdf" };
+                "cmdExcel2007:application/vnd.ms-excel:.xls", "cmdWord:application/msword:.doc", "cmdPDF:application/pdf:.pdf" };
             foreach (string[] format in formats.Select(f => f.Split(':')))
             {
                 HostPage file = Click(admin, report, format[0]);
@@ -127,6 +127,19 @@ namespace VelsaLia.FormMaster.Tests
             HostPage download = new WebClientSession().Get("DesktopModules/VelsaLia_FormMaster/Render.aspx?FileDataId=" + file.FileDataId);
             Assert.Equal("Bob's CV", download.Html);
             Assert.Equal("attachment;filename=\"cv.txt\"", download.Headers["Content-Disposition"]);
+        });
+
+        [Fact]
+        public void EditShowsTheStoredValueOfAnEncryptedHiddenField() => Site.WithModule(moduleId =>
+        {
+            AddField(Site.AddForm(Site.NewForm(moduleId)), 0, ControlType.HiddenField, "Name", true);
+            FormController controller = new FormController(moduleId);
+            new FormDataController().Add(Site.NewPost(controller.FormInfo, "Ann"));
+            WebClientSession admin = WebClientSession.SignIn("admin", "admin");
+            HostPage report = admin.Get(ReportUrl(moduleId)).AssertServed();
+
+            HostPage edit = admin.PostBack(report, "__EVENTTARGET", Report + "dgFormReport$r0$edit", "__EVENTARGUMENT", "").AssertServed();
+            Assert.Equal("Ann", edit.FormFields()[edit.NameOf(ControlId(controller, "Name"))]);
         });
 
         [Fact]
@@ -259,8 +272,8 @@ namespace VelsaLia.FormMaster.Tests
             return new FormController(moduleId);
         }
 
-        // A field as the designer adds it to row 1, column 1 of a page.
-        private static void AddField(FormController controller, int pageIndex, ControlType type, string name)
+        // A field as the designer adds it to row 1, column 1 of a page (its value encrypted in the page if asked).
+        private static void AddField(FormController controller, int pageIndex, ControlType type, string name, bool encrypt = false)
         {
             FormPageInfo page = controller.FormInfo.CurrentPage = controller.Pages[pageIndex];
             XDocument xDoc = XDocument.Parse(page.PageData);
@@ -269,6 +282,7 @@ namespace VelsaLia.FormMaster.Tests
             field.Enabled = true;
             field.MaxFileSize = 100;
             field.FileTypes = "txt";
+            field.EncryptField = encrypt;
             controller.UpdateControlValues(xDoc, field);
             page.PageData = xDoc.ToString();
             new FormPageController().UpdateFormPage(page);
