@@ -90,7 +90,7 @@ namespace VelsaLia.FormMaster.Tests
 
                 // a formula that names the moved field by its place ($ column letter, page, row) follows it to another page
                 d.AddField("3_1", "Total");
-                d.SetField("Total", f => f.SetElementValue("Formula", "$A12*2"));
+                VisitorFormTests.ChangeField(d.Form(), d.Field("Total").Attribute("ID").Value, f => f.Formula = "$A12*2");
                 d.Do("lstFormPage", "lstFormPage", "new");
                 d.Do("lstFormPage", "lstFormPage", "1");
                 d.Do("cmdMoveToCell2_1_1", "hdnMoveFrom", "1,2,1|m");
@@ -227,7 +227,7 @@ namespace VelsaLia.FormMaster.Tests
                 // a list of a cascade keeps the drop-down type; a child whose parent is gone still opens
                 d.Do("cmdEdit2_1");
                 d.Do("lstType", "lstType", "2");
-                d.SetField("City", f => f.SetAttributeValue("ParentControlID", "0"));
+                VisitorFormTests.ChangeField(d.Form(), d.Field("City").Attribute("ID").Value, f => f.ParentControlID = "0");
                 Assert.Contains("lstCascadeParent", d.Do("cmdEdit2_2").Html);
             }
         }
@@ -317,16 +317,6 @@ namespace VelsaLia.FormMaster.Tests
             public List<XElement> Fields()
             {
                 return Form().Pages.OrderBy(p => p.PageNum).SelectMany(p => XDocument.Parse(p.PageData).Root.Element("Controls").Elements("Control")).ToList();
-            }
-
-            // Changes a stored field of page 1 as the designer would have saved it.
-            public void SetField(string name, Action<XElement> change)
-            {
-                FormPageInfo page = Form().Pages.Single(p => p.PageNum == 1);
-                XDocument xDoc = XDocument.Parse(page.PageData);
-                change(xDoc.Root.Element("Controls").Elements("Control").Single(f => f.Attribute("FieldName").Value == name));
-                page.PageData = xDoc.ToString();
-                new FormPageController().UpdateFormPage(page);
             }
 
             public XElement Field(string name)

@@ -136,13 +136,7 @@ namespace VelsaLia.FormMaster.Tests
             Screen(moduleId => (fields = AddFields(moduleId, "Alpha", "Gamma", "Town")) != null, "rules", "FormFieldRules", (admin, page, moduleId) =>
             {
                 // a child list of a cascade (its parent's rule shows or hides it) is no field of its own here
-                FormController controller = new FormController(moduleId);
-                XDocument xDoc = XDocument.Parse(controller.FormInfo.CurrentPage.PageData);
-                fields[2].Type = ControlType.DropDownList;
-                fields[2].IsChildList = true;
-                controller.UpdateControlValues(xDoc, fields[2]);
-                controller.FormInfo.CurrentPage.PageData = xDoc.ToString();
-                new FormPageController().UpdateFormPage(controller.FormInfo.CurrentPage);
+                VisitorFormTests.ChangeField(new FormController(moduleId), fields[2].ID, f => { f.Type = ControlType.DropDownList; f.IsChildList = true; });
                 page = admin.Get(page.Url.PathAndQuery).AssertServed();
                 Assert.DoesNotContain(fields[2].ID, page.Html);
 

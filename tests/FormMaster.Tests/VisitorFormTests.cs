@@ -412,7 +412,7 @@ namespace VelsaLia.FormMaster.Tests
         }
 
         // Changes a field of page 1 as the designer saves it.
-        private static void ChangeField(FormController controller, string id, Action<FormControlInfo> change)
+        internal static void ChangeField(FormController controller, string id, Action<FormControlInfo> change)
         {
             FormPageInfo page = controller.Pages[0];
             controller.FormInfo.CurrentPage = page;
