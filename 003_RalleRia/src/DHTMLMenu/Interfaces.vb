@@ -1,8 +1,4 @@
-Imports RalleRia.RalleRia
 Imports System.Web.HttpContext
-Imports RalleRia.Styles
-Imports RalleRia.DALRIVIKStyleSheet
-Imports RalleRia.DHTMLControl
 Imports System.Web
 
 

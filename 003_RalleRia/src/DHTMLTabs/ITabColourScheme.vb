@@ -1,5 +1,3 @@
-Imports RalleRia.Styles
-
 Namespace DHTMLTabs
 
     ''' <summary>
