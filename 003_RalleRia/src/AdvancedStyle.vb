@@ -30,15 +30,15 @@ Public Class AdvancedStyle
 
     Public Function RenderClass() As String
 
-        Dim i As New System.Text.StringBuilder
+        Dim sb As New System.Text.StringBuilder
 
         Dim strParam As String = ""
         Dim strValue As String = ""
         Dim strControlStyle As String = ""
 
         ' The class name is given without its dot, which is added here.
-        i.Append("." + _CSSClassName + System.Environment.NewLine)
-        i.Append("{" + System.Environment.NewLine)
+        sb.Append("." + _CSSClassName + System.Environment.NewLine)
+        sb.Append("{" + System.Environment.NewLine)
 
         ' Hashtable order is not insertion order, so properties render in no fixed sequence.
         For Each strParam In MyBase.Keys
@@ -46,16 +46,16 @@ Public Class AdvancedStyle
                 ' Values are written as given: a style block decodes no entities. A value whose
                 ' conversion fails becomes a comment line instead.
                 strValue = System.Convert.ToString(Me.Item(strParam))
-                i.Append("   " + strParam + ": " + strValue + ";" + System.Environment.NewLine)
+                sb.Append("   " + strParam + ": " + strValue + ";" + System.Environment.NewLine)
             Catch
-                i.Append("   " + "/* Bad style property found */" + System.Environment.NewLine)
+                sb.Append("   " + "/* Bad style property found */" + System.Environment.NewLine)
             End Try
 
         Next
 
-        i.Append("}" + System.Environment.NewLine)
+        sb.Append("}" + System.Environment.NewLine)
 
-        Return i.ToString
+        Return sb.ToString
 
     End Function
 

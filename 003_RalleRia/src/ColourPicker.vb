@@ -172,12 +172,12 @@ Imports System.ComponentModel
 	''' swallowed and reported as no change.
 	''' </summary>
 	Public Function LoadPostData(ByVal postDataKey As String, ByVal postCollection As System.Collections.Specialized.NameValueCollection) As Boolean Implements System.Web.UI.IPostBackDataHandler.LoadPostData
-		Dim pc = SelectedColour
+		Dim previousColour = SelectedColour
 		Try
 			' The text box is named with UniqueID, which is the key the framework uses to route
 			' this field's posted value here.
 			SelectedColour = Convert.ToString(postCollection(Me.UniqueID))
-			Return pc <> SelectedColour
+			Return previousColour <> SelectedColour
 		Catch
 			Return False
 		End Try

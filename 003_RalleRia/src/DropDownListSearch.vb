@@ -53,19 +53,19 @@ Public Class DropDownListSearch
     Private Sub DropDownListSearch_PreRender(ByVal sender As Object, ByVal e As System.EventArgs) _
         Handles MyBase.PreRender
 
-        Dim VarList As Hashtable
+        Dim ExistingAttributes As Hashtable
         Dim ExistingEventCode As String = ""
         Dim sNewOnKeyUp As String = "__DropDownListSearch_findOption(this.value, '" & _DropDownListID & "');"
         ' Clearing the text on blur makes the next visit start a new search. The chosen option
         ' stays selected.
         Dim sNewOnBlur As String = "this.value='';"
 
-        VarList = ConvertKeysCollectionToHashtable(Me.Attributes)
+        ExistingAttributes = ConvertKeysCollectionToHashtable(Me.Attributes)
 
         ' Existing handler code is kept and the search call is appended after it, so the
         ' page's own handler runs first. Attributes are kept in view state, so on a post back
         ' the call is already there.
-        If VarList.ContainsKey("onKeyUp") Then
+        If ExistingAttributes.ContainsKey("onKeyUp") Then
             ExistingEventCode = Trim(Me.Attributes("onKeyUp"))
             If ExistingEventCode.IndexOf(sNewOnKeyUp) >= 0 Then
             ElseIf ExistingEventCode.Length > 3 Then
@@ -81,7 +81,7 @@ Public Class DropDownListSearch
             Me.Attributes("onKeyUp") = "JavaScript: " & sNewOnKeyUp
         End If
 
-        If VarList.ContainsKey("onBlur") Then
+        If ExistingAttributes.ContainsKey("onBlur") Then
             ExistingEventCode = Trim(Me.Attributes("onBlur"))
             If ExistingEventCode.IndexOf(sNewOnBlur) >= 0 Then
             ElseIf ExistingEventCode.Length > 3 Then

@@ -284,12 +284,12 @@ Namespace DHTMLMenu
 					For Each item As RalleRia.DHTMLMenu.MenuItem In Menu
 						If item.HasSubMenu() Then
 							' Both setters rebuild SubMenu.UniqueID. They must run before
-							' submenuClass is read, or the link and the sub-menu div would
+							' submenuID is read, or the link and the sub-menu div would
 							' disagree on the id.
 							item.SubMenu.ParentUID = UniqueID.Replace(":", "")
 							item.SubMenu.Depth = Counter
 
-							Dim submenuClass As String = item.SubMenu.UniqueID.Replace(":", "")
+							Dim submenuID As String = item.SubMenu.UniqueID.Replace(":", "")
 
 							sbOutput.Append("	<table" & " name=""Link to sub menu " & item.Label & """ width=""100%"" cellpadding=0 cellspacing=0><tr>" & vbNewLine)
 							sbOutput.Append("	<td class=""RalleRia_Menu_MenuItem"" onMouseOut=""this.className = 'RalleRia_Menu_MenuItem';""")
@@ -300,12 +300,12 @@ Namespace DHTMLMenu
 									sbOutput.Append(" onMouseOver=""this.className = 'RalleRia_Menu_MenuItem_MouseOver'; ")
 							End Select
 							If _OnShowFunctionName.Length > 0 Then
-								sbOutput.Append(_OnShowFunctionName & "('" & submenuClass & "'); ")
+								sbOutput.Append(_OnShowFunctionName & "('" & submenuID & "'); ")
 							End If
 
 							' The last argument is the header index plus one. DrawOutSubMenus
 							' receives the same value as its Depth.
-							sbOutput.Append("__RalleRia_Menu" & UniqueID.Replace(":", "") & ".showSubMenu(this, '" & submenuClass & "', '" & _MenuStyle.ToString() & "', " & (Counter + 1).ToString() & ");"">" & Environment.NewLine)
+							sbOutput.Append("__RalleRia_Menu" & UniqueID.Replace(":", "") & ".showSubMenu(this, '" & submenuID & "', '" & _MenuStyle.ToString() & "', " & (Counter + 1).ToString() & ");"">" & Environment.NewLine)
 							sbOutput.Append("       <span class=""RalleRia_Menu_SubMenuHeader"">" & item.Label & "</span>" & Environment.NewLine)
 							sbOutput.Append("	</td>" & Environment.NewLine)
 							sbOutput.Append("	</tr></table>" & vbNewLine)
@@ -376,7 +376,7 @@ Namespace DHTMLMenu
 					item.SubMenu.ParentUID = UniqueID.Replace(":", "")
 					item.SubMenu.Depth = Depth
 
-					Dim submenuClass As String = item.SubMenu.UniqueID.Replace(":", "")
+					Dim submenuID As String = item.SubMenu.UniqueID.Replace(":", "")
 
 					sbOutput.Append("	<table" & " name=""Link to sub menu " & item.Label & """ width=""100%"" cellpadding=0 cellspacing=0><tr>" & vbNewLine)
 					sbOutput.Append("	<td class=""RalleRia_Menu_MenuItem"" onMouseOut=""this.className = 'RalleRia_Menu_MenuItem';""")
@@ -387,12 +387,12 @@ Namespace DHTMLMenu
 							sbOutput.Append(" onMouseOver=""this.className = 'RalleRia_Menu_MenuItem_MouseOver'; ")
 					End Select
 					If _OnShowFunctionName.Length > 0 Then
-						sbOutput.Append(_OnShowFunctionName & "('" & submenuClass & "'); ")
+						sbOutput.Append(_OnShowFunctionName & "('" & submenuID & "'); ")
 					End If
 
 					' Each nesting level passes Depth + 1 to the client call, for example 2 for
 					' the children of a sub-menu drawn at depth 1.
-					sbOutput.Append("__RalleRia_Menu" & UniqueID.Replace(":", "") & ".showSubMenu(this, '" & submenuClass & "', '" & _MenuStyle.ToString() & "', " & (Depth + 1).ToString() & ");"">" & Environment.NewLine)
+					sbOutput.Append("__RalleRia_Menu" & UniqueID.Replace(":", "") & ".showSubMenu(this, '" & submenuID & "', '" & _MenuStyle.ToString() & "', " & (Depth + 1).ToString() & ");"">" & Environment.NewLine)
 					sbOutput.Append("		<span class=""RalleRia_Menu_SubMenuHeader"">" & item.Label & "</span>" & Environment.NewLine)
 					sbOutput.Append("	</td>" & Environment.NewLine)
 
