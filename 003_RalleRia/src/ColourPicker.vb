@@ -176,7 +176,7 @@ Imports System.ComponentModel
 		Try
 			' The text box is named with UniqueID, which is the key the framework uses to route
 			' this field's posted value here.
-			SelectedColour = Convert.ToString(postCollection(Me.UniqueID))
+			SelectedColour = postCollection(Me.UniqueID)
 			Return previousColour <> SelectedColour
 		Catch
 			Return False

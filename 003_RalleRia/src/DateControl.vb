@@ -196,9 +196,9 @@ DefaultProperty("SelectedDate")> Public Class DateControl
            For i = 0 To 11
                If i + 1 = Month Then
                    ' MonthName gives the full month name in the current culture.
-                   sContent &= "    <option selected value=""" & (Convert.ToInt32(i + 1)).ToString & """>" & MonthName(i + 1, False) & "</option>" & Environment.NewLine
+                   sContent &= "    <option selected value=""" & (i + 1).ToString & """>" & MonthName(i + 1, False) & "</option>" & Environment.NewLine
                Else
-                   sContent &= "    <option value=""" & (Convert.ToInt32(i + 1)).ToString & """>" & MonthName(i + 1, False) & "</option>" & Environment.NewLine
+                   sContent &= "    <option value=""" & (i + 1).ToString & """>" & MonthName(i + 1, False) & "</option>" & Environment.NewLine
                End If
            Next
            sContent &= "</select>" & Environment.NewLine

@@ -135,7 +135,7 @@ Public Class PercentageBar
         sb.Append("</td>" & vbCrLf)
         ' Shown as stored, using the current culture's number format. For example, 37.5 shows
         ' as "(37.5%)".
-        If Me.ShowValue Then sb.Append("<td valign=""top""><sub>(" & CDbl(Me.Percentage) & "%)</sub></td>" & vbCrLf)
+        If Me.ShowValue Then sb.Append("<td valign=""top""><sub>(" & Me.Percentage & "%)</sub></td>" & vbCrLf)
         sb.Append("</tr></table>" & vbCrLf)
 
         Return sb.ToString()

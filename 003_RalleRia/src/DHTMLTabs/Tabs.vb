@@ -54,7 +54,7 @@ Namespace DHTMLTabs
             Try
                 ' The posted string is converted to Integer. A missing or non-numeric value throws
                 ' and is caught, giving False. Only a changed index returns True.
-                SelectedTabIndex = Convert.ToString(postCollection.Item(GetUniqueID))
+                SelectedTabIndex = postCollection.Item(GetUniqueID)
                 Return SelectedTabIndex <> presentValue
             Catch
                 Return False
@@ -211,7 +211,7 @@ Namespace DHTMLTabs
                 writer.WriteBeginTag("td")
                 writer.WriteAttribute("class", "MainTab")
                 ' colspan is four cells per tab plus ten. For example, 3 tabs give 22.
-                writer.WriteAttribute("colspan", Math.Floor(CDbl(_TabPages.Count * 4 + 10)).ToString)
+                writer.WriteAttribute("colspan", (_TabPages.Count * 4 + 10).ToString)
                 writer.Write(HtmlTextWriter.TagRightChar)
                 writer.WriteLine()
 
