@@ -79,7 +79,7 @@ namespace VelsaLia.FormMaster {
                 
                 DotNetNuke.Entities.Modules.ModuleController mc = new ModuleController();
                 DotNetNuke.Entities.Modules.ModuleInfo cmoduleInfo = mc.GetModule(_moduleID, _tabId);
-                Cuser = (UserInfo)DotNetNuke.Entities.Users.UserController.GetUserByName(_portalID, Context.User.Identity.Name);
+                Cuser = DotNetNuke.Entities.Users.UserController.GetUserByName(_portalID, Context.User.Identity.Name);
 
                 if (Cuser == null || cmoduleInfo == null || cmoduleInfo.PortalID != _portalID) {
                     bAuthorized = false;
@@ -135,7 +135,7 @@ namespace VelsaLia.FormMaster {
                         }
 
                         if (Request.QueryString["edate"] != string.Empty) {
-                            dtEnd = Convert.ToDateTime(DateTime.Parse(Request.QueryString["edate"], ci).AddDays(1).AddSeconds(-1));
+                            dtEnd = DateTime.Parse(Request.QueryString["edate"], ci).AddDays(1).AddSeconds(-1);
                         }
 
                     }

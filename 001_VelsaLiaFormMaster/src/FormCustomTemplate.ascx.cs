@@ -152,7 +152,7 @@ namespace VelsaLia.FormMaster
             {
                 // Note: automatic decode of the custom template did not work, 
                 // so we need to decode it manually to display it correctly. 
-                htmlEditor.Text = Server.HtmlDecode(Convert.ToString(xCustomTemplate.Value));
+                htmlEditor.Text = Server.HtmlDecode(xCustomTemplate.Value);
             }
         }
         #endregion

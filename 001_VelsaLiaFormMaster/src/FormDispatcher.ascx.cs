@@ -221,11 +221,11 @@ namespace VelsaLia.FormMaster
                 _objFormInfo.ModuleID = ModuleId;
                 _objFormInfo.FormName = "New Form";
                 _objFormInfo.FromAddress = PortalSettings.Email;
-                _objFormInfo.EmailSendAction = (int) FormInfo.SendActions.Always;
+                _objFormInfo.EmailSendAction = FormInfo.SendActions.Always;
                 _objFormInfo.SaveData = false;
                 _objFormInfo.TableColumns = 1;
                 _objFormInfo.TableRows = 1;
-                _objFormInfo.LabelPosition = (int) FormInfo.LabelPositionConsts.Left;
+                _objFormInfo.LabelPosition = FormInfo.LabelPositionConsts.Left;
 
                 _objFormInfo.FormDefinition = Localization.GetString("BaseForm", Utility.GetSharedResourceFile());
                 _objFormInfo.CreatedByID = UserId;

@@ -62,7 +62,7 @@ namespace VelsaLia.FormMaster
             {
 
                 //get the parent/loader control
-                LoaderCtl = (DotNetNuke.Entities.Modules.PortalModuleBase)((Control)this).Parent.Parent;
+                LoaderCtl = (DotNetNuke.Entities.Modules.PortalModuleBase)this.Parent.Parent;
                 strOperationSuccess = DotNetNuke.Services.Localization.Localization.GetString("OperationSuccess", LocalResourceFile);
                 strInvalidQuery = DotNetNuke.Services.Localization.Localization.GetString("InvalidQuery", LocalResourceFile);
                 objFormSettings = Utility.GetFormSettings(ModuleId, 60);
@@ -123,7 +123,7 @@ namespace VelsaLia.FormMaster
                 objFieldRule.SourceField = lstSourceField.SelectedValue;
                 objFieldRule.SourceFieldName = objSourceField.FieldName;
                 objFieldRule.FieldType = Convert.ToByte(objSourceField.Type);
-                objFieldRule.ContainsValue = Convert.ToString(objSourceField.Type == Business.ControlType.CheckBox ? DotNetNuke.Services.Localization.Localization.GetString("Checked", LocalResourceFile).ToString() : txtContains.Text);
+                objFieldRule.ContainsValue = objSourceField.Type == Business.ControlType.CheckBox ? DotNetNuke.Services.Localization.Localization.GetString("Checked", LocalResourceFile).ToString() : txtContains.Text;
 
                 string strTargetFields = string.Empty;
                 foreach (ListItem objItem in chkLstFields.Items)

@@ -276,8 +276,8 @@ namespace VelsaLia.FormMaster
                     txtEmailSendTo.Visible = true;
                     lstEmailSendToControl.Visible = false;
                     rfvEmailSendTo.Enabled = false;
-                    ((LabelControl)lblToEmailText).Visible = true;
-                    ((LabelControl)lblToEmailList).Visible = false;
+                    lblToEmailText.Visible = true;
+                    lblToEmailList.Visible = false;
                     txtBCC.Enabled = false;
                     break;
                 case "2":	//Host Email
@@ -286,8 +286,8 @@ namespace VelsaLia.FormMaster
                     txtEmailSendTo.Text = base.PortalSettings.Email;
                     lstEmailSendToControl.Visible = false;
                     rfvEmailSendTo.Enabled = false;
-                    ((LabelControl)lblToEmailText).Visible = true;
-                    ((LabelControl)lblToEmailList).Visible = false;
+                    lblToEmailText.Visible = true;
+                    lblToEmailList.Visible = false;
                     txtBCC.Enabled = true;
                     break;
                 case "3":	//Email
@@ -295,8 +295,8 @@ namespace VelsaLia.FormMaster
                     txtEmailSendTo.Visible = true;
                     lstEmailSendToControl.Visible = false;
                     rfvEmailSendTo.Enabled = true;
-                    ((LabelControl)lblToEmailText).Visible = true;
-                    ((LabelControl)lblToEmailList).Visible = false;
+                    lblToEmailText.Visible = true;
+                    lblToEmailList.Visible = false;
                     txtBCC.Enabled = true;
                     break;
                 case "4":	//Email Control
@@ -304,8 +304,8 @@ namespace VelsaLia.FormMaster
                     rfvEmailSendTo.Enabled = false;
                     lstEmailSendToControl.Visible = true;
                     lstEmailSendToControl.Enabled = true;
-                    ((LabelControl)lblToEmailText).Visible = false;
-                    ((LabelControl)lblToEmailList).Visible = true;
+                    lblToEmailText.Visible = false;
+                    lblToEmailList.Visible = true;
                     txtBCC.Enabled = true;
                     lstEmailSendToControl.SelectedIndex = lstEmailSendToControl.Items.IndexOf(lstEmailSendToControl.Items.FindByValue(objFormInfo.EmailSendToControl));
                     break;
@@ -323,8 +323,8 @@ namespace VelsaLia.FormMaster
                     lstEmailSendFromControl.Visible = false;
                     rfvFrom.Enabled = false;
                     revFrom.Enabled = false;
-                    ((LabelControl)lstFromEmailText).Visible = true;
-                    ((LabelControl)lstFromEmailList).Visible = false;
+                    lstFromEmailText.Visible = true;
+                    lstFromEmailList.Visible = false;
                     break;
                 case "2":	//Email
                     txtFrom.Enabled = true;
@@ -332,8 +332,8 @@ namespace VelsaLia.FormMaster
                     lstEmailSendFromControl.Visible = false;
                     rfvFrom.Enabled = true;
                     revFrom.Enabled = true;
-                    ((LabelControl)lstFromEmailText).Visible = true;
-                    ((LabelControl)lstFromEmailList).Visible = false;
+                    lstFromEmailText.Visible = true;
+                    lstFromEmailList.Visible = false;
                     break;
                 case "3":	//Email Control
                     txtFrom.Visible = false;
@@ -341,8 +341,8 @@ namespace VelsaLia.FormMaster
                     lstEmailSendFromControl.Enabled = true;
                     rfvFrom.Enabled = false;
                     revFrom.Enabled = false;
-                    ((LabelControl)lstFromEmailText).Visible = false;
-                    ((LabelControl)lstFromEmailList).Visible = true;
+                    lstFromEmailText.Visible = false;
+                    lstFromEmailList.Visible = true;
 
                     lstEmailSendFromControl.SelectedIndex = lstEmailSendFromControl.Items.IndexOf(lstEmailSendFromControl.Items.FindByValue(objFormInfo.EmailSendFromControl));
                     break;
@@ -357,8 +357,8 @@ namespace VelsaLia.FormMaster
                     txtReplyTo.Enabled = false;
                     txtReplyTo.Visible = true;
                     lstEmailReplyToControl.Visible = false;
-                    ((LabelControl)lblReplyToEmailText).Visible = true;
-                    ((LabelControl)lblReplyToEmailList).Visible = false;
+                    lblReplyToEmailText.Visible = true;
+                    lblReplyToEmailList.Visible = false;
                     rfvReplyTo.Enabled = false;
                     revReplyTo.Enabled = false;
                     break;
@@ -367,8 +367,8 @@ namespace VelsaLia.FormMaster
                     txtReplyTo.Visible = true;
                     txtReplyTo.Text = base.PortalSettings.Email;
                     lstEmailReplyToControl.Visible = false;
-                    ((LabelControl)lblReplyToEmailText).Visible = true;
-                    ((LabelControl)lblReplyToEmailList).Visible = false;
+                    lblReplyToEmailText.Visible = true;
+                    lblReplyToEmailList.Visible = false;
                     rfvReplyTo.Enabled = false;
                     revReplyTo.Enabled = false;
                     break;
@@ -376,8 +376,8 @@ namespace VelsaLia.FormMaster
                     txtReplyTo.Enabled = true;
                     txtReplyTo.Visible = true;
                     lstEmailReplyToControl.Visible = false;
-                    ((LabelControl)lblReplyToEmailText).Visible = true;
-                    ((LabelControl)lblReplyToEmailList).Visible = false;
+                    lblReplyToEmailText.Visible = true;
+                    lblReplyToEmailList.Visible = false;
                     rfvReplyTo.Enabled = true;
                     revReplyTo.Enabled = true;
                     break;
@@ -385,8 +385,8 @@ namespace VelsaLia.FormMaster
                     txtReplyTo.Visible = false;
                     lstEmailReplyToControl.Visible = true;
                     lstEmailReplyToControl.Enabled = true;
-                    ((LabelControl)lblReplyToEmailText).Visible = false;
-                    ((LabelControl)lblReplyToEmailList).Visible = true;
+                    lblReplyToEmailText.Visible = false;
+                    lblReplyToEmailList.Visible = true;
                     rfvReplyTo.Enabled = false;
                     revReplyTo.Enabled = false;
 

@@ -641,8 +641,8 @@ namespace VelsaLia.FormMaster
                     objModules.UpdateModuleSetting(ModuleId, "AllowAnonUploads", Convert.ToString(chkAllowAnonUpload.Checked));
                     objModules.UpdateModuleSetting(ModuleId, "AuthFileDownloads", Convert.ToString(chkAuthDownloads.Checked));
                     objModules.UpdateModuleSetting(ModuleId, "HidePostedBy", Convert.ToString(chkHidePostedBy.Checked));
-                    objModules.UpdateModuleSetting(ModuleId, "TableAlignment", lstTableAlignment.SelectedValue.ToString());
-                    objModules.UpdateModuleSetting(ModuleId, "FormTableAlignment", lstFormTableAllignment.SelectedValue.ToString());
+                    objModules.UpdateModuleSetting(ModuleId, "TableAlignment", lstTableAlignment.SelectedValue);
+                    objModules.UpdateModuleSetting(ModuleId, "FormTableAlignment", lstFormTableAllignment.SelectedValue);
                     objModules.UpdateModuleSetting(ModuleId, "CaptchaType", lstCaptchaTypeList.SelectedValue);
                     objModules.UpdateModuleSetting(ModuleId, "SiteKey", txtSiteKey.Text);
                     objModules.UpdateModuleSetting(ModuleId, "SecretKey", txtSecretKey.Text);
@@ -652,11 +652,11 @@ namespace VelsaLia.FormMaster
                     objModules.UpdateModuleSetting(ModuleId, "UseFieldForSubject", Convert.ToString(chkUseFieldForSubject.Checked));
                     objModules.UpdateModuleSetting(ModuleId, "AppendToSubject", Convert.ToString(chkAppendToSubject.Checked));
                     objModules.UpdateModuleSetting(ModuleId, "DataDirectLink", Convert.ToString(chkDataDirectLink.Checked));
-                    objModules.UpdateModuleSetting(ModuleId, "SubjectFieldValue", lstSubjectFieldValue.SelectedValue.ToString());
-                    objModules.UpdateModuleSetting(ModuleId, "SubjectFieldValue2", lstSubjectFieldValue2.SelectedValue.ToString());
-                    objModules.UpdateModuleSetting(ModuleId, "TemplateType", lstTemplateType.SelectedValue.ToString());
-                    objModules.UpdateModuleSetting(ModuleId, "Encoding", lstEncoding.SelectedValue.ToString());
-                    objModules.UpdateModuleSetting(ModuleId, "TextTemplate", lstTextTemplate.SelectedValue.ToString());
+                    objModules.UpdateModuleSetting(ModuleId, "SubjectFieldValue", lstSubjectFieldValue.SelectedValue);
+                    objModules.UpdateModuleSetting(ModuleId, "SubjectFieldValue2", lstSubjectFieldValue2.SelectedValue);
+                    objModules.UpdateModuleSetting(ModuleId, "TemplateType", lstTemplateType.SelectedValue);
+                    objModules.UpdateModuleSetting(ModuleId, "Encoding", lstEncoding.SelectedValue);
+                    objModules.UpdateModuleSetting(ModuleId, "TextTemplate", lstTextTemplate.SelectedValue);
                     objModules.UpdateModuleSetting(ModuleId, "RedirectType", ctlRedirectURL.UrlType);
                     string[] fileData = null;
                     if (ctlARAttachment.UrlType == "F")
@@ -721,14 +721,14 @@ namespace VelsaLia.FormMaster
                     objModules.UpdateModuleSetting(ModuleId, "ValidationSummaryCssClass", txtValidationSummaryCssClass.Text);
                     objModules.UpdateModuleSetting(ModuleId, "ShowValidationSummary", Convert.ToString(chkShowValidationSummary.Checked));
                     objModules.UpdateModuleSetting(ModuleId, "ShowValidationSummaryMessageBox", Convert.ToString(chkShowValidationSummaryMessageBox.Checked));
-                    objModules.UpdateModuleSetting(ModuleId, "ValidationSummaryMode", lstValidationSummaryMode.SelectedValue.ToString());
-                    objModules.UpdateModuleSetting(ModuleId, "ValidationSummaryInsertAtRow", lstValidationSummaryInsertAtRow.SelectedValue.ToString());
-                    objModules.UpdateModuleSetting(ModuleId, "ValidationSummaryHorzAlign", lstValidationSummaryHorzAlign.SelectedValue.ToString());
+                    objModules.UpdateModuleSetting(ModuleId, "ValidationSummaryMode", lstValidationSummaryMode.SelectedValue);
+                    objModules.UpdateModuleSetting(ModuleId, "ValidationSummaryInsertAtRow", lstValidationSummaryInsertAtRow.SelectedValue);
+                    objModules.UpdateModuleSetting(ModuleId, "ValidationSummaryHorzAlign", lstValidationSummaryHorzAlign.SelectedValue);
                     objModules.UpdateModuleSetting(ModuleId, "SupressFieldValidationMessages", Convert.ToString(chkSupressFieldValidationMessages.Checked));
                     objModules.UpdateModuleSetting(ModuleId, "SuppressedFieldCharacter", txtSuppressedFieldCharacter.Text);
                     objModules.UpdateModuleSetting(ModuleId, "SuppressReqFldText", Convert.ToString(chkSuppressReqFldText.Checked));
                     objModules.UpdateModuleSetting(ModuleId, "RequiredFieldSymbol", txtRequiredFieldSymbol.Text);
-                    objModules.UpdateModuleSetting(ModuleId, "AutoRespToField", lstAutoRespToField.SelectedValue.ToString());
+                    objModules.UpdateModuleSetting(ModuleId, "AutoRespToField", lstAutoRespToField.SelectedValue);
                     objModules.UpdateModuleSetting(ModuleId, "SendAutoResponder", Convert.ToString(chkSendAutoResponder.Checked));
                     objModules.UpdateModuleSetting(ModuleId, "AutoRespFromEmail", txtAutoRespFromEmail.Text);
                     objModules.UpdateModuleSetting(ModuleId, "AutoRespSubject", txtAutoRespSubject.Text);
@@ -785,22 +785,22 @@ namespace VelsaLia.FormMaster
                     objModules.UpdateModuleSetting(ModuleId, "WizardFinishText", txtWizardFinishText.Text);
                     objModules.UpdateModuleSetting(ModuleId, "WizardStepText", txtWizardStepText.Text);
                     objModules.UpdateModuleSetting(ModuleId, "WizardStepClass", txtWizardStepClass.Text);
-                    objModules.UpdateModuleSetting(ModuleId, "WizardStepsAlign", lstWizardStepsAlign.SelectedValue.ToString());
+                    objModules.UpdateModuleSetting(ModuleId, "WizardStepsAlign", lstWizardStepsAlign.SelectedValue);
                     objModules.UpdateModuleSetting(ModuleId, "WizardLegendClass", txtWizardLegendClass.Text);
-                    objModules.UpdateModuleSetting(ModuleId, "WizardLegendAlign", lstWizardLegendAlign.SelectedValue.ToString());
+                    objModules.UpdateModuleSetting(ModuleId, "WizardLegendAlign", lstWizardLegendAlign.SelectedValue);
                     objModules.UpdateModuleSetting(ModuleId, "WizardStepTitleClass", txtWizardStepTitleClass.Text);
-                    objModules.UpdateModuleSetting(ModuleId, "WizardTitleAlign", lstWizardTitleAlign.SelectedValue.ToString());
+                    objModules.UpdateModuleSetting(ModuleId, "WizardTitleAlign", lstWizardTitleAlign.SelectedValue);
                     objModules.UpdateModuleSetting(ModuleId, "WizardShowSteps", Convert.ToString(chkWizardShowSteps.Checked));
                     objModules.UpdateModuleSetting(ModuleId, "WizardButtonClass", txtWizardButtonClass.Text);
 
 
-                    objModules.UpdateModuleSetting(ModuleId, "GroupWidth", Convert.ToString(txtGroupWidth.Text));
-                    objModules.UpdateModuleSetting(ModuleId, "LabelWidth", Convert.ToString(txtLabelWidth.Text));
+                    objModules.UpdateModuleSetting(ModuleId, "GroupWidth", txtGroupWidth.Text);
+                    objModules.UpdateModuleSetting(ModuleId, "LabelWidth", txtLabelWidth.Text);
                     objModules.UpdateModuleSetting(ModuleId, "ResponsiveLayout", Convert.ToString(chkResponsiveLayout.Checked));
                     objModules.UpdateModuleSetting(ModuleId, "HardRowBreaks", Convert.ToString(chkHardRowBreaks.Checked));
                     objModules.UpdateModuleSetting(ModuleId, "UseDefaultFieldFormatting", Convert.ToString(chkUseDefaultFieldFormatting.Checked));
-                    objModules.UpdateModuleSetting(ModuleId, "LabelAlign", lstLabelAlign.SelectedValue.ToString());
-                    objModules.UpdateModuleSetting(ModuleId, "CellHeight", Convert.ToString(txtCellHeight.Text));
+                    objModules.UpdateModuleSetting(ModuleId, "LabelAlign", lstLabelAlign.SelectedValue);
+                    objModules.UpdateModuleSetting(ModuleId, "CellHeight", txtCellHeight.Text);
 
                     // roles
                     string accessRoles = "";

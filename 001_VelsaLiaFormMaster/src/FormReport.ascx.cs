@@ -609,7 +609,7 @@ namespace VelsaLia.FormMaster
                 try
                 {
                     var dc = new FormDataController();
-                    DateTime dtEnd = Convert.ToDateTime(txtEndDate.SelectedDate.Value.Date.AddDays(1).AddSeconds(-1));
+                    DateTime dtEnd = txtEndDate.SelectedDate.Value.Date.AddDays(1).AddSeconds(-1);
                     dc.DeleteRange(_objFormInfo, ModuleId, txtStartDate.SelectedDate.Value, dtEnd, ControlPath);
                     BindGrid();
                 }
@@ -816,7 +816,7 @@ namespace VelsaLia.FormMaster
             {
                 FormDataController dc = new FormDataController();
                 DataSet ds;
-                DateTime dtEnd = Convert.ToDateTime(txtEndDate.SelectedDate.Value.Date.AddDays(1).AddSeconds(-1));
+                DateTime dtEnd = txtEndDate.SelectedDate.Value.Date.AddDays(1).AddSeconds(-1);
                 try { ds = dc.List(ModuleId, txtStartDate.SelectedDate.Value, dtEnd, dgFormReport.CurrentPageIndex + 1, dgFormReport.PageSize, ControlPath, true); }
                 catch (ArgumentException) { ds = new DataSet(); }
                 if (ds.Tables.Count == 2)
@@ -995,7 +995,7 @@ namespace VelsaLia.FormMaster
                 }
                 else
                 {
-                    DateTime dtEnd = Convert.ToDateTime(txtEndDate.SelectedDate.Value.Date.AddDays(1).AddSeconds(-1));
+                    DateTime dtEnd = txtEndDate.SelectedDate.Value.Date.AddDays(1).AddSeconds(-1);
                     ds = dc.List(ModuleId, txtStartDate.SelectedDate.Value, dtEnd, dgFormReport.CurrentPageIndex + 1, dgFormReport.PageSize, ControlPath, true);
                 }
                 dgFormReport.AutoGenerateColumns = true;
@@ -1212,7 +1212,7 @@ namespace VelsaLia.FormMaster
                                             oCtl.Checked = false;
                                             if (strColValue == Localization.GetString("Yes", Utility.GetSharedResourceFile()) || strColValue == Localization.GetString("True", Utility.GetSharedResourceFile()) | strColValue == "TG")
                                             {
-                                                ((CheckBox)oWC).Checked = true;
+                                                oCtl.Checked = true;
                                             }
                                             else
                                             {
@@ -1270,11 +1270,11 @@ namespace VelsaLia.FormMaster
                                             oDDL.SelectedIndex = -1;
                                             if (oFormControlInfo.ListItemToSave == FormController.ListItemToSave.Text)
                                             {
-                                                oResultItem = ((DropDownList)oWC).Items.FindByText(strColValue);
+                                                oResultItem = oDDL.Items.FindByText(strColValue);
                                             }
                                             else
                                             {
-                                                oResultItem = ((DropDownList)oWC).Items.FindByValue(strColValue);
+                                                oResultItem = oDDL.Items.FindByValue(strColValue);
                                             }
                                             if (!(oResultItem == null))
                                             {
