@@ -621,28 +621,28 @@ namespace VelsaLia.FormMaster.Data
             return SqlHelper.ExecuteReader(ConnectionString, DatabaseOwner + ObjectQualifier + "PELNEREL_FormFileDataGetByControlId", new object[] { formDataId, controlId});
         }
 
-        public override int AddFormFileData(int formDataId, int portalId, int moduleId, string controlId, string contentType, int contentLegth, string filePath, string origFileName, string fileName, bool inDB, byte[] fileData, int createdByID, SqlTransaction objTransaction = null)
+        public override int AddFormFileData(int formDataId, int portalId, int moduleId, string controlId, string contentType, int contentLength, string filePath, string origFileName, string fileName, bool inDB, byte[] fileData, int createdByID, SqlTransaction objTransaction = null)
         {
             if (objTransaction == null)
             {
-                return Convert.ToInt32(SqlHelper.ExecuteScalar(ConnectionString, DatabaseOwner + ObjectQualifier + "PELNEREL_FormFileDataAdd", new object[] { GetNull(formDataId), portalId, moduleId, controlId, contentType, contentLegth, filePath, origFileName, fileName, inDB, GetNull(fileData), createdByID}));
+                return Convert.ToInt32(SqlHelper.ExecuteScalar(ConnectionString, DatabaseOwner + ObjectQualifier + "PELNEREL_FormFileDataAdd", new object[] { GetNull(formDataId), portalId, moduleId, controlId, contentType, contentLength, filePath, origFileName, fileName, inDB, GetNull(fileData), createdByID}));
             }
             else
             {
-                return Convert.ToInt32(SqlHelper.ExecuteScalar(objTransaction, DatabaseOwner + ObjectQualifier + "PELNEREL_FormFileDataAdd", new object[] { GetNull(formDataId), portalId, moduleId, controlId, contentType, contentLegth, filePath, origFileName, fileName, inDB, GetNull(fileData), createdByID }));
+                return Convert.ToInt32(SqlHelper.ExecuteScalar(objTransaction, DatabaseOwner + ObjectQualifier + "PELNEREL_FormFileDataAdd", new object[] { GetNull(formDataId), portalId, moduleId, controlId, contentType, contentLength, filePath, origFileName, fileName, inDB, GetNull(fileData), createdByID }));
             }
 
         }
 
-        public override void UpdateFormFileData(int fileDataId, int formDataId, string contentType, int contentLegth, string filePath, string origFileName, string fileName, bool inDB, byte[] fileData, int lastModifiedByID, SqlTransaction objTransaction = null)
+        public override void UpdateFormFileData(int fileDataId, int formDataId, string contentType, int contentLength, string filePath, string origFileName, string fileName, bool inDB, byte[] fileData, int lastModifiedByID, SqlTransaction objTransaction = null)
         {
             if (objTransaction == null)
             {
-                SqlHelper.ExecuteNonQuery(ConnectionString, DatabaseOwner + ObjectQualifier + "PELNEREL_FormFileDataUpdate", new object[] { fileDataId, GetNull(formDataId), contentType, contentLegth, filePath, origFileName, fileName, inDB, GetNull(fileData), lastModifiedByID });
+                SqlHelper.ExecuteNonQuery(ConnectionString, DatabaseOwner + ObjectQualifier + "PELNEREL_FormFileDataUpdate", new object[] { fileDataId, GetNull(formDataId), contentType, contentLength, filePath, origFileName, fileName, inDB, GetNull(fileData), lastModifiedByID });
             }
             else
             {
-                SqlHelper.ExecuteNonQuery(objTransaction, DatabaseOwner + ObjectQualifier + "PELNEREL_FormFileDataUpdate", new object[] { fileDataId, GetNull(formDataId), contentType, contentLegth, filePath, origFileName, fileName, inDB, GetNull(fileData), lastModifiedByID });
+                SqlHelper.ExecuteNonQuery(objTransaction, DatabaseOwner + ObjectQualifier + "PELNEREL_FormFileDataUpdate", new object[] { fileDataId, GetNull(formDataId), contentType, contentLength, filePath, origFileName, fileName, inDB, GetNull(fileData), lastModifiedByID });
             }
             
         }

@@ -66,8 +66,8 @@ namespace VelsaLia.FormMaster.Data
         public abstract IDataReader ListFormFileData();
         public abstract IDataReader GetFormFileDataByFormData(int formDataID);
         public abstract IDataReader GetFormFileDataByControlId(int formDataId, string controlId);
-        public abstract int AddFormFileData(int formDataId, int portalId, int moduleId, string controlId, string contentType, int contentLegth, string filePath, string origFileName, string fileName, bool inDB, byte[] fileData, int createdByID, SqlTransaction objTransaction = null);
-        public abstract void UpdateFormFileData(int fileDataId, int formDataId, string contentType, int contentLegth, string filePath, string origFileName, string fileName, bool inDB, byte[] fileData, int lastModifiedByID, SqlTransaction objTransaction = null);
+        public abstract int AddFormFileData(int formDataId, int portalId, int moduleId, string controlId, string contentType, int contentLength, string filePath, string origFileName, string fileName, bool inDB, byte[] fileData, int createdByID, SqlTransaction objTransaction = null);
+        public abstract void UpdateFormFileData(int fileDataId, int formDataId, string contentType, int contentLength, string filePath, string origFileName, string fileName, bool inDB, byte[] fileData, int lastModifiedByID, SqlTransaction objTransaction = null);
         public abstract void DeleteFormFileData(int fileDataId, SqlTransaction objTransaction = null);
         public abstract IDataReader GetFilesByModuleID(int moduleId);
 
