@@ -34,7 +34,6 @@ Public Class AdvancedStyle
 
         Dim strParam As String = ""
         Dim strValue As String = ""
-        Dim strControlStyle As String = ""
 
         ' The class name is given without its dot, which is added here.
         sb.Append("." + _CSSClassName + System.Environment.NewLine)

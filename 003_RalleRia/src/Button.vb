@@ -172,15 +172,13 @@ Public Class Button
 
             If bfound = True Then
                 Dim str As String = Me.Attributes.Item(Key)
-                Dim strbefore As String = ""
                 Dim strValidatorCall As String = ""
 
                 '// Now pull apart the string, being careful not to remove the insert of the page validator if present...
                 'now, split the string.
                 For Each SubPart As String In str.Split(Char.Parse(";"))
-                    strbefore = SubPart
                     strValidatorCall = "if (typeof(Page_ClientValidate) == 'function') Page_ClientValidate(); "
-                    If strbefore.Trim + "; " = strValidatorCall Then
+                    If SubPart.Trim + "; " = strValidatorCall Then
                         Me.Attributes.Item(Key) = InsensitiveReplace(Me.Attributes.Item(Key), strValidatorCall, "")
                     End If
                 Next

@@ -94,11 +94,9 @@ Imports System.ComponentModel
 			Return "00"
 		End If
 
-		Dim i As Integer = 0
 		Dim MSB, LSB As String
 		Dim MSBOutput As String = "@"
 		Dim LSBOutput As String = "@"
-		Dim TempChar As String = ""
 
 		MSB = Math.Floor(DecimalValue / 16)
 		LSB = DecimalValue Mod 16

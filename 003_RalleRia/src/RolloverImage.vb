@@ -37,9 +37,7 @@ Public Class RolloverImage
 #Region " Render "
 
     Protected Overrides Sub Render(ByVal writer As System.Web.UI.HtmlTextWriter)
-        Dim status As Boolean = True
-
-        If Me.Visible = status Then
+        If Me.Visible = True Then
             Dim onMouseOver As String
             Dim onMouseOut As String
             Dim name As String
