@@ -272,8 +272,8 @@ Namespace DHTMLTabs
                 sr = New IO.StreamReader(s)
                 buf = sr.ReadToEnd()
                 sr.Close()
-                buf = buf.Replace("##TABCOUNT##", _TabPages.Count)
-                buf = buf.Replace("##UNIQUEID##", GetUniqueID)
+                buf = buf.Replace(Constants.TabCountString, _TabPages.Count)
+                buf = buf.Replace(Constants.UniqueID, GetUniqueID)
 
                 Page.RegisterClientScriptBlock("RalleRia_Tabs", buf)
             End If
