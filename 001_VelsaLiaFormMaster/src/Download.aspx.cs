@@ -150,7 +150,7 @@ namespace VelsaLia.FormMaster {
         }
 
         protected override void Render(HtmlTextWriter writer) {
-            VelsaLia.FormMaster.Business.FormDataController objFormCtl = new VelsaLia.FormMaster.Business.FormDataController();
+            VelsaLia.FormMaster.Business.FormDataController objFormDataCtl = new VelsaLia.FormMaster.Business.FormDataController();
             if (bAuthorized) {
 
                 try {
@@ -159,10 +159,10 @@ namespace VelsaLia.FormMaster {
                     encoding = Encoding.UTF8;
                     string ofileName = null;
 
-                    DataSet objDS = objFormCtl.List(_moduleID, dtStart, dtEnd, 1, int.MaxValue, this.TemplateSourceDirectory +"/", false);
-                    VelsaLia.FormMaster.Business.FormController ofrmCtl = new VelsaLia.FormMaster.Business.FormController(_moduleID);
+                    DataSet objDS = objFormDataCtl.List(_moduleID, dtStart, dtEnd, 1, int.MaxValue, this.TemplateSourceDirectory +"/", false);
+                    VelsaLia.FormMaster.Business.FormController objFormCtl = new VelsaLia.FormMaster.Business.FormController(_moduleID);
 
-                    ofileName = ofrmCtl.FormInfo.FormName.Replace(" ", "-");
+                    ofileName = objFormCtl.FormInfo.FormName.Replace(" ", "-");
                     DataTable dt = new DataTable();
                     dt = objDS.Tables[0];
 
@@ -231,7 +231,7 @@ namespace VelsaLia.FormMaster {
             else {
                 dgExcel.Visible = false;
                 pnlNotAuth.Visible = true;
-                lblNotAuthorized.Text = DotNetNuke.Services.Localization.Localization.GetString("AccessDenied", objFormCtl.SharedResouceFile);
+                lblNotAuthorized.Text = DotNetNuke.Services.Localization.Localization.GetString("AccessDenied", objFormDataCtl.SharedResouceFile);
                 base.Render(writer);
             }
 

@@ -143,32 +143,32 @@ namespace VelsaLia.FormMaster
         {
             XsltArgumentList xslArg = new XsltArgumentList();
 
-            XDocument xDocFx = null;
-            var x = XDocument.Parse(objFormCtl.Pages[0].PageData);
+            XDocument xPageDoc = null;
+            var xPage1 = XDocument.Parse(objFormCtl.Pages[0].PageData);
             
-            XElement pxElement = x.Root.Elements("Controls").ElementAtOrDefault(0); //first is page 1
+            XElement pageCtls = xPage1.Root.Elements("Controls").ElementAtOrDefault(0); //first is page 1
 
 
-            foreach (VelsaLia.FormMaster.Business.FormPageInfo i in objFormCtl.Pages)
+            foreach (VelsaLia.FormMaster.Business.FormPageInfo page in objFormCtl.Pages)
             {
-                if (i.PageNum > 1)
+                if (page.PageNum > 1)
                 {
-                    xDocFx = XDocument.Parse(i.PageData);
+                    xPageDoc = XDocument.Parse(page.PageData);
 
-                    IEnumerable<XElement> el;
+                    IEnumerable<XElement> ctls;
 
-                    el =
-                       from el2 in xDocFx.Root.Elements("Controls").Elements("Control")
-                       select el2;
-                    foreach (XElement e in el)
+                    ctls =
+                       from ctl in xPageDoc.Root.Elements("Controls").Elements("Control")
+                       select ctl;
+                    foreach (XElement node in ctls)
                     {
-                        pxElement.Add(e);
+                        pageCtls.Add(node);
                     }
                 }
             }
 
    
-            System.IO.TextReader txtReader = new System.IO.StringReader(x.ToString());
+            System.IO.TextReader txtReader = new System.IO.StringReader(xPage1.ToString());
             XPathDocument xpathDoc = new XPathDocument(txtReader);
           
             xmlTokens.XPathNavigator = xpathDoc.CreateNavigator();

@@ -252,33 +252,33 @@ namespace VelsaLia.FormMaster
                 {
                     ListEntryInfoCollection objListCol = objListCtl.GetListEntryInfoCollection("FormMasterExtTableMask");
                     //Check for first DNN 5.2 masks added
-                    Boolean bAdd52Masks = false;
+                    Boolean bHas52Masks = false;
                     foreach (ListEntryInfo objListItem in objListCol)
                     {
                         if (objListItem.Text == "Dashboard_Controls")
                         {
-                            bAdd52Masks = true;
+                            bHas52Masks = true;
                             break;
                         }
                     }
 
-                    if (!bAdd52Masks)
+                    if (!bHas52Masks)
                     {//Add the mask list
                         _objFormCtl.CreateExtTableMaskList(FMGlobals.MaskTablesDNN5_2);
                     }
 
                     //Check for first DNN 6 masks added
-                    Boolean bAdd6Masks = false;
+                    Boolean bHas6Masks = false;
                     foreach (ListEntryInfo objListItem in objListCol)
                     {
                         if (objListItem.Text == "PELNEREL_FormPage")
                         {
-                            bAdd6Masks = true;
+                            bHas6Masks = true;
                             break;
                         }
                     }
 
-                    if (!bAdd6Masks)
+                    if (!bHas6Masks)
                     {//Add the mask list
                         _objFormCtl.CreateExtTableMaskList(FMGlobals.MaskTablesDNN6);
                     }
@@ -512,11 +512,11 @@ namespace VelsaLia.FormMaster
 
         private void AddScriptVars()
         {
-            string sTmp = null;
+            string strScript = null;
 
-            sTmp = string.Format("var appPath = '{0}';{1}", Request.ApplicationPath, Environment.NewLine);
-            sTmp += string.Format("var templatePath = '{0}';{1}", TemplateSourceDirectory, Environment.NewLine);
-            Page.ClientScript.RegisterClientScriptBlock(this.GetType(), "PELNEREL_DispatcherAddScriptVars", sTmp, true);
+            strScript = string.Format("var appPath = '{0}';{1}", Request.ApplicationPath, Environment.NewLine);
+            strScript += string.Format("var templatePath = '{0}';{1}", TemplateSourceDirectory, Environment.NewLine);
+            Page.ClientScript.RegisterClientScriptBlock(this.GetType(), "PELNEREL_DispatcherAddScriptVars", strScript, true);
         }
         #endregion
 

@@ -238,7 +238,7 @@ namespace VelsaLia.FormMaster
                 {
                     string[] arrFilteredFormFields = e.Row.Cells[3].Text.Split(',');
 
-                    string strFolderNames = string.Empty;
+                    string strFieldNames = string.Empty;
 
 
                     //Loop through all fields to show actual names
@@ -250,16 +250,16 @@ namespace VelsaLia.FormMaster
                             ListItem objFoundItem = chkLstFields.Items.FindByValue(arrFilteredFormFields[i]);
                             if (objFoundItem != null)
                             {
-                                strFolderNames += objFoundItem.Text;
+                                strFieldNames += objFoundItem.Text;
 
                                 if (i < arrFilteredFormFields.Length - 1)
                                 {
-                                    strFolderNames += "<br/>";
+                                    strFieldNames += "<br/>";
                                 }
                             }
                         }
                     }
-                    e.Row.Cells[3].Text = strFolderNames;
+                    e.Row.Cells[3].Text = strFieldNames;
                 }
             }
         }

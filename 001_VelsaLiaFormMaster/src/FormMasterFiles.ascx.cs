@@ -162,13 +162,13 @@ namespace VelsaLia.FormMaster
                 }
             }
 
-            lblFormDataId = (Label)e.Item.FindControl("lblDownloadLink");
+            Label lblDownloadLink = (Label)e.Item.FindControl("lblDownloadLink");
 
-            if (lblFormDataId != null)
+            if (lblDownloadLink != null)
             {
                 DataRowView drv = e.Item.DataItem as DataRowView;
 
-                lblFormDataId.Text = GetDownloadLink(int.Parse(drv.Row[0].ToString()), drv.Row[8].ToString());
+                lblDownloadLink.Text = GetDownloadLink(int.Parse(drv.Row[0].ToString()), drv.Row[8].ToString());
             }
         }
 
@@ -246,10 +246,10 @@ namespace VelsaLia.FormMaster
 
         public string GetDownloadLink(int fileDataId, string origFileName)
         {
-            string temp = null;
-            temp = "<a href=\"" + this.ControlPath + "Render.aspx";
-            temp += "?FileDataId=" + fileDataId.ToString() + "\">" + HttpUtility.HtmlEncode(origFileName) + "</a>";
-            return temp;
+            string link = null;
+            link = "<a href=\"" + this.ControlPath + "Render.aspx";
+            link += "?FileDataId=" + fileDataId.ToString() + "\">" + HttpUtility.HtmlEncode(origFileName) + "</a>";
+            return link;
         }
 
         #endregion

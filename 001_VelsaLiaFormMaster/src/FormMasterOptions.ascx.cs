@@ -403,25 +403,25 @@ namespace VelsaLia.FormMaster
             txtRequiredFieldSymbol.Text = objFormSettings.RequiredFieldSymbol;
             lstTemplateType.SelectedIndex = lstTemplateType.Items.IndexOf(lstTemplateType.Items.FindByValue(objFormSettings.TemplateType.EnumToInt().ToString()));
             lstEncoding.SelectedIndex = lstEncoding.Items.IndexOf(lstEncoding.Items.FindByValue(objFormSettings.Encoding.EnumToInt().ToString()));
-            DotNetNuke.Services.FileSystem.FileController _objFileCtl = new FileController();
-            DotNetNuke.Services.FileSystem.FileInfo _objFileInfo = null;
+            DotNetNuke.Services.FileSystem.FileController objFileCtl = new FileController();
+            DotNetNuke.Services.FileSystem.FileInfo objFileInfo = null;
             ctlARAttachment.UrlType = "N";
             if (objFormSettings.ARAttachment != string.Empty)
             {
                 ctlARAttachment.UrlType = "F";
-                _objFileInfo = _objFileCtl.GetFileById(int.Parse(objFormSettings.ARAttachment), PortalId);
-                if (_objFileInfo != null)
+                objFileInfo = objFileCtl.GetFileById(int.Parse(objFormSettings.ARAttachment), PortalId);
+                if (objFileInfo != null)
                 {
-                    ctlARAttachment.Url = _objFileInfo.Folder + _objFileInfo.FileName;
+                    ctlARAttachment.Url = objFileInfo.Folder + objFileInfo.FileName;
                 }
             }
             ctlRedirectURL.UrlType = objFormSettings.RedirectType;
             if (objFormSettings.RedirectType == "F" && objFormSettings.RedirectUrl != string.Empty)
             {
-                _objFileInfo = _objFileCtl.GetFileById(int.Parse(objFormSettings.RedirectUrl), PortalId);
-                if (_objFileInfo != null)
+                objFileInfo = objFileCtl.GetFileById(int.Parse(objFormSettings.RedirectUrl), PortalId);
+                if (objFileInfo != null)
                 {
-                    ctlRedirectURL.Url = _objFileInfo.Folder + _objFileInfo.FileName;
+                    ctlRedirectURL.Url = objFileInfo.Folder + objFileInfo.FileName;
                 }
             }
             else
@@ -481,50 +481,50 @@ namespace VelsaLia.FormMaster
                 trButtonImage.Visible = true;
                 if (!string.IsNullOrEmpty(objFormSettings.WizardStartNextImage))
                 {
-                    _objFileInfo = _objFileCtl.GetFileById(int.Parse(objFormSettings.WizardStartNextImage), PortalId);
-                    if (_objFileInfo != null)
+                    objFileInfo = objFileCtl.GetFileById(int.Parse(objFormSettings.WizardStartNextImage), PortalId);
+                    if (objFileInfo != null)
                     {
-                        ctlWizardStartNextImage.Url = _objFileInfo.Folder + _objFileInfo.FileName;
-                        imgWizardStartNextImage.ImageUrl = PortalSettings.HomeDirectory + _objFileInfo.Folder + _objFileInfo.FileName;
+                        ctlWizardStartNextImage.Url = objFileInfo.Folder + objFileInfo.FileName;
+                        imgWizardStartNextImage.ImageUrl = PortalSettings.HomeDirectory + objFileInfo.Folder + objFileInfo.FileName;
                         imgWizardStartNextImage.Visible = true;
                         lblWizardStartNextImage.Text = Localization.GetString("CurrentStartFile.Text", this.LocalResourceFile);
-                        lblWizardStartNextImage.Text += _objFileInfo.Folder + _objFileInfo.FileName;
+                        lblWizardStartNextImage.Text += objFileInfo.Folder + objFileInfo.FileName;
                     }
                 }
                 if (!string.IsNullOrEmpty(objFormSettings.WizardNextImage))
                 {
-                    _objFileInfo = _objFileCtl.GetFileById(int.Parse(objFormSettings.WizardNextImage), PortalId);
-                    if (_objFileInfo != null)
+                    objFileInfo = objFileCtl.GetFileById(int.Parse(objFormSettings.WizardNextImage), PortalId);
+                    if (objFileInfo != null)
                     {
-                        ctlWizardNextImage.Url = _objFileInfo.Folder + _objFileInfo.FileName;
-                        imgNextButton.ImageUrl = PortalSettings.HomeDirectory + _objFileInfo.Folder + _objFileInfo.FileName;
+                        ctlWizardNextImage.Url = objFileInfo.Folder + objFileInfo.FileName;
+                        imgNextButton.ImageUrl = PortalSettings.HomeDirectory + objFileInfo.Folder + objFileInfo.FileName;
                         imgNextButton.Visible = true;
                         lblCurrentNextFile.Text = Localization.GetString("CurrentNextFile.Text", this.LocalResourceFile);
-                        lblCurrentNextFile.Text += _objFileInfo.Folder + _objFileInfo.FileName;
+                        lblCurrentNextFile.Text += objFileInfo.Folder + objFileInfo.FileName;
                     }
                 }
                 if (!string.IsNullOrEmpty(objFormSettings.WizardPrevImage))
                 {
-                    _objFileInfo = _objFileCtl.GetFileById(int.Parse(objFormSettings.WizardPrevImage), PortalId);
-                    if (_objFileInfo != null)
+                    objFileInfo = objFileCtl.GetFileById(int.Parse(objFormSettings.WizardPrevImage), PortalId);
+                    if (objFileInfo != null)
                     {
-                        ctlWizardPrevImage.Url = _objFileInfo.Folder + _objFileInfo.FileName;
-                        imgPrevButton.ImageUrl = PortalSettings.HomeDirectory + _objFileInfo.Folder + _objFileInfo.FileName;
+                        ctlWizardPrevImage.Url = objFileInfo.Folder + objFileInfo.FileName;
+                        imgPrevButton.ImageUrl = PortalSettings.HomeDirectory + objFileInfo.Folder + objFileInfo.FileName;
                         imgPrevButton.Visible = true;
                         lblCurrentPrevFile.Text = Localization.GetString("CurrentPrevFile.Text", this.LocalResourceFile);
-                        lblCurrentPrevFile.Text += _objFileInfo.Folder + _objFileInfo.FileName;
+                        lblCurrentPrevFile.Text += objFileInfo.Folder + objFileInfo.FileName;
                     }
                 }
                 if (!string.IsNullOrEmpty(objFormSettings.WizardFinishNextImage))
                 {
-                    _objFileInfo = _objFileCtl.GetFileById(int.Parse(objFormSettings.WizardFinishNextImage), PortalId);
-                    if (_objFileInfo != null)
+                    objFileInfo = objFileCtl.GetFileById(int.Parse(objFormSettings.WizardFinishNextImage), PortalId);
+                    if (objFileInfo != null)
                     {
-                        ctlWizardFinishNextImage.Url = _objFileInfo.Folder + _objFileInfo.FileName;
-                        imgWizardFinishNextImage.ImageUrl = PortalSettings.HomeDirectory + _objFileInfo.Folder + _objFileInfo.FileName;
+                        ctlWizardFinishNextImage.Url = objFileInfo.Folder + objFileInfo.FileName;
+                        imgWizardFinishNextImage.ImageUrl = PortalSettings.HomeDirectory + objFileInfo.Folder + objFileInfo.FileName;
                         imgWizardFinishNextImage.Visible = true;
                         lblWizardFinishNextImage.Text = Localization.GetString("CurrentFinishFile.Text", this.LocalResourceFile);
-                        lblWizardFinishNextImage.Text += _objFileInfo.Folder + _objFileInfo.FileName;
+                        lblWizardFinishNextImage.Text += objFileInfo.Folder + objFileInfo.FileName;
                     }
                 }
             }

@@ -195,9 +195,9 @@ namespace VelsaLia.FormMaster
                 }
                 SendNotification(oFormResult, formDataId);
                 // the copies of uploads saved for attaching are not kept
-                foreach (XElement xPath in oFormResult.Descendants("AttachPath"))
+                foreach (XElement xAttachPath in oFormResult.Descendants("AttachPath"))
                 {
-                    File.Delete(xPath.Value);
+                    File.Delete(xAttachPath.Value);
                 }
                 if (_objFormSettings.SendAutoResponder)
                 {

@@ -1068,7 +1068,7 @@ namespace VelsaLia.FormMaster
             FormDataController dc;
             string strColumnHeader = null;
             string strColValue = null;
-            string strPleaseSelect = null;
+            string strSelectedItem = null;
             ListItem oResultItem = null;
             DataSet ds = null;
             string strXML = null;
@@ -1086,7 +1086,7 @@ namespace VelsaLia.FormMaster
             dc = new FormDataController();
             strColumnHeader = string.Empty;
             strColValue = null;
-            strPleaseSelect = null;
+            strSelectedItem = null;
             ds = null;
             strXML = null;
             oMC = null;
@@ -1294,14 +1294,14 @@ namespace VelsaLia.FormMaster
                                             }
                                             foreach (var strItem in strColValue.Split(','))
                                             {
-                                                strPleaseSelect = strItem;
+                                                strSelectedItem = strItem;
                                                 if (oFormControlInfo.ListItemToSave == FormController.ListItemToSave.Text)
                                                 {
-                                                    oResultItem = oCBL.Items.FindByText(strPleaseSelect);
+                                                    oResultItem = oCBL.Items.FindByText(strSelectedItem);
                                                 }
                                                 else
                                                 {
-                                                    oResultItem = oCBL.Items.FindByValue(strPleaseSelect);
+                                                    oResultItem = oCBL.Items.FindByValue(strSelectedItem);
                                                 }
                                                 if (!(oResultItem == null))
                                                 {
@@ -1322,14 +1322,14 @@ namespace VelsaLia.FormMaster
                                             }
                                             foreach (var strItem in strColValue.Split(','))
                                             {
-                                                strPleaseSelect = strItem;
+                                                strSelectedItem = strItem;
                                                 if (oFormControlInfo.ListItemToSave == FormController.ListItemToSave.Text)
                                                 {
-                                                    oResultItem = oLB.Items.FindByText(strPleaseSelect);
+                                                    oResultItem = oLB.Items.FindByText(strSelectedItem);
                                                 }
                                                 else
                                                 {
-                                                    oResultItem = oLB.Items.FindByValue(strPleaseSelect);
+                                                    oResultItem = oLB.Items.FindByValue(strSelectedItem);
                                                 }
                                                 if (!(oResultItem == null))
                                                 {

@@ -191,32 +191,32 @@ namespace VelsaLia.FormMaster
         /// </summary>
         private void BindData()
         {
-            Business.FormController obj = new Business.FormController(ModuleId);
+            Business.FormController objFormCtl = new Business.FormController(ModuleId);
 
             chkRegisterUser.Checked = objFormSettings.RegisterUser;
 
             //Username field
-            obj.BindDynamicControls(lstUserNameField, ModuleId, false, true, true, true, true);
+            objFormCtl.BindDynamicControls(lstUserNameField, ModuleId, false, true, true, true, true);
             lstUserNameField.Items.Insert(0, new ListItem(Localization.GetString("Select.Text", Utility.GetSharedResourceFile()), "-1"));
             lstUserNameField.SelectedIndex = lstUserNameField.Items.IndexOf(lstUserNameField.Items.FindByValue(objFormSettings.UserNameField));
 
             //Password field
-            obj.BindDynamicControls(lstPasswordField, ModuleId, false, true, true, true, true);
+            objFormCtl.BindDynamicControls(lstPasswordField, ModuleId, false, true, true, true, true);
             lstPasswordField.Items.Insert(0, new ListItem(Localization.GetString("Select.Text", Utility.GetSharedResourceFile()), "-1"));
             lstPasswordField.SelectedIndex = lstPasswordField.Items.IndexOf(lstPasswordField.Items.FindByValue(objFormSettings.PasswordField));
 
             //First name field
-            obj.BindDynamicControls(lstFirstNameField, ModuleId, false, true, true, true, true);
+            objFormCtl.BindDynamicControls(lstFirstNameField, ModuleId, false, true, true, true, true);
             lstFirstNameField.Items.Insert(0, new ListItem(Localization.GetString("Select.Text", Utility.GetSharedResourceFile()), "-1"));
             lstFirstNameField.SelectedIndex = lstFirstNameField.Items.IndexOf(lstFirstNameField.Items.FindByValue(objFormSettings.FirstNameField));
 
             //Last name field
-            obj.BindDynamicControls(lstLastNameField, ModuleId, false, true, true, true, true);
+            objFormCtl.BindDynamicControls(lstLastNameField, ModuleId, false, true, true, true, true);
             lstLastNameField.Items.Insert(0, new ListItem(Localization.GetString("Select.Text", Utility.GetSharedResourceFile()), "-1"));
             lstLastNameField.SelectedIndex = lstLastNameField.Items.IndexOf(lstLastNameField.Items.FindByValue(objFormSettings.LastNameField));
 
             //Email field
-            obj.BindDynamicControls(lstEmailField, ModuleId, false, true, true, true, true);
+            objFormCtl.BindDynamicControls(lstEmailField, ModuleId, false, true, true, true, true);
             lstEmailField.Items.Insert(0, new ListItem(Localization.GetString("Select.Text", Utility.GetSharedResourceFile()), "-1"));
             lstEmailField.SelectedIndex = lstEmailField.Items.IndexOf(lstEmailField.Items.FindByValue(objFormSettings.EmailField));
 
