@@ -29,7 +29,7 @@ Public Class ConfirmButton
 
     End Sub
 
-    Private Sub Button_PreRender(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.PreRender
+    Private Sub ConfirmButton_PreRender(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.PreRender
         ' Text is not known in the constructor, so unless ConfirmationMessage was set or there
         ' is no Text, the message is rebuilt here. Text "Delete" gives "Are you sure you want to
         ' delete?".
