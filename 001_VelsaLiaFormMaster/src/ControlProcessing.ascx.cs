@@ -26,7 +26,7 @@ namespace VelsaLia.FormMaster
         /// Handles the work done during the process of moving a column
         /// </summary>
         /// <param name="loc">Referenced Controol Loaction</param>
-        private void ColumnMgr(ControlLoaction loc)
+        private void ColumnMgr(ControlLocation loc)
         {
             XElement oControl;
             XAttribute oNode;
@@ -36,7 +36,7 @@ namespace VelsaLia.FormMaster
             short counter;
             int iRowLoc = 0;
             int iColLoc = 0;
-            var oFormDetails = new ControlLoaction();
+            var oFormDetails = new ControlLocation();
 
             tAry = objFormCtl.GetTableMatrix(objFormInfo, objFormInfo.CurrentPage.PageNum);
 
@@ -125,7 +125,7 @@ namespace VelsaLia.FormMaster
         /// Handles the work done during the process of moving a row
         /// </summary>
         /// <param name="loc">Referenced Controol Loaction</param>
-        private void RowManager(ControlLoaction loc)
+        private void RowManager(ControlLocation loc)
         {
             XElement oControl;
             XAttribute oNode;
@@ -135,7 +135,7 @@ namespace VelsaLia.FormMaster
             short counter;
             int iRowLoc = 0;
             int iColLoc = 0;
-            var oFormDetails = new ControlLoaction();
+            var oFormDetails = new ControlLocation();
 
             tAry = objFormCtl.GetTableMatrix(objFormInfo, objFormInfo.CurrentPage.PageNum);
 

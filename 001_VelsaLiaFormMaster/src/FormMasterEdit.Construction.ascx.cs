@@ -207,7 +207,7 @@ namespace VelsaLia.FormMaster
                                 tc.Text = "&#160;";
                                 if (String.IsNullOrEmpty(hdnManagerLoc.Value) == false)
                                 {
-                                    ControlLoaction objMgrLoc = new ControlLoaction(hdnManagerLoc.Value);
+                                    ControlLocation objMgrLoc = new ControlLocation(hdnManagerLoc.Value);
                                     if (objCell.Row == objMgrLoc.Row && objCell.Col == objMgrLoc.Col)
                                     {
                                         tc.CssClass = "MoveSource";

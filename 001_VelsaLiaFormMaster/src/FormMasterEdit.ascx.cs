@@ -267,7 +267,7 @@ namespace VelsaLia.FormMaster
         private int _curPage;
         private int _controlCount;
         
-        private ControlLoaction oCtlLoc;
+        private ControlLocation oCtlLoc;
         private FormControlInfo _objFormControlInfo;
 
         // Object to populate validator configuration
@@ -550,7 +550,7 @@ namespace VelsaLia.FormMaster
         {
             string[] strLocations = hdnMoveFrom.Value.Split('|');
             string strTo=strLocations[0];
-            ControlLoaction oCtlLocTo = Utility.GetControlLocation(strTo);
+            ControlLocation oCtlLocTo = Utility.GetControlLocation(strTo);
             
             strLocation = Convert.ToString(e.CommandArgument);
             oCtlLoc = Utility.GetControlLocation(strLocation);
@@ -585,8 +585,8 @@ namespace VelsaLia.FormMaster
         
         protected void cmdInsDelRowCol_Click(object sender, EventArgs e)
         {
-            ControlLoaction oCtlLocMgr = null;
-            oCtlLocMgr = new ControlLoaction(hdnManagerLoc.Value);
+            ControlLocation oCtlLocMgr = null;
+            oCtlLocMgr = new ControlLocation(hdnManagerLoc.Value);
             if (oCtlLocMgr.Row==0)
             {
                 ColumnMgr(oCtlLocMgr);

@@ -260,9 +260,9 @@ namespace VelsaLia.FormMaster
         }
 
         /// <summary>The page, row and column of a designer cell from its "page,row,col" text.</summary>
-        public static ControlLoaction GetControlLocation(string location)
+        public static ControlLocation GetControlLocation(string location)
         {
-            return new ControlLoaction(location ?? string.Empty);
+            return new ControlLocation(location ?? string.Empty);
         }
 
         #endregion

@@ -639,7 +639,7 @@ namespace VelsaLia.FormMaster.Business
                 return oValidatorControlInfo;
             }
             ///<summary>Applies a row/col locative onto the validators within a Form Control element</summary>  
-            public void SetValidatorControlsPosition(XElement xControl, ControlLoaction oMoveTarget)
+            public void SetValidatorControlsPosition(XElement xControl, ControlLocation oMoveTarget)
             {
                 XAttribute xAttribute = null;
 

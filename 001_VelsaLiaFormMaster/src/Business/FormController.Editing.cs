@@ -323,7 +323,7 @@ namespace VelsaLia.FormMaster.Business
             }
         }
 
-        public void MoveControl(XDocument xDoc, FormInfo oFormInfo, ControlLoaction oMoveSource, ControlLoaction oMoveTarget)
+        public void MoveControl(XDocument xDoc, FormInfo oFormInfo, ControlLocation oMoveSource, ControlLocation oMoveTarget)
         {
             XElement sourceElement = null;
             XElement targetElement = null;
@@ -438,9 +438,9 @@ namespace VelsaLia.FormMaster.Business
                     }//if (page != null)
                 }//if (targetElement == null)
             }//if (sourceElement != null)
-        }//public void MoveControl(XDocument xDoc, FormInfo oFormInfo, ControlLoaction oMoveSource, ControlLoaction oMoveTarget)
+        }//public void MoveControl(XDocument xDoc, FormInfo oFormInfo, ControlLocation oMoveSource, ControlLocation oMoveTarget)
 
-        public void CopyControl(XDocument xDoc, FormInfo oFormInfo, ControlLoaction oCopySource, ControlLoaction oCopyTarget)
+        public void CopyControl(XDocument xDoc, FormInfo oFormInfo, ControlLocation oCopySource, ControlLocation oCopyTarget)
         {
             FormControlInfo ctlInfo = null;
             FormPageInfo page = null;
@@ -508,7 +508,7 @@ namespace VelsaLia.FormMaster.Business
                 oPageController.UpdateFormPage(page);
             }
 
-        }//public void CopyControl(XDocument xDoc, FormInfo oFormInfo, ControlLoaction oCopySource, ControlLoaction oCopyTarget)
+        }//public void CopyControl(XDocument xDoc, FormInfo oFormInfo, ControlLocation oCopySource, ControlLocation oCopyTarget)
 
         public void UpdateColSpan(XDocument xDoc, string row, string col, string colSpan)
         {

@@ -3,13 +3,13 @@ using System;
 namespace VelsaLia.FormMaster
 {
     [Serializable]
-    public class ControlLoaction
+    public class ControlLocation
     {
-        public ControlLoaction()
+        public ControlLocation()
         {
         }
 
-        public ControlLoaction(string location)
+        public ControlLocation(string location)
         {
             string[] aLocation = null;
 
