@@ -811,7 +811,7 @@ namespace VelsaLia.FormMaster.Business
 
 
                         if (objFormControlInfoValidator.Type == ControlType.RequiredFieldValidator)
-                            this._hasRequredFieldValidators = true;
+                            this._hasRequiredFieldValidators = true;
 
                         foreach (FieldRulesScriptInfo fr in fieldRules)
                         {

@@ -16,12 +16,12 @@ namespace VelsaLia.FormMaster.Business
 {
     public partial class FormController
     {
-        #region Private Properities
+        #region Private Fields
 
-        private bool _hasRequredFieldValidators = false;
+        private bool _hasRequiredFieldValidators = false;
         private bool _hasCascadingDropdowns = false;
 
-        #endregion Private Properities
+        #endregion Private Fields
 
         #region Constructors
 
@@ -86,14 +86,14 @@ namespace VelsaLia.FormMaster.Business
 
         public bool HasCalculation
         {
-            get { return bx; }
-            set { bx = value; }
+            get { return _hasCalculation; }
+            set { _hasCalculation = value; }
         }
 
         public bool HasValidators
         {
-            get { return bz; }
-            set { bz = value; }
+            get { return _hasValidators; }
+            set { _hasValidators = value; }
         }
 
         #endregion Public Properties

@@ -563,7 +563,7 @@ namespace VelsaLia.FormMaster.Business
                 }
             }
 
-            if (_hasRequredFieldValidators)
+            if (_hasRequiredFieldValidators)
             {
                 if (objSettings.UseValidationSummary)
                 {
@@ -619,7 +619,7 @@ namespace VelsaLia.FormMaster.Business
             formTable.Rows.Add(tabRow);
 
             // add required fields caption if needed
-            if (_hasRequredFieldValidators && !objSettings.SuppressReqFldText)
+            if (_hasRequiredFieldValidators && !objSettings.SuppressReqFldText)
             {
                 tabRow = new TableRow();
                 tabCell = new TableCell();

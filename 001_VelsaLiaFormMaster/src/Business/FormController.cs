@@ -39,8 +39,8 @@ namespace VelsaLia.FormMaster.Business
         private Dictionary<string, List<string>> _pageScripts;
         private List<BaseValidator> _disabledValidators;
         private List<WebControl> _buttons;
-        private bool bx;
-        private bool bz;
+        private bool _hasCalculation;
+        private bool _hasValidators;
 
         public void CreateFormRwd(int moduleId, Control phForm, bool isEditMode)
         {
@@ -287,7 +287,7 @@ namespace VelsaLia.FormMaster.Business
                 }
             }
 
-            if (_hasRequredFieldValidators)
+            if (_hasRequiredFieldValidators)
             {
                 if (oSettings.UseValidationSummary)
                 {
@@ -345,7 +345,7 @@ namespace VelsaLia.FormMaster.Business
             }
 
             // required field text
-            if (_hasRequredFieldValidators && !oSettings.SuppressReqFldText)
+            if (_hasRequiredFieldValidators && !oSettings.SuppressReqFldText)
             {
                 tr = new HtmlGenericControl("div");
                 tr.Attributes.Add("class", "C5LLC_row-fluid");
