@@ -22,7 +22,6 @@ namespace VelsaLia.FormMaster
             Response.ContentType = "text/xml";
 
             List<ListItem> li = null;
-            string xml = null;
             int iModuleId = 0;
 
             int.TryParse(Utility.CleanInputAll(Request["moduleid"]), out iModuleId);
@@ -80,8 +79,7 @@ namespace VelsaLia.FormMaster
                 li.Insert(0, new ListItem(cFormControlInfo.SelectText, "0"));
             }
 
-            xml = Utility.XmlSerialize<List<ListItem>>(li);
-            Response.Write(xml);
+            Response.Write(Utility.XmlSerialize<List<ListItem>>(li));
             Response.End(); 
         }
         

@@ -38,7 +38,6 @@ namespace VelsaLia.FormMaster {
         private bool _bIsAdmin = false;
         private bool bAuthorized = false;
 
-        private int intDealerId = 2147483647;
         private DateTime dtStart = DateTime.MinValue, dtEnd;
         #endregion
         #region "Page Events"
@@ -130,7 +129,6 @@ namespace VelsaLia.FormMaster {
                     try {
 
                         if (Request.QueryString["sdate"] != string.Empty) {
-                            var strTest = Request.QueryString["sdate"];
                             dtStart = DateTime.Parse(Request.QueryString["sdate"], ci);
                         }
 
@@ -163,8 +161,7 @@ namespace VelsaLia.FormMaster {
                     VelsaLia.FormMaster.Business.FormController objFormCtl = new VelsaLia.FormMaster.Business.FormController(_moduleID);
 
                     ofileName = objFormCtl.FormInfo.FormName.Replace(" ", "-");
-                    DataTable dt = new DataTable();
-                    dt = objDS.Tables[0];
+                    DataTable dt = objDS.Tables[0];
 
                     switch (downloadType) {
 

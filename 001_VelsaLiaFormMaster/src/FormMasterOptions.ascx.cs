@@ -904,8 +904,7 @@ namespace VelsaLia.FormMaster
 
         protected void chkUseCaptcha_OnCheckedChanged(object sender, EventArgs e)
         {
-            bool UseCaptcha = chkUseCaptcha.Checked;
-            if (UseCaptcha)
+            if (chkUseCaptcha.Checked)
             {
                 lstCaptchaTypeList.Visible = true;
                 lstCaptchaTypeList.Enabled = true;
