@@ -111,7 +111,7 @@ namespace VelsaLia.FormMaster
             if (_objFormCtl.HasCalculation)
             {
                 RegisterScript("PELNEREL_calx", "assets/js/jquery-calx-1.1.8.js");
-                _objFormCtl.GenerateCalxScrpts(pnlForm, pnlForm);
+                _objFormCtl.GenerateCalxScripts(pnlForm, pnlForm);
             }
 
             if (_objFormCtl.FormButtons.Count == 0)
@@ -382,13 +382,13 @@ namespace VelsaLia.FormMaster
             string mailTo;
             switch (objFormInfo.EmailSendAction)
             {
-                case 2:
+                case FormInfo.SendActions.Always:
                     mailTo = PortalSettings.Email;
                     break;
                 case 3:
                     mailTo = objFormInfo.EmailSendTo;
                     break;
-                case 4:
+                case FormInfo.SendActions.UseForm:
                     mailTo = GetAnswer(oFormResult, objFormInfo.EmailSendToControl);
                     break;
                 default:

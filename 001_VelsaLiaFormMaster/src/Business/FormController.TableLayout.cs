@@ -27,7 +27,7 @@ namespace VelsaLia.FormMaster.Business
         /// </summary>
         /// <param name="phForm">The ph form.</param>
         /// <param name="dynScripts">The dyn scripts.</param>
-        public void GenerateCalxScrpts(Control phForm, Control dynScripts)
+        public void GenerateCalxScripts(Control phForm, Control dynScripts)
         {
             StringBuilder script = new StringBuilder();
 
