@@ -863,9 +863,9 @@ namespace VelsaLia.FormMaster.Business
             captcha.ID = "cpt_FormMaster_" + oFormInfo.ModuleID.ToString();
             captcha.TabIndex = (short)(GetControlCount(oFormInfo) + 1);
             captcha.CaptchaWidth = Unit.Pixel(130);
-            captcha.CaptchaChars = Convert.ToString((oFormInfo.CaptchaCharacters == string.Empty ? DotNetNuke.Services.Localization.Localization.GetString("CaptchaCharaters", SharedResouceFile) : oFormInfo.CaptchaCharacters).ToString());
+            captcha.CaptchaChars = Convert.ToString((oFormInfo.CaptchaCharacters == string.Empty ? DotNetNuke.Services.Localization.Localization.GetString("CaptchaCharaters", SharedResourceFile) : oFormInfo.CaptchaCharacters).ToString());
             captcha.CaptchaHeight = Unit.Pixel(40);
-            captcha.Text = DotNetNuke.Services.Localization.Localization.GetString("CaptchaText", SharedResouceFile);
+            captcha.Text = DotNetNuke.Services.Localization.Localization.GetString("CaptchaText", SharedResourceFile);
             captcha.CssClass = "Normal";
             captcha.ErrorStyle.CssClass = "NormalRed";
             captcha.ErrorMessage = DotNetNuke.Services.Localization.Localization.GetString("CaptchaErrorMsg", Utility.GetSharedResourceFile()); 

@@ -58,7 +58,7 @@ namespace VelsaLia.FormMaster.Business
 
         #region Public Properties
 
-        public string SharedResouceFile
+        public string SharedResourceFile
         {
             get
             {
