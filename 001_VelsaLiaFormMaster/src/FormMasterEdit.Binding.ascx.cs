@@ -301,8 +301,7 @@ namespace VelsaLia.FormMaster
             try
             {
                 FormController ctlFormCtl = new FormController(this.ModuleId);
-                System.Data.DataTable tmpData = ctlFormCtl.GetQueryData(txtConnection.Text, strQuery);
-                gvQueryResults.DataSource = tmpData;
+                gvQueryResults.DataSource = ctlFormCtl.GetQueryData(txtConnection.Text, strQuery);
                 gvQueryResults.DataBind();
                 gvQueryResults.Visible = true;
                 trQueryResults.Visible = true;

@@ -54,12 +54,12 @@ namespace VelsaLia.FormMaster
                         lbl.CssClass = objFormControlInfo.LabelCssClass;
                         if (labelCell == null)
                         {
-                            lbl.Text = objFormControlInfo.Label + (objFormControlInfo.Required ? objFormSettings.RequiredFieldSymbol : "").ToString() + "<br />";
+                            lbl.Text = objFormControlInfo.Label + (objFormControlInfo.Required ? objFormSettings.RequiredFieldSymbol : "") + "<br />";
                             controlCell.Controls.Add(lbl);
                         }
                         else
                         {
-                            lbl.Text = objFormControlInfo.Label + (objFormControlInfo.Required ? objFormSettings.RequiredFieldSymbol : "").ToString();
+                            lbl.Text = objFormControlInfo.Label + (objFormControlInfo.Required ? objFormSettings.RequiredFieldSymbol : "");
                             if (cellStyle != string.Empty)
                             {
                                 labelCell.Attributes.Add("class", cellStyle);

@@ -193,7 +193,6 @@ namespace VelsaLia.FormMaster
         protected void cmdFillStates_Click(object sender, System.EventArgs e)
         {
             DotNetNuke.Common.Lists.ListEntryInfoCollection oList = null;
-            DotNetNuke.Common.Lists.ListEntryInfo oEntry = null;
 
             ControlType oType = ControlType.DropDownList;
 
@@ -233,9 +232,8 @@ namespace VelsaLia.FormMaster
 
                     oList = listController.GetListEntryInfoCollection("Region", listName);
 
-                    foreach (DotNetNuke.Common.Lists.ListEntryInfo oEntry_loopVariable in oList)
+                    foreach (DotNetNuke.Common.Lists.ListEntryInfo oEntry in oList)
                     {
-                        oEntry = oEntry_loopVariable;
                         if (lstAutoFillDisplayValue.SelectedValue == "1")
                         {
                             objFormCtl.AddListItem(xDoc, _objFormControlInfo, listName, oEntry.Value, oEntry.Value, false);
@@ -261,7 +259,6 @@ namespace VelsaLia.FormMaster
         protected void cmdFillCountries_Click(object sender, System.EventArgs e)
         {
             DotNetNuke.Common.Lists.ListEntryInfoCollection oList = null;
-            DotNetNuke.Common.Lists.ListEntryInfo oEntry = null;
 
             ControlType oType = ControlType.DropDownList;
 
@@ -299,9 +296,8 @@ namespace VelsaLia.FormMaster
                     var listController = new DotNetNuke.Common.Lists.ListController();
                     oList = listController.GetListEntryInfoCollection("Country");
 
-                    foreach (DotNetNuke.Common.Lists.ListEntryInfo oEntry_loopVariable in oList)
+                    foreach (DotNetNuke.Common.Lists.ListEntryInfo oEntry in oList)
                     {
-                        oEntry = oEntry_loopVariable;
                         if (lstAutoFillDisplayValue.SelectedValue == "1")
                         {
                             objFormCtl.AddListItem(xDoc, _objFormControlInfo, string.Empty, oEntry.Value, oEntry.Value, false);

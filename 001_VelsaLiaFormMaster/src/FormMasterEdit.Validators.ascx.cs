@@ -60,7 +60,7 @@ namespace VelsaLia.FormMaster
                 ((CheckBox)wbCtl).Checked = objCurValidatorControlInfo.SetFocusOnError;
             }
 
-            if (currentValidatorType == ((ControlType)ControlType.RequiredFieldValidator).ToString())
+            if (currentValidatorType == ControlType.RequiredFieldValidator.ToString())
             {
                 wbCtl = (WebControl)e.Item.FindControl(mode + "InitVal");
                 if (wbCtl != null)
@@ -75,7 +75,7 @@ namespace VelsaLia.FormMaster
             }
             else
             {
-                if (currentValidatorType == ((ControlType)ControlType.ChkListValidator).ToString())
+                if (currentValidatorType == ControlType.ChkListValidator.ToString())
                 {
                     wbCtl = (WebControl)e.Item.FindControl(mode + "MinChecked");
                     if (wbCtl != null)
@@ -114,7 +114,7 @@ namespace VelsaLia.FormMaster
                         rvMaxChecked.Enabled = true;
                     }
                 }
-                else if (currentValidatorType == ((ControlType)ControlType.RegularExpressionValidator).ToString())
+                else if (currentValidatorType == ControlType.RegularExpressionValidator.ToString())
                 {
                     wbCtl = (WebControl)e.Item.FindControl(mode + "Regex");
                     if (wbCtl != null)
@@ -132,7 +132,7 @@ namespace VelsaLia.FormMaster
                         wbCtl.Visible = true;
                     }
                 }
-                else if (currentValidatorType == ((ControlType)ControlType.CompareValidator).ToString())
+                else if (currentValidatorType == ControlType.CompareValidator.ToString())
                 {
                     wbCtl = (WebControl)e.Item.FindControl(mode + "LblControlToCompareValue");
                     lblCurrentValidatorType = (Label)wbCtl;
@@ -255,9 +255,7 @@ namespace VelsaLia.FormMaster
 
         private FormControlInfo GetFormControlInfo(string row, string col)
         {
-            FormControlInfo objFormControlInfo  = null;
-            objFormControlInfo = objFormCtl.GetFormControlInfo(objFormInfo, row, col, true);
-            return objFormControlInfo;
+            return objFormCtl.GetFormControlInfo(objFormInfo, row, col, true);
         }
 
         private void SaveFormDefinition()
