@@ -333,7 +333,7 @@ namespace VelsaLia.FormMaster
                                     {
                                         if (tAry[row, col].FormControlInfo.ParentControlID != thisCtrl.ID)
                                         {
-                                            if (!ParentCandidatelInCascadeSet(thisCtrl, tAry[row, col].FormControlInfo.ID))
+                                            if (!ParentCandidateInCascadeSet(thisCtrl, tAry[row, col].FormControlInfo.ID))
                                             {
                                                 availableParentControls.Add(new ListItem(tAry[row, col].FormControlInfo.FieldName, tAry[row, col].FormControlInfo.ID));
                                             }
@@ -353,9 +353,9 @@ namespace VelsaLia.FormMaster
         /// <summary>
         /// Make sure the candidate parent control is not in a cascading set between the child and thisCtrl (the originator)
         /// </summary>
-        private bool ParentCandidatelInCascadeSet(FormControlInfo thisCtrl, string candidateID)
+        private bool ParentCandidateInCascadeSet(FormControlInfo thisCtrl, string candidateID)
         {
-            bool Result = false;
+            bool result = false;
             FormControlInfo objCascadeCtrl = thisCtrl;
             while (objCascadeCtrl != null && objCascadeCtrl.IsChildList)
             {
@@ -370,7 +370,7 @@ namespace VelsaLia.FormMaster
                     {
                         if (thisCtrl.ParentControlID != candidateID && objCascadeCtrl.ID == candidateID)
                         {
-                            Result = true;
+                            result = true;
                             break;
                         }
                     }
@@ -380,7 +380,7 @@ namespace VelsaLia.FormMaster
                     }
                 }
             }
-            return Result;
+            return result;
         }
 
         private FormPageInfo AddFormPage(int pageNum)

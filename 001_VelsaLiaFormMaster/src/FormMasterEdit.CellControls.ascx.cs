@@ -34,11 +34,11 @@ namespace VelsaLia.FormMaster
 
             if (objFormControlInfo != null)
             {
-                string[] sArry = objFormControlInfo.CssClass.Split(new char[] { ';' });
-                if (sArry.Length == 2)
+                string[] cssParts = objFormControlInfo.CssClass.Split(new char[] { ';' });
+                if (cssParts.Length == 2)
                 {
-                    cellCssClass = sArry[0].Trim();
-                    cellStyle = sArry[1].Trim();
+                    cellCssClass = cssParts[0].Trim();
+                    cellStyle = cssParts[1].Trim();
                 }
                 else
                 {

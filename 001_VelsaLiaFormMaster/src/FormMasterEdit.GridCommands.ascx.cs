@@ -353,11 +353,11 @@ namespace VelsaLia.FormMaster
                             break;
 
                         case "Update":
-                            FormControlInfo objVallFormControlInfo = null;
+                            FormControlInfo objValFormControlInfo = null;
                             Label lblEValType = null;
                             string strEValType = "";
                             ControlType oEditValType = ControlType.None;
-                            WebControl oStatus = null;
+                            WebControl oEditControl = null;
 
 
                             lblEValType = (Label)e.Item.FindControl("EditValTypeValue");
@@ -376,126 +376,126 @@ namespace VelsaLia.FormMaster
 
                             if (objFormControlInfo != null)
                             {
-                                objVallFormControlInfo = objFormCtl.GetValidatorControlInfo(xDoc, objFormControlInfo, oEditValType);
+                                objValFormControlInfo = objFormCtl.GetValidatorControlInfo(xDoc, objFormControlInfo, oEditValType);
                             }
 
-                            if (objVallFormControlInfo != null)
+                            if (objValFormControlInfo != null)
                             {
-                                oStatus = (WebControl)e.Item.FindControl("EditValErrMsgValue");
-                                if (oStatus != null)
+                                oEditControl = (WebControl)e.Item.FindControl("EditValErrMsgValue");
+                                if (oEditControl != null)
                                 {
-                                    objVallFormControlInfo.ErrorMessage = ((TextBox)oStatus).Text;
+                                    objValFormControlInfo.ErrorMessage = ((TextBox)oEditControl).Text;
 
-                                    if (objVallFormControlInfo.ErrorMessage == string.Empty)
-                                        objVallFormControlInfo.ErrorMessage = "A value is required";
+                                    if (objValFormControlInfo.ErrorMessage == string.Empty)
+                                        objValFormControlInfo.ErrorMessage = "A value is required";
                                 }
-                                oStatus = (WebControl)e.Item.FindControl("EditClassValErrValue");
-                                if (oStatus != null)
+                                oEditControl = (WebControl)e.Item.FindControl("EditClassValErrValue");
+                                if (oEditControl != null)
                                 {
-                                    objVallFormControlInfo.CssClass = ((TextBox)oStatus).Text;
+                                    objValFormControlInfo.CssClass = ((TextBox)oEditControl).Text;
 
                                 }
-                                oStatus = (WebControl)e.Item.FindControl("EditSetFocusOnError");
-                                if (oStatus != null)
+                                oEditControl = (WebControl)e.Item.FindControl("EditSetFocusOnError");
+                                if (oEditControl != null)
                                 {
-                                    objVallFormControlInfo.SetFocusOnError = ((CheckBox)oStatus).Checked;
+                                    objValFormControlInfo.SetFocusOnError = ((CheckBox)oEditControl).Checked;
                                 }
 
-                                switch (objVallFormControlInfo.Type)
+                                switch (objValFormControlInfo.Type)
                                 {
                                     case ControlType.RequiredFieldValidator:
-                                        oStatus = (WebControl)e.Item.FindControl("EditInitValValue");
-                                        if (oStatus != null)
+                                        oEditControl = (WebControl)e.Item.FindControl("EditInitValValue");
+                                        if (oEditControl != null)
                                         {
-                                            objVallFormControlInfo.InitialValue = ((TextBox)oStatus).Text;
+                                            objValFormControlInfo.InitialValue = ((TextBox)oEditControl).Text;
                                         }
                                         break;
                                     case ControlType.ChkListValidator:
-                                        oStatus = (WebControl)e.Item.FindControl("EditMinCheckedValue");
-                                        if (oStatus != null)
+                                        oEditControl = (WebControl)e.Item.FindControl("EditMinCheckedValue");
+                                        if (oEditControl != null)
                                         {
-                                            objVallFormControlInfo.MinChecked = int.Parse(((TextBox)oStatus).Text);
+                                            objValFormControlInfo.MinChecked = int.Parse(((TextBox)oEditControl).Text);
                                         }
-                                        oStatus = (WebControl)e.Item.FindControl("EditMaxCheckedValue");
-                                        if (oStatus != null)
+                                        oEditControl = (WebControl)e.Item.FindControl("EditMaxCheckedValue");
+                                        if (oEditControl != null)
                                         {
-                                            objVallFormControlInfo.MaxChecked = int.Parse(((TextBox)oStatus).Text);
+                                            objValFormControlInfo.MaxChecked = int.Parse(((TextBox)oEditControl).Text);
                                         }
                                         break;
                                     case ControlType.RegularExpressionValidator:
-                                        oStatus = (WebControl)e.Item.FindControl("EditLstRegEx");
-                                        if (oStatus != null)
+                                        oEditControl = (WebControl)e.Item.FindControl("EditLstRegEx");
+                                        if (oEditControl != null)
                                         {
-                                            if (((DropDownList)oStatus).SelectedValue != "0")
+                                            if (((DropDownList)oEditControl).SelectedValue != "0")
                                             {
-                                                objVallFormControlInfo.ValidationExpression = ((DropDownList)oStatus).SelectedValue;
+                                                objValFormControlInfo.ValidationExpression = ((DropDownList)oEditControl).SelectedValue;
                                                 break;
                                             }
                                         }
-                                        oStatus = (WebControl)e.Item.FindControl("EditRegexValue");
-                                        if (oStatus != null)
+                                        oEditControl = (WebControl)e.Item.FindControl("EditRegexValue");
+                                        if (oEditControl != null)
                                         {
                                             try
                                             {
-                                                Regex regex = new Regex(((TextBox)oStatus).Text);
+                                                Regex regex = new Regex(((TextBox)oEditControl).Text);
                                             }
                                             catch (Exception ex)
                                             {
                                                 Skin.AddModuleMessage(LoaderCtl, ex.Message, ModuleMessage.ModuleMessageType.RedError);
                                                 return;
                                             }
-                                            objVallFormControlInfo.ValidationExpression = ((TextBox)oStatus).Text;
+                                            objValFormControlInfo.ValidationExpression = ((TextBox)oEditControl).Text;
                                         }
                                         break;
                                     case ControlType.CompareValidator:
-                                        oStatus = (WebControl)e.Item.FindControl("EditLstControlToCompare");
-                                        if (oStatus != null)
+                                        oEditControl = (WebControl)e.Item.FindControl("EditLstControlToCompare");
+                                        if (oEditControl != null)
                                         {
-                                            if (((DropDownList)oStatus).SelectedValue != "0")
+                                            if (((DropDownList)oEditControl).SelectedValue != "0")
                                             {
-                                                objVallFormControlInfo.ControlToCompare = ((DropDownList)oStatus).SelectedValue;
+                                                objValFormControlInfo.ControlToCompare = ((DropDownList)oEditControl).SelectedValue;
                                             }
                                             else
                                             {
-                                                objVallFormControlInfo.ControlToCompare = "";
+                                                objValFormControlInfo.ControlToCompare = "";
                                             }
                                         }
 
-                                        oStatus = (WebControl)e.Item.FindControl("EditOperatorValue");
-                                        if (oStatus != null)
+                                        oEditControl = (WebControl)e.Item.FindControl("EditOperatorValue");
+                                        if (oEditControl != null)
                                         {
-                                            objVallFormControlInfo.Operator = ((int.Parse(((DropDownList)oStatus).SelectedValue)).ToEnum<System.Web.UI.WebControls.ValidationCompareOperator>());
+                                            objValFormControlInfo.Operator = ((int.Parse(((DropDownList)oEditControl).SelectedValue)).ToEnum<System.Web.UI.WebControls.ValidationCompareOperator>());
                                         }
 
-                                        oStatus = (WebControl)e.Item.FindControl("EditValDataTypeValue");
-                                        if (oStatus != null)
+                                        oEditControl = (WebControl)e.Item.FindControl("EditValDataTypeValue");
+                                        if (oEditControl != null)
                                         {
-                                            objVallFormControlInfo.ValDataType = ((int.Parse(((DropDownList)oStatus).SelectedValue)).ToEnum<System.Web.UI.WebControls.ValidationDataType>());
+                                            objValFormControlInfo.ValDataType = ((int.Parse(((DropDownList)oEditControl).SelectedValue)).ToEnum<System.Web.UI.WebControls.ValidationDataType>());
                                         }
 
-                                        oStatus = (WebControl)e.Item.FindControl("EditValueToCompareValue");
-                                        if (oStatus != null)
+                                        oEditControl = (WebControl)e.Item.FindControl("EditValueToCompareValue");
+                                        if (oEditControl != null)
                                         {
-                                            objVallFormControlInfo.ValueToCompare = ((TextBox)oStatus).Text;
+                                            objValFormControlInfo.ValueToCompare = ((TextBox)oEditControl).Text;
                                         }
 
-                                        if (objVallFormControlInfo.ValueToCompare != string.Empty)
+                                        if (objValFormControlInfo.ValueToCompare != string.Empty)
                                         {
                                             try
                                             {
-                                                switch (objVallFormControlInfo.ValDataType)
+                                                switch (objValFormControlInfo.ValDataType)
                                                 {
                                                     case (ValidationDataType.Double):
-                                                        double d = Double.Parse(objVallFormControlInfo.ValueToCompare);
+                                                        double d = Double.Parse(objValFormControlInfo.ValueToCompare);
                                                         break;
                                                     case (ValidationDataType.Currency):
-                                                        decimal Dec = Decimal.Parse(objVallFormControlInfo.ValueToCompare);
+                                                        decimal Dec = Decimal.Parse(objValFormControlInfo.ValueToCompare);
                                                         break;
                                                     case (ValidationDataType.Date):
-                                                        DateTime dt = DateTime.Parse(objVallFormControlInfo.ValueToCompare);
+                                                        DateTime dt = DateTime.Parse(objValFormControlInfo.ValueToCompare);
                                                         break;
                                                     case (ValidationDataType.Integer):
-                                                        int i = int.Parse(objVallFormControlInfo.ValueToCompare);
+                                                        int i = int.Parse(objValFormControlInfo.ValueToCompare);
                                                         break;
                                                 }
                                             }
@@ -510,7 +510,7 @@ namespace VelsaLia.FormMaster
                                         break;
                                 }
 
-                                objFormCtl.UpdateControlValues(xDoc, objVallFormControlInfo);
+                                objFormCtl.UpdateControlValues(xDoc, objValFormControlInfo);
                                 SaveFormDefinition();
                                 dgValidators.EditItemIndex = -1;
                                 dgValidators.ShowFooter = true;

@@ -92,30 +92,30 @@ namespace VelsaLia.FormMaster
         private List<int> usedRows = new List<int>();
         private List<int> usedCols = new List<int>();
 
-        private void BindDynamicControls(DropDownList oListContol, bool IncludeCheckboxControls = true)
+        private void BindDynamicControls(DropDownList oListControl, bool includeCheckboxControls = true)
         {
-            string iFieldID = null;
+            string sFieldID = null;
             string sFieldName = null;
             ControlType oType = ControlType.None;
 
             if (xDoc.Root.Elements("Controls").Elements("Control").Count() > 0)
             {
-                oListContol.Items.Clear();
+                oListControl.Items.Clear();
             }
             foreach (XElement element in xDoc.Root.Elements("Controls").Elements("Control"))
             {
                 oType = FormController.GetControlType(element.Attributes("Type").First().Value);
-                if ((oType == ControlType.CheckBox || oType == ControlType.CheckBoxList) && !IncludeCheckboxControls)
+                if ((oType == ControlType.CheckBox || oType == ControlType.CheckBoxList) && !includeCheckboxControls)
                 {
-                    //if not includeing checkboxes then skip them
+                    //if not including checkboxes then skip them
                 }
                 else
                 {
-                    iFieldID = element.Attributes("ID").First().Value;
+                    sFieldID = element.Attributes("ID").First().Value;
                     sFieldName = element.Attributes("FieldName").First().Value;
                     if (!(oType == ControlType.Label))
                     {
-                        oListContol.Items.Add(new ListItem(sFieldName, iFieldID));
+                        oListControl.Items.Add(new ListItem(sFieldName, sFieldID));
                     }
                 }
             }
@@ -168,20 +168,20 @@ namespace VelsaLia.FormMaster
                 fp.Close();
                 sCSS = sCSS.Replace("[TEMPLATEPATH]", this.TemplateSourceDirectory);
 
-                var objHTMLG = (System.Web.UI.HtmlControls.HtmlGenericControl)Page.FindControl("StylePlaceholder");
-                if (objHTMLG != null)
+                var stylePlaceholder = (System.Web.UI.HtmlControls.HtmlGenericControl)Page.FindControl("StylePlaceholder");
+                if (stylePlaceholder != null)
                 {
-                    objHTMLG.InnerText = sCSS;
+                    stylePlaceholder.InnerText = sCSS;
                 }
                 else
                 {
-                    var oCCSS = (PlaceHolder)Page.FindControl("ClientDependencyHeadCss");
-                    if (oCCSS != null)
+                    var headCssPlaceholder = (PlaceHolder)Page.FindControl("ClientDependencyHeadCss");
+                    if (headCssPlaceholder != null)
                     {
                         sCSS = String.Format("<style type=\"text/css\">{0}</style>", sCSS);
                         var lc = new LiteralControl();
                         lc.Text = sCSS;
-                        oCCSS.Controls.Add(lc);
+                        headCssPlaceholder.Controls.Add(lc);
                     }
                 }
 
