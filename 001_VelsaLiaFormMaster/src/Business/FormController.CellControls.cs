@@ -66,7 +66,7 @@ namespace VelsaLia.FormMaster.Business
 
                 oOutsideDiv.ID = objFormControlInfo.ID + "div";
 
-                if (_formInfo.CurrentPage.LabelPosition == (int)LabelPosition.Left)
+                if (_formInfo.CurrentPage.LabelPosition == LabelPosition.Left)
                 {
                     ValidatorDivField.Attributes.Add("class", "LANMEMEX_input-left");
                 }
@@ -99,7 +99,7 @@ namespace VelsaLia.FormMaster.Business
                     lbl.AssociatedControlID = objFormControlInfo.ID;
                     lbl.Width = Unit.Pixel(_formSettings.LabelWidth);
                     
-                    if (_formInfo.CurrentPage.LabelPosition == (int)LabelPosition.Left)
+                    if (_formInfo.CurrentPage.LabelPosition == LabelPosition.Left)
                     {
                         lbl.CssClass = string.Format("{0} LANMEMEX_label-left", objFormControlInfo.LabelCssClass);
                     }
@@ -619,7 +619,7 @@ namespace VelsaLia.FormMaster.Business
                                     Int32.TryParse(objFormControlInfo.ButtonImage, out iImage);
 
                                     ImageButton imgButton = (ImageButton)webControl;
-                                    var file = FileManager.Instance.GetFile(iImage) as IFileInfo;
+                                    var file = FileManager.Instance.GetFile(iImage);
                                     if (file != null)
                                         imgButton.ImageUrl = _portalSettings.HomeDirectory + file.Folder + file.FileName;
 
@@ -645,7 +645,7 @@ namespace VelsaLia.FormMaster.Business
                 {
                     foreach (FieldRulesScriptInfo fr in fieldRules)
                     {
-                        frisi = fr as FieldRulesScriptInfo;
+                        frisi = fr;
                         if (frisi != null)
                         {
                             frisi.TargetControlInfos.Add(objFormControlInfo.ID, objFormControlInfo);
@@ -770,7 +770,7 @@ namespace VelsaLia.FormMaster.Business
 
                     foreach (FormControlInfo fci in objFormControlInfo.Validators)
                     {
-                        objFormControlInfoValidator = fci as FormControlInfo;
+                        objFormControlInfoValidator = fci;
 
                         //Create Validator
                         baseValidator = GetFormControl(objFormControlInfoValidator, false) as BaseValidator;
@@ -815,7 +815,7 @@ namespace VelsaLia.FormMaster.Business
 
                         foreach (FieldRulesScriptInfo fr in fieldRules)
                         {
-                            frisi = fr as FieldRulesScriptInfo;
+                            frisi = fr;
                             frisi.TargetValidators.Add(baseValidator);
                         }
                         
@@ -855,7 +855,7 @@ namespace VelsaLia.FormMaster.Business
 
             TableCell tc = new TableCell();
             tc.ID = "tdCapthcaCell_" + oFormInfo.ModuleID.ToString();
-            tc.ColumnSpan = Convert.ToInt32(oFormInfo.CurrentPage.LabelPosition == (int)LabelPosition.Left ? oFormInfo.TableColumns * 2 : oFormInfo.TableColumns);
+            tc.ColumnSpan = oFormInfo.CurrentPage.LabelPosition == LabelPosition.Left ? oFormInfo.TableColumns * 2 : oFormInfo.TableColumns;
             tc.HorizontalAlign = HorizontalAlign.Center;
             tc.Attributes.Add("style", "padding:5px;");
 
@@ -863,7 +863,7 @@ namespace VelsaLia.FormMaster.Business
             captcha.ID = "cpt_FormMaster_" + oFormInfo.ModuleID.ToString();
             captcha.TabIndex = (short)(GetControlCount(oFormInfo) + 1);
             captcha.CaptchaWidth = Unit.Pixel(130);
-            captcha.CaptchaChars = Convert.ToString((oFormInfo.CaptchaCharacters == string.Empty ? DotNetNuke.Services.Localization.Localization.GetString("CaptchaCharaters", SharedResourceFile) : oFormInfo.CaptchaCharacters).ToString());
+            captcha.CaptchaChars = oFormInfo.CaptchaCharacters == string.Empty ? DotNetNuke.Services.Localization.Localization.GetString("CaptchaCharaters", SharedResourceFile) : oFormInfo.CaptchaCharacters;
             captcha.CaptchaHeight = Unit.Pixel(40);
             captcha.Text = DotNetNuke.Services.Localization.Localization.GetString("CaptchaText", SharedResourceFile);
             captcha.CssClass = "Normal";

@@ -696,7 +696,7 @@ namespace VelsaLia.FormMaster.Business
         public int Add(FormInfo objForm)
         {
             int formID = -1;
-            formID = Convert.ToInt32(DataProvider.Instance().AddForm(
+            formID = DataProvider.Instance().AddForm(
                 objForm.PortalID,
                 objForm.ModuleID,
                 objForm.FormName,
@@ -728,7 +728,6 @@ namespace VelsaLia.FormMaster.Business
                 objForm.FormDefinition,
                 objForm.CreatedByID,
                 objForm.ExtTableForEachPage
-                )
                 );
             GetFormInfo();
             return formID;

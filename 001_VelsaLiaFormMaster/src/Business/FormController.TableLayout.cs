@@ -131,7 +131,7 @@ namespace VelsaLia.FormMaster.Business
                             {
                                 for (int u = 0; u <= colSpan - 1; u++)
                                 {
-                                    grid[j + row, (u + col) - 1] = new CellInfo(true, objFormControl, Convert.ToInt32((j + row) + 1), u + col);
+                                    grid[j + row, (u + col) - 1] = new CellInfo(true, objFormControl, (j + row) + 1, u + col);
                                 }
                             }
                         }
@@ -345,7 +345,7 @@ namespace VelsaLia.FormMaster.Business
                         tabCell.VerticalAlign = VerticalAlign.Top;
                         tabCell.RowSpan = currentCell.RowSpan;
                         tabCell.ColumnSpan = currentCell.ColSpan;
-                        if (objFormInfo.CurrentPage.LabelPosition == (int)LabelPositionType.Side)
+                        if (objFormInfo.CurrentPage.LabelPosition == LabelPositionType.Side)
                         {
                             tabcellLabel = new TableCell();
                             tabcellLabel.VerticalAlign = VerticalAlign.Top;
@@ -374,7 +374,7 @@ namespace VelsaLia.FormMaster.Business
 
                             if (currentCell.FormControlInfo.Type == ControlType.Label || currentCell.FormControlInfo.Type == ControlType.SubmitButton)
                             {
-                                if (objFormInfo.CurrentPage.LabelPosition == (int)LabelPositionType.Side)
+                                if (objFormInfo.CurrentPage.LabelPosition == LabelPositionType.Side)
                                 {
                                     if (currentCell.FormControlInfo.HideLabel)
                                     {
@@ -469,14 +469,14 @@ namespace VelsaLia.FormMaster.Business
                 {
                     tabRow = new TableRow();
                     tabCell = new TableCell();
-                    if (objFormInfo.CurrentPage.LabelPosition == (int)LabelPositionType.Side)
+                    if (objFormInfo.CurrentPage.LabelPosition == LabelPositionType.Side)
                     {
-                        tabCell.ColumnSpan = Convert.ToInt32((objFormInfo.CurrentPage.TableColumns * 2) - 1);
+                        tabCell.ColumnSpan = (objFormInfo.CurrentPage.TableColumns * 2) - 1;
                         tabRow.Cells.Add(new TableCell());
                     }
                     else
                     {
-                        tabCell.ColumnSpan = Convert.ToInt32(objFormInfo.CurrentPage.TableColumns);
+                        tabCell.ColumnSpan = objFormInfo.CurrentPage.TableColumns;
                     }
 
                     CheckBox ccMeBox = new CheckBox();
@@ -511,7 +511,7 @@ namespace VelsaLia.FormMaster.Business
 
                                 tabCell = new TableCell();
                                 tabCell.ID = "tdC5SCaptcha";
-                                tabCell.ColumnSpan = Convert.ToInt32(objFormInfo.CurrentPage.LabelPosition == (int)LabelPositionType.Side ? objFormInfo.CurrentPage.TableColumns * 2 : objFormInfo.CurrentPage.TableColumns);
+                                tabCell.ColumnSpan = objFormInfo.CurrentPage.LabelPosition == LabelPositionType.Side ? objFormInfo.CurrentPage.TableColumns * 2 : objFormInfo.CurrentPage.TableColumns;
                                 tabCell.HorizontalAlign = HorizontalAlign.Center;
                                 tabCell.Attributes.Add("style", "padding:5px;display:none;");
                                 tabCell.Attributes.Add("class", "C5SCaptchaCell");
@@ -536,7 +536,7 @@ namespace VelsaLia.FormMaster.Business
 
                                 tabCell = new TableCell();
                                 tabCell.ID = "tdC5SReCaptcha";
-                                tabCell.ColumnSpan = Convert.ToInt32(objFormInfo.CurrentPage.LabelPosition == (int)LabelPositionType.Side ? objFormInfo.CurrentPage.TableColumns * 2 : objFormInfo.CurrentPage.TableColumns);
+                                tabCell.ColumnSpan = objFormInfo.CurrentPage.LabelPosition == LabelPositionType.Side ? objFormInfo.CurrentPage.TableColumns * 2 : objFormInfo.CurrentPage.TableColumns;
                                 tabCell.HorizontalAlign = HorizontalAlign.Center;
 
                                 HtmlGenericControl div = new HtmlGenericControl("div");
@@ -569,7 +569,7 @@ namespace VelsaLia.FormMaster.Business
                 {
                     tabRow = new TableRow();
                     tabCell = new TableCell();
-                    tabCell.ColumnSpan = Convert.ToInt32(objFormInfo.CurrentPage.LabelPosition == (int)LabelPositionType.Side ? objFormInfo.CurrentPage.TableColumns * 2 : objFormInfo.CurrentPage.TableColumns);
+                    tabCell.ColumnSpan = objFormInfo.CurrentPage.LabelPosition == LabelPositionType.Side ? objFormInfo.CurrentPage.TableColumns * 2 : objFormInfo.CurrentPage.TableColumns;
                     tabCell.HorizontalAlign = objSettings.ValidationSummaryHorzAlign;
                     tabCell.VerticalAlign = VerticalAlign.Middle;
                     tabCell.Attributes.Add("style", "padding:5px;");
@@ -612,7 +612,7 @@ namespace VelsaLia.FormMaster.Business
             tabRow.Visible = false;
             tabCell = new TableCell();
             tabCell.ID = "tdDefaultSubmitButton" + this.FormInfo.CurrentPage.PageNum.ToString();
-            tabCell.ColumnSpan = Convert.ToInt32(objFormInfo.CurrentPage.LabelPosition == (int)LabelPositionType.Side ? objFormInfo.CurrentPage.TableColumns * 2 : objFormInfo.CurrentPage.TableColumns);
+            tabCell.ColumnSpan = objFormInfo.CurrentPage.LabelPosition == LabelPositionType.Side ? objFormInfo.CurrentPage.TableColumns * 2 : objFormInfo.CurrentPage.TableColumns;
             tabCell.HorizontalAlign = HorizontalAlign.Center;
             tabCell.Attributes.Add("style", "padding:5px;");
             tabRow.Cells.Add(tabCell);
@@ -623,7 +623,7 @@ namespace VelsaLia.FormMaster.Business
             {
                 tabRow = new TableRow();
                 tabCell = new TableCell();
-                tabCell.ColumnSpan = Convert.ToInt32(objFormInfo.CurrentPage.LabelPosition == (int)LabelPositionType.Side ? objFormInfo.CurrentPage.TableColumns * 2 : objFormInfo.CurrentPage.TableColumns);
+                tabCell.ColumnSpan = objFormInfo.CurrentPage.LabelPosition == LabelPositionType.Side ? objFormInfo.CurrentPage.TableColumns * 2 : objFormInfo.CurrentPage.TableColumns;
                 tabCell.HorizontalAlign = HorizontalAlign.Center;
                 tabCell.VerticalAlign = VerticalAlign.Middle;
                 tabCell.Attributes.Add("style", "padding:5px;");

@@ -139,7 +139,7 @@ namespace VelsaLia.FormMaster.Business {
 
 			DataSet ds = objFormCtl.ExecuteDataSet(objFormCtl.Pages[0].ExtTableConnStr, "EXEC sp_help [" + objFormCtl.Pages[0].ExtTableName + "]");
 			if (ds.Tables.Count == 8) {
-				dt = (DataTable)ds.Tables[7];
+				dt = ds.Tables[7];
 				foreach (DataRow dr in dt.Rows) {
 					strQuery = dr[0].ToString();
 					strQuery = strQuery.Split(':')[0];
@@ -154,7 +154,7 @@ namespace VelsaLia.FormMaster.Business {
 			// pk & fk fields are excluded.
 			foreach (string item in alTableNames) {
 				ds = objFormCtl.ExecuteDataSet(objFormCtl.Pages[0].ExtTableConnStr, "EXEC sp_help [" + item + "]");
-				dt = (DataTable)ds.Tables[1];
+				dt = ds.Tables[1];
 				//Find FormExternalPKName
 				dt.DefaultView.Sort = "Column_name";
 				DataRowView[] oRows = dt.DefaultView.FindRows(objFormCtl.Pages[0].ExtIdentityColumn);
@@ -282,7 +282,7 @@ namespace VelsaLia.FormMaster.Business {
 				// Data Available in Results
 				DataTable dt = null;
 				DataColumn dc = null;
-				dt = (DataTable)dsResults.Tables[0];
+				dt = dsResults.Tables[0];
 				if (dt.Rows.Count > 0) {
 					foreach (DataColumn oColumn in dt.Columns) {
                         dc = oColumn;
@@ -362,13 +362,13 @@ namespace VelsaLia.FormMaster.Business {
         public int Add(FormDataInfo objFormData, SqlTransaction objTransaction = null)
         {
 
-            return Convert.ToInt32(DataProvider.Instance().AddFormData(objFormData.FormID,
+            return DataProvider.Instance().AddFormData(objFormData.FormID,
                                                                     objFormData.PortalID,
                                                                     objFormData.ModuleID,
                                                                     objFormData.FormData,
 																	objFormData.ExtTableRowId,
 																	objFormData.CreatedByID,
-                                                                    objTransaction));
+                                                                    objTransaction);
         }
 
         public void Update(FormDataInfo objFormData, SqlTransaction objTransaction = null)
@@ -438,7 +438,7 @@ namespace VelsaLia.FormMaster.Business {
                 // Determine the FormExtPKName
 				string idFieldName = objFormCtl.Pages[0].ExtIdentityColumn;
                 DataSet ds = objFormCtl.ExecuteDataSet(oPage.ExtTableConnStr, "EXEC sp_help [" + oPage.ExtTableName + "]");
-                DataTable dt = (DataTable)ds.Tables[1];
+                DataTable dt = ds.Tables[1];
                 //Find FormExternalPKName
                 dt.DefaultView.Sort = "Column_name";				
 				DataRowView[] oRows = dt.DefaultView.FindRows(objFormCtl.Pages[0].ExtIdentityColumn);
@@ -581,7 +581,7 @@ namespace VelsaLia.FormMaster.Business {
             FormMappingInfo oMapping = null;
 			for (int i = 0; i <= objFormCtl.Pages.Count - 1; i++) {
 				sb.Remove(0, sb.Length);
-                alMappings = objFormMappingCtl.GetByPage(oformDataInfo.FormID, Convert.ToInt32(objFormCtl.Pages[i].PageNum));
+                alMappings = objFormMappingCtl.GetByPage(oformDataInfo.FormID, objFormCtl.Pages[i].PageNum);
                 IEnumerator mapEnum = alMappings.GetEnumerator();
                 sb.Append("UPDATE [" + objFormCtl.Pages[i].ExtTableName + "] SET " + Environment.NewLine);
                 for (int j = 0; j <= alMappings.Count - 1; j++) {
@@ -1050,7 +1050,7 @@ namespace VelsaLia.FormMaster.Business {
 					
 					formControlInfo = objFormCtl.GetFormControlArray(xPageData);
 					string emailSendToControl = null;
-					if (objFormCtl.FormInfo.EmailSendAction == (byte)FormInfo.EmailActionNone.UseForm) {
+					if (objFormCtl.FormInfo.EmailSendAction == FormInfo.EmailActionNone.UseForm) {
 						emailSendToControl = objFormCtl.FormInfo.EmailSendToControl;
 					}
 
@@ -1418,7 +1418,7 @@ namespace VelsaLia.FormMaster.Business {
             XElement xSubmittedBy = null;
             XElement objFormResults = null;
 
-            objFormResults = (XElement)objResultsXmlDoc.Element("FormResults");
+            objFormResults = objResultsXmlDoc.Element("FormResults");
             if (objFormResults != null) {
                 if (portalId >= 0) {
                     string strPostedBy = "Unauthenticated User ";

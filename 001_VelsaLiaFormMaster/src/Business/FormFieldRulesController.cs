@@ -31,7 +31,7 @@ namespace VelsaLia.FormMaster.Business
 
 			public int Add(FormFieldRulesInfo objFormFieldRules)
 			{
-				return Convert.ToInt32(DataProvider.Instance().AddFormFieldRules(objFormFieldRules.FormID,objFormFieldRules.SourceField,objFormFieldRules.SourceFieldName,objFormFieldRules.ContainsValue,objFormFieldRules.FieldType,objFormFieldRules.FormFields)); 
+				return DataProvider.Instance().AddFormFieldRules(objFormFieldRules.FormID,objFormFieldRules.SourceField,objFormFieldRules.SourceFieldName,objFormFieldRules.ContainsValue,objFormFieldRules.FieldType,objFormFieldRules.FormFields); 
 			}
 
             public List<FormFieldRulesInfo> GetSourceFields(int formID)
