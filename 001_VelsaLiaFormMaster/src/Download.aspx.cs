@@ -72,7 +72,6 @@ namespace VelsaLia.FormMaster {
             pnlNotAuth.Visible = false;
 
             DotNetNuke.Entities.Users.UserInfo Cuser = null;
-            DotNetNuke.Entities.Users.UserController cuserController = new DotNetNuke.Entities.Users.UserController();
 
             if (Context.User.Identity.IsAuthenticated) {
                 

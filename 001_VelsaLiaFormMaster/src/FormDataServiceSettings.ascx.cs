@@ -62,7 +62,6 @@ namespace VelsaLia.FormMaster
 		{
 			try 
 			{
-                DotNetNuke.Entities.Users.UserController objUserCntrl = new DotNetNuke.Entities.Users.UserController();
                 DotNetNuke.Entities.Users.UserInfo currUserInfo = DotNetNuke.Entities.Users.UserController.GetCurrentUserInfo();
                 if (!currUserInfo.IsSuperUser && !DotNetNuke.Security.PortalSecurity.IsInRole("Administrators")) { Response.Redirect("~/Default.aspx"); }
 

@@ -89,7 +89,6 @@ namespace VelsaLia.FormMaster
             this.ModuleConfiguration.ModuleTitle = Localization.GetString("ControlTitle_edit", LocalResourceFile);
             try
             {
-                UserController objUserController = new UserController();
                 UserInfo objUserInfo = UserController.GetCurrentUserInfo();
 
                 //Dispatcher needs to make sure module had an exceeded domain warning

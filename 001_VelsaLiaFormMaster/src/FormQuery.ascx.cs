@@ -61,7 +61,6 @@ namespace VelsaLia.FormMaster
         {
             try
             {
-                DotNetNuke.Entities.Users.UserController objUsrCtl = new DotNetNuke.Entities.Users.UserController();
                 DotNetNuke.Entities.Users.UserInfo objUsrInfo = DotNetNuke.Entities.Users.UserController.GetCurrentUserInfo();
 
                 if (objUsrInfo.IsSuperUser == false && DotNetNuke.Security.PortalSecurity.IsInRole("Administrators") == false)

@@ -98,7 +98,6 @@ namespace VelsaLia.FormMaster
                 ModuleController objModule = new ModuleController();
                 modInfo = objModule.GetModule(LoaderCtl.ModuleId);
 
-                UserController uc = new UserController();
                 UserInfo userInfo = UserController.GetCurrentUserInfo();
 
                 if (!userInfo.IsSuperUser && (!PortalSecurity.IsInRole("Administrators")))
