@@ -821,7 +821,7 @@ namespace VelsaLia.FormMaster
             }
             else
             {
-                var lastRowPos = Convert.ToInt32(dgListItems.Controls[0].Controls.Count - 1);
+                var lastRowPos = dgListItems.Controls[0].Controls.Count - 1;
 
                 FormControlInfo oFormControl = objFormCtl.GetFormControlInfo(this.lstCascadeParent.SelectedValue);
                 var ddl = (DropDownList)dgListItems.Controls[0].Controls[lastRowPos].FindControl("lstNewCategory");

@@ -649,7 +649,7 @@ namespace VelsaLia.FormMaster
                                     }
                                     else
                                     {
-                                        tcL.HorizontalAlign = (System.Web.UI.WebControls.HorizontalAlign)objCell.FormControlInfo.ControlAlign;
+                                        tcL.HorizontalAlign = objCell.FormControlInfo.ControlAlign;
                                     }
                                 }
                                 else
@@ -660,7 +660,7 @@ namespace VelsaLia.FormMaster
                                     }
                                     else
                                     {
-                                        tcL.HorizontalAlign = (System.Web.UI.WebControls.HorizontalAlign)objCell.FormControlInfo.LabelAlign;
+                                        tcL.HorizontalAlign = objCell.FormControlInfo.LabelAlign;
                                     }
                                 }
                                 
@@ -672,7 +672,7 @@ namespace VelsaLia.FormMaster
                             }
                             else
                             {
-                                tcR.HorizontalAlign = (System.Web.UI.WebControls.HorizontalAlign)objCell.FormControlInfo.ControlAlign;
+                                tcR.HorizontalAlign = objCell.FormControlInfo.ControlAlign;
                             }
                         }
                           
@@ -713,7 +713,7 @@ namespace VelsaLia.FormMaster
                 {
                     //Allow for Left/Right to have two cells for buttons
                     
-                    tcL.ColumnSpan = Convert.ToInt32((objFormInfo.CurrentPage.TableColumns + 1) * 2) - 1;
+                    tcL.ColumnSpan = (objFormInfo.CurrentPage.TableColumns + 1) * 2 - 1;
 
                     TableCell c2 = new TableCell();
                     
@@ -743,7 +743,7 @@ namespace VelsaLia.FormMaster
                 if (objFormInfo.CurrentPage.LabelPosition == 2)
                 {
                     //Allow for Left/Right to have two cells for buttons
-                    tcL.ColumnSpan = Convert.ToInt32((objFormInfo.CurrentPage.TableColumns + 1) * 2);
+                    tcL.ColumnSpan = (objFormInfo.CurrentPage.TableColumns + 1) * 2;
                 }
                 else
                 {
@@ -774,7 +774,7 @@ namespace VelsaLia.FormMaster
                 if (objFormInfo.CurrentPage.LabelPosition == 2)
                 {
                     //Allow for Left/Right to have two cells for notes
-                    tcL.ColumnSpan = Convert.ToInt32((objFormInfo.CurrentPage.TableColumns + 1) * 2);
+                    tcL.ColumnSpan = (objFormInfo.CurrentPage.TableColumns + 1) * 2;
                 }
                 else
                 {

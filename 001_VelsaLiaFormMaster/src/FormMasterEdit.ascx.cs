@@ -294,8 +294,8 @@ namespace VelsaLia.FormMaster
                 }
                 if(Utility.SessionItemExists("PreviewMode") && Request.Form["__EVENTTARGET"] != lstMode.UniqueID)
                 {
-                    _previewMode = Convert.ToBoolean(Utility.GetSessionItem<bool>("PreviewMode"));
-                    lstMode.SelectedIndex = Convert.ToInt32(_previewMode ? 0 : 1);
+                    _previewMode = Utility.GetSessionItem<bool>("PreviewMode");
+                    lstMode.SelectedIndex = _previewMode ? 0 : 1;
                 }
                 if (_previewMode)
                 {
@@ -568,8 +568,8 @@ namespace VelsaLia.FormMaster
 
             //Check if we should reload the page
             bool reloadPage = false;
-            if ((Convert.ToInt32(objFormInfo.CurrentPage.TableColumns)
-                    * Convert.ToInt32(objFormInfo.CurrentPage.TableRows)) > 500)
+            if ((objFormInfo.CurrentPage.TableColumns
+                    * objFormInfo.CurrentPage.TableRows) > 500)
             {
                 reloadPage = true;
             }
@@ -598,8 +598,8 @@ namespace VelsaLia.FormMaster
 
             //Check if we should reload the page
             bool reloadPage = false;
-            if ((Convert.ToInt32(objFormInfo.CurrentPage.TableColumns)
-                    * Convert.ToInt32(objFormInfo.CurrentPage.TableRows)) > 500)
+            if ((objFormInfo.CurrentPage.TableColumns
+                    * objFormInfo.CurrentPage.TableRows) > 500)
             {
                 reloadPage = true;
             }
