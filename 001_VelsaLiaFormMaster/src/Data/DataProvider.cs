@@ -39,7 +39,7 @@ namespace VelsaLia.FormMaster.Data
         public abstract IDataReader ListForm();
         public abstract int AddForm(int portalID, int moduleID, string formName, byte emailFromAction, string fromAddress, string emailSendFromControl, string bccAddress, byte emailSendAction, string emailSendTo, string emailSendToControl, bool saveData, byte tableColumns, byte tableRows, string tableClass, byte labelPosition, bool showCcMe, string emailCcMeControl, string connectionString, string formQuery, bool useCaptcha, string captchaCharacters, bool useExtTable, string ExtIdentityColumn, string extTableConnStr, string extTableName, byte replyToAction, string replyTo, string replyToControl, string formDefinition, int createdByID, bool ExtTableForEachPage);
         public abstract void UpdateForm(int moduleID, string formName, byte emailFromAction, string fromAddress, string emailSendFromControl, string bccAddress, byte emailSendAction, string emailSendTo, string emailSendToControl, bool saveData, byte tableColumns, byte tableRows, string tableClass, byte labelPosition, bool showCcMe, string emailCcMeControl, string connectionString, string formQuery, bool useCaptcha, string captchaCharacters, bool useExtTable, string ExtIdentityColumn, string extTableConnStr, string extTableName, byte replyToAction, string replyTo, string replyToControl, string formDefinition, int lastModifiedByID, bool ExtTableForEachPage);
-        public abstract void DeleteForm(int moduleID);
+        public abstract void DeleteForm(int formID);
         public abstract void UpdateFormDefinition(int moduleId, string formDefinition, int lastModifiedById);
         public abstract bool HasUserPosted(int moduleId, int userId);
 
