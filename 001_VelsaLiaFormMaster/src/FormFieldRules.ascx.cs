@@ -18,7 +18,7 @@ namespace VelsaLia.FormMaster
         {
         }
         private System.Object designerPlaceholderDeclaration;
-        private DotNetNuke.Entities.Modules.PortalModuleBase _loaderCtl = default(DotNetNuke.Entities.Modules.PortalModuleBase);
+        private DotNetNuke.Entities.Modules.PortalModuleBase _loaderCtl = null;
         private FormSettings objFormSettings;
         private string strOperationSuccess;
         private string strInvalidQuery;

@@ -154,7 +154,7 @@ namespace VelsaLia.FormMaster
                 if (lblFormDataId.Text == "0" || lblFormDataId.Text == string.Empty)
                 {
                     cmdDelete.CausesValidation = false;
-                    cmdDelete.Attributes.Add("onclick", "javascript:return confirm('" + Localization.GetString(("DeleteDataMessage"), this.LocalResourceFile) + "');");
+                    cmdDelete.Attributes.Add("onclick", "javascript:return confirm('" + Localization.GetString("DeleteDataMessage", this.LocalResourceFile) + "');");
                 }
                 else
                 {

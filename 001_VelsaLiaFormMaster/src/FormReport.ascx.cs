@@ -415,7 +415,7 @@ namespace VelsaLia.FormMaster
                 case ExportType.Csv:
                     if (this.IsTab)
                     {
-                        e.ExportOutput = e.ExportOutput.Replace("\x022", "");
+                        e.ExportOutput = e.ExportOutput.Replace("\"", "");
                         this.IsTab = false;
                     }
                     break;

@@ -240,7 +240,7 @@ namespace VelsaLia.FormMaster
             cblUserRoles.DataSource = objRoles.GetPortalRoles(PortalId);
             cblUserRoles.DataBind();
 
-            for (int i = (cblUserRoles.Items.Count - 1); i >= 0; i += -1)
+            for (int i = cblUserRoles.Items.Count - 1; i >= 0; i--)
             {
                 if (cblUserRoles.Items[i].Value == "0" || cblUserRoles.Items[i].Value == "1")
                 {
