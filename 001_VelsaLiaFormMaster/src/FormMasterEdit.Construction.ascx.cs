@@ -501,7 +501,7 @@ namespace VelsaLia.FormMaster
                 tcL.HorizontalAlign = HorizontalAlign.Center;
                 tcL.VerticalAlign = VerticalAlign.Middle;
                 tcL.CssClass = "RowColMgrOFF";
-                if (objFormInfo.CurrentPage.LabelPosition == 2)
+                if (objFormInfo.CurrentPage.LabelPosition == LabelPosition.Side)
                 {
                     //Allow for Left/Right to have two cells for header labels
                     tcL.ColumnSpan = 2;
@@ -605,7 +605,7 @@ namespace VelsaLia.FormMaster
                         tcR.RowSpan = objCell.RowSpan;
                         tcR.ColumnSpan = objCell.ColSpan;
 
-                        if(objFormInfo.CurrentPage.LabelPosition == 2)
+                        if(objFormInfo.CurrentPage.LabelPosition == LabelPosition.Side)
                         {
                             //Allow for Left/Right to have two cells for table
                             tcL = new TableCell();
@@ -624,7 +624,7 @@ namespace VelsaLia.FormMaster
                         {
                             if(objCell.FormControlInfo.Type == ControlType.Label || objCell.FormControlInfo.Type == ControlType.SubmitButton)
                             {
-                                if (objFormInfo.CurrentPage.LabelPosition == 2)
+                                if (objFormInfo.CurrentPage.LabelPosition == LabelPosition.Side)
                                 {
                                     if(objCell.FormControlInfo.HideLabel)
                                     {
@@ -709,7 +709,7 @@ namespace VelsaLia.FormMaster
                 tr = new TableRow();
                 tcL = new TableCell();
 
-                if (objFormInfo.CurrentPage.LabelPosition == 2)
+                if (objFormInfo.CurrentPage.LabelPosition == LabelPosition.Side)
                 {
                     //Allow for Left/Right to have two cells for buttons
                     
@@ -740,7 +740,7 @@ namespace VelsaLia.FormMaster
                 tr = new TableRow();
                 tcL = new TableCell();
 
-                if (objFormInfo.CurrentPage.LabelPosition == 2)
+                if (objFormInfo.CurrentPage.LabelPosition == LabelPosition.Side)
                 {
                     //Allow for Left/Right to have two cells for buttons
                     tcL.ColumnSpan = (objFormInfo.CurrentPage.TableColumns + 1) * 2;
@@ -771,7 +771,7 @@ namespace VelsaLia.FormMaster
                 tr = new TableRow();
                 tcL = new TableCell();
                 
-                if (objFormInfo.CurrentPage.LabelPosition == 2)
+                if (objFormInfo.CurrentPage.LabelPosition == LabelPosition.Side)
                 {
                     //Allow for Left/Right to have two cells for notes
                     tcL.ColumnSpan = (objFormInfo.CurrentPage.TableColumns + 1) * 2;
