@@ -28,7 +28,6 @@ namespace VelsaLia.FormMaster.Business
         public FormController(int moduleId)
         {
             _sharedResourceFile = Utility.GetSharedResourceFile();
-            Guid CorrelationID = Guid.NewGuid();
             _moduleId = moduleId;
             _disabledValidators = new List<BaseValidator>();
             _buttons = new List<WebControl>();
@@ -210,9 +209,8 @@ namespace VelsaLia.FormMaster.Business
                                 // handle Required field-validator deserialize problem
                                 IEnumerable<XElement> valFields = ctl.Elements("Validators").Elements("Control");
 
-                                foreach (XElement vld in valFields)
+                                foreach (XElement vldElm in valFields)
                                 {
-                                    XElement vldElm = vld;
                                     if (vldElm.Attributes("Type").First().Value == "RequiredFieldValidator")
                                     {
                                         ctl.SetAttributeValue("Required", "true");
@@ -221,8 +219,7 @@ namespace VelsaLia.FormMaster.Business
                                     // handle capital/lower case booleans
                                     foreach (XAttribute att2 in vldElm.Attributes())
                                     {
-                                        XAttribute a = att2;
-                                        att = a;
+                                        att = att2;
                                         if (att.Value.ToLower() == "true")
                                         {
                                             att.Value = "true";
@@ -247,13 +244,11 @@ namespace VelsaLia.FormMaster.Business
                             case "ListItems":
                                 //handle true/false booleans
                                 IEnumerable<XElement> listItems = ctl.Elements().Descendants("ListItem").ToList();
-                                foreach (XElement li in listItems)
+                                foreach (XElement liElm in listItems)
                                 {
-                                    XElement liElm = li;
                                     foreach (XAttribute att2 in liElm.Attributes())
                                     {
-                                        XAttribute a = att2;
-                                        att = a;
+                                        att = att2;
                                         if (att.Value.ToLower() == "true")
                                         {
                                             att.Value = "true";
@@ -603,16 +598,14 @@ namespace VelsaLia.FormMaster.Business
 
         private void FillListItems(ListControl control, FormControlInfo oFormControlInfo)
         {
-            FMListItem ListItemInfo = null;
             if (oFormControlInfo.ListItems != null)
             {
                 if (oFormControlInfo.IsChildList)
                 {
                     control.Items.Add(new ListItem(oFormControlInfo.PromptText, "0"));
                 }
-                foreach (FMListItem ListItemInfo_loopVariable in oFormControlInfo.ListItems)
+                foreach (FMListItem ListItemInfo in oFormControlInfo.ListItems)
                 {
-                    ListItemInfo = ListItemInfo_loopVariable;
                     if (oFormControlInfo.EncryptField)
                     {
                         if (ListItemInfo.Value != "0")
@@ -632,7 +625,6 @@ namespace VelsaLia.FormMaster.Business
         public string GetAutoFillValue(FormControlInfo objFormControlInfo)
         {
             string strValue = string.Empty;
-            UserController objUserController = new UserController();
             UserInfo objUserInfo = null;
             objUserInfo = UserController.GetCurrentUserInfo();
 

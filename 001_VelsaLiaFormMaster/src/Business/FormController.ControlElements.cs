@@ -145,25 +145,22 @@ namespace VelsaLia.FormMaster.Business
             #region Field Rules
             public List<FieldRulesScriptInfo> GetAllFieldRuleScriptInfoByTarget(string targetId)
             {
-                FieldRulesScriptInfo tmpRule = null;
                 List<FieldRulesScriptInfo> newList = new List<FieldRulesScriptInfo>();
 
                 foreach (FieldRulesScriptInfo rule in _fieldRules)
                 {
-                    tmpRule = rule;
-                    if (tmpRule.SourceField.FormFields.Contains(targetId)) { newList.Add(tmpRule); }
+                    if (rule.SourceField.FormFields.Contains(targetId)) { newList.Add(rule); }
                 }
 
                 return newList;
             }
             public FormFieldRulesInfo GetSourceFieldByTarget(string targetId)
             {
-                FormFieldRulesInfo objRules = null;
                 foreach (FieldRulesScriptInfo rule in _fieldRules)
                 {
                     if (rule.SourceField.FormFields.Contains(targetId)) { return rule.SourceField; }
                 }
-                return objRules;
+                return null;
             }
             #endregion
             #region Dynamic Controls
@@ -332,25 +329,21 @@ namespace VelsaLia.FormMaster.Business
             ///<summary>Returns the element with the row, col provided.</summary>
             public XElement GetControlElement(XDocument xDoc, string row, string col)
             {
-                XElement xControl = null;
                 //get our control element row=tableRow & col=tableColumn values
                 var query = from c in xDoc.Root.Elements("Controls").Elements("Control")
                             where c.Attributes("TableRow").First().Value == row
                                 && c.Attributes("TableCol").First().Value == col
                             select c;
-                xControl = query.FirstOrDefault();
-                return xControl;
+                return query.FirstOrDefault();
             }
             ///<summary>Returns the element with the ctrlId provided.</summary>
             public XElement GetControlElement(XDocument xDoc, string controlId)
             {
-                XElement xControl = null;
                 //get our control element by its ID value
                 var query = from c in xDoc.Root.Elements("Controls").Elements("Control")
                             where c.Attributes("ID").First().Value == controlId
                             select c;
-                xControl = query.FirstOrDefault();
-                return xControl;
+                return query.FirstOrDefault();
             }
 
         #endregion
@@ -358,13 +351,11 @@ namespace VelsaLia.FormMaster.Business
             ///<summary>Returns the validator element with the type provided.</summary>
             public XElement GetValidatorControlElement(XElement xControl, ControlType type)
             {
-                XElement xValidatorControl = null;
                 //get our validator element by its Type value
                 var query = from c in xControl.Elements("Validators").Elements("Control")
                             where c.Attributes("Type").First().Value == type.ToString()
                             select c;
-                xValidatorControl = query.FirstOrDefault();
-                return xValidatorControl;
+                return query.FirstOrDefault();
             }
         #endregion
         #region Misc Methods
@@ -418,9 +409,8 @@ namespace VelsaLia.FormMaster.Business
                                     // but that's not important anymore...so take that
                                     // through the morphing...
                                     var validators = ctrlElement.Elements("Validators").Elements("Control");
-                                    foreach (var item in validators)
+                                    foreach (var e in validators)
                                     {
-                                        XElement e = item;
                                         if (e.Attributes("Type").First().Value == ControlType.RequiredFieldValidator.ToString())
                                         {
                                             //make sure the Required property is set...
@@ -428,8 +418,7 @@ namespace VelsaLia.FormMaster.Business
                                         }
                                         foreach (var attrib in e.Attributes())
                                         {
-                                            XAttribute x = attrib;
-                                            xAttribute = x;
+                                            xAttribute = attrib;
                                             if (xAttribute.Value.ToLower() == "true")
                                             {
                                                 xAttribute.Value = "true";
@@ -448,13 +437,11 @@ namespace VelsaLia.FormMaster.Business
                                     break;
                                 case "ListItems":
                                     var listItems = ctrlElement.Elements().Descendants("ListItem").ToList();
-                                    foreach (var item in listItems)
+                                    foreach (var e in listItems)
                                     {
-                                        XElement e = item;
                                         foreach (var attrib in e.Attributes())
                                         {
-                                            XAttribute x = attrib;
-                                            xAttribute = x;
+                                            xAttribute = attrib;
                                             if (xAttribute.Value.ToLower() == "true")
                                             {
                                                 xAttribute.Value = "true";

@@ -36,7 +36,6 @@ using Microsoft.VisualBasic.CompilerServices;
 using DotNetNuke.Framework.Providers;
 using DotNetNuke.Services.FileSystem;
 using FormInfo = VelsaLia.FormMaster.Business.FormInfo;
-using subinfo = DotNetNuke.Entities.Users.UserInfo;
 using DotNetNuke.Services.Social.Notifications;
 using DotNetNuke.Entities.Tabs;
 
@@ -359,7 +358,6 @@ namespace VelsaLia.FormMaster.Business
 		public void GeneratePageScripts(Control phForm, bool isEditMode = false, bool ajaxEnabled = false)
 		{
 			string jsCasc = string.Empty;
-			string strScript = null;
 			StringBuilder jsBlock = new StringBuilder();
 			string strfile = null;
 
@@ -449,8 +447,7 @@ namespace VelsaLia.FormMaster.Business
 
 			//Always add Declarations first
 			foreach (string strItem in _pageScripts["Declarations"]) {
-				strScript = strItem;
-				jsBlock.Append(strScript);
+				jsBlock.Append(strItem);
 			}
 
 			//Check to see if any functions or page load scripts are needed first
@@ -470,15 +467,13 @@ namespace VelsaLia.FormMaster.Business
 
 			//Then add function blocks
 			foreach (string strItem in _pageScripts["Functions"]) {
-				strScript = strItem;
-				jsBlock.Append(strScript);
+				jsBlock.Append(strItem);
 			}
 
 			if (_pageScripts["DocReady"].Count() > 0) {
 				jsBlock.Append(Environment.NewLine + "jQuery(document).ready(function () {" + Environment.NewLine);
 				foreach (string strItem in _pageScripts["DocReady"]) {
-					strScript = strItem;
-					jsBlock.Append(strScript);
+					jsBlock.Append(strItem);
 				}
 				jsBlock.Append("});" + Environment.NewLine);
 			}
@@ -486,12 +481,10 @@ namespace VelsaLia.FormMaster.Business
 			if (_pageScripts["PageLoad"].Count() > 0 && ajaxEnabled == true) {
 				jsBlock.Append(Environment.NewLine + Environment.NewLine + "function pageLoad() {" + Environment.NewLine);
 				foreach (string strItem in _pageScripts["PageLoad"]) {
-					strScript = strItem;
-					jsBlock.Append(strScript);
+					jsBlock.Append(strItem);
 				}
 				foreach (string strItem in _pageScripts["PageLoadEnd"]) {
-					strScript = strItem;
-					jsBlock.Append(strScript);
+					jsBlock.Append(strItem);
 				}
 				jsBlock.Append(Environment.NewLine + "}" + Environment.NewLine);
 			}

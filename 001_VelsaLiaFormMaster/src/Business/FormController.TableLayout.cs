@@ -34,8 +34,7 @@ namespace VelsaLia.FormMaster.Business
             script.Append("<script type=\"text/javascript\">" + System.Environment.NewLine);
             script.Append("\tSys.Application.add_load(function() {" + System.Environment.NewLine);
 
-            string newscript = string.Format("\t$('#{0}').calx();{1}", phForm.ClientID, System.Environment.NewLine);
-            script.Append(newscript);
+            script.Append(string.Format("\t$('#{0}').calx();{1}", phForm.ClientID, System.Environment.NewLine));
 
             script.Append("});" + System.Environment.NewLine);
             script.Append("</script>" + System.Environment.NewLine);

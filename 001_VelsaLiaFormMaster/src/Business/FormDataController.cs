@@ -281,11 +281,9 @@ namespace VelsaLia.FormMaster.Business {
 			if (dsResults.Tables.Count > 0) {
 				// Data Available in Results
 				DataTable dt = null;
-				DataColumn dc = null;
 				dt = dsResults.Tables[0];
 				if (dt.Rows.Count > 0) {
-					foreach (DataColumn oColumn in dt.Columns) {
-                        dc = oColumn;
+					foreach (DataColumn dc in dt.Columns) {
                         if (dc.ColumnName == "Submitted_By") {
                             string strSubmittedBy = Localization.GetString("SubmittedBy", _sharedResourceFile);
                             if (strSubmittedBy == string.Empty) {
@@ -582,7 +580,6 @@ namespace VelsaLia.FormMaster.Business {
 			for (int i = 0; i <= objFormCtl.Pages.Count - 1; i++) {
 				sb.Remove(0, sb.Length);
                 alMappings = objFormMappingCtl.GetByPage(oformDataInfo.FormID, objFormCtl.Pages[i].PageNum);
-                IEnumerator mapEnum = alMappings.GetEnumerator();
                 sb.Append("UPDATE [" + objFormCtl.Pages[i].ExtTableName + "] SET " + Environment.NewLine);
                 for (int j = 0; j <= alMappings.Count - 1; j++) {
                     oMapping = alMappings[j];
@@ -707,7 +704,7 @@ namespace VelsaLia.FormMaster.Business {
 
                 fdInfo.FormData = "<FormResults/>";
                 try {
-                    int newFormDataID = fdCtl.Add(fdInfo);
+                    fdCtl.Add(fdInfo);
                     oRetVal.SuccessRows += 1;
                 }
                 catch (Exception ex) {
@@ -788,13 +785,11 @@ namespace VelsaLia.FormMaster.Business {
                     List<FormFileDataInfo> tmpFiles = fileCtl.GetByFormData(formDataID);
                     foreach (FormFileDataInfo item in tmpFiles)
                     {
-                        FormFileDataInfo tmpfile = item;
-                        fileList.Add(tmpfile);
+                        fileList.Add(item);
                     }
                 }
-                foreach (FormFileDataInfo item in fileList)
+                foreach (FormFileDataInfo file in fileList)
                 {
-                    FormFileDataInfo file = item;
                     fileCtl.Delete(file.FileDataId, objTransaction);
                 }
                 if (oFormInfo.UseExtTable)
@@ -803,9 +798,8 @@ namespace VelsaLia.FormMaster.Business {
                 }
                 DataProvider.Instance().DeleteFormDataRange(moduleId, dtStart, dtEnd, objTransaction);
                 objTransaction.Commit();
-                foreach (FormFileDataInfo item in fileList)
+                foreach (FormFileDataInfo file in fileList)
                 {
-                    FormFileDataInfo file = item;
                     if (File.Exists(HttpContext.Current.Server.MapPath(file.FullFilePath)))
                     {
                         File.Delete(HttpContext.Current.Server.MapPath(file.FullFilePath));
@@ -1153,11 +1147,9 @@ namespace VelsaLia.FormMaster.Business {
 										string[] strListParams = null;
 										string strListValue = null;
                                         C5CheckBoxList objCheckBoxList = oControl as C5CheckBoxList;                                        
-										ListItem ctrl = null;
 										XElement oAnsNode = null;
 										Regex objParamRegEx = new Regex(@"\[#\]");
-										foreach (ListItem cblControl in objCheckBoxList.Items) {
-											ctrl = cblControl;
+										foreach (ListItem ctrl in objCheckBoxList.Items) {
 											strListValue = string.Empty;
 											if (ctrl.Selected) {
 												if (oFormControlInfo.ListItemToSave == FormController.ListItemToSave.Text) {
@@ -1184,9 +1176,7 @@ namespace VelsaLia.FormMaster.Business {
 										break;
 									case ControlType.ListBox:
 										ListBox objListBox = (ListBox)oControl;
-										ListItem lbControl = null;
-										foreach (ListItem lstControl in objListBox.Items) {
-											lbControl = lstControl;
+										foreach (ListItem lbControl in objListBox.Items) {
 											if (lbControl.Selected) {
 												if (oFormControlInfo.ListItemToSave == FormController.ListItemToSave.Text) {
 													strValue = Utility.CleanInput(lbControl.Text, oFormControlInfo.AllowMarkup);

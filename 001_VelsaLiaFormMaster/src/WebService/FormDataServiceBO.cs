@@ -101,16 +101,14 @@ namespace VelsaLia.FormMaster.WebService
             if(dsDataResult.Tables.Count > 0)
             {
                 DataTable dt = null;
-                DataColumn column = null;
                 string strNewColName;
 
                 dt = dsDataResult.Tables[0];
 
                 if (dt.Rows.Count > 0)
                 {
-                    foreach (DataColumn column_loopVariable in dt.Columns)
+                    foreach (DataColumn column in dt.Columns)
                     {
-                        column = column_loopVariable;
                         if (column.ColumnName == "Submitted_By")
                         {
                             strNewColName = "SubmittedBy";
