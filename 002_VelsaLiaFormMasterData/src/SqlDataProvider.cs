@@ -697,7 +697,7 @@ namespace VelsaLia.FormMaster.Data
             else
             {
                 // code for SQL
-                var reader = (SqlDataReader)SqlHelper.ExecuteReader(connString, CommandType.Text, query);
+                var reader = SqlHelper.ExecuteReader(connString, CommandType.Text, query);
                 if (reader != null)
                 {
                     result = Globals.ConvertDataReaderToDataTable(reader);
