@@ -25,7 +25,7 @@ namespace VelsaLia.FormMaster
         /// <summary>
         /// Handles the work done during the process of moving a column
         /// </summary>
-        /// <param name="loc">Referenced Controol Loaction</param>
+        /// <param name="loc">Referenced control location</param>
         private void ColumnMgr(ControlLocation loc)
         {
             XElement oControl;
@@ -36,12 +36,12 @@ namespace VelsaLia.FormMaster
             short counter;
             int iRowLoc = 0;
             int iColLoc = 0;
-            var oFormDetails = new ControlLocation();
+            var oNewLoc = new ControlLocation();
 
             tAry = objFormCtl.GetTableMatrix(objFormInfo, objFormInfo.CurrentPage.PageNum);
 
             //convenient place to set this.
-            oFormDetails.Page = objFormInfo.CurrentPage.PageNum;
+            oNewLoc.Page = objFormInfo.CurrentPage.PageNum;
 
             if (rdoInsert.Checked)
             {
@@ -56,7 +56,7 @@ namespace VelsaLia.FormMaster
                     for (int j = 1; j <= objFormInfo.CurrentPage.TableRows; j++)
                     {
 
-                        oFormDetails.Row = j;
+                        oNewLoc.Row = j;
 
                         iRowLoc = j;
 
@@ -70,8 +70,8 @@ namespace VelsaLia.FormMaster
                                 oNode.Value = (i + iPosMove).ToString();
 
                                 //update details on validators.
-                                oFormDetails.Col = int.Parse(oNode.Value);
-                                objFormCtl.SetValidatorControlsPosition(oControl, oFormDetails);
+                                oNewLoc.Col = int.Parse(oNode.Value);
+                                objFormCtl.SetValidatorControlsPosition(oControl, oNewLoc);
                             }
                         }
 
@@ -91,7 +91,7 @@ namespace VelsaLia.FormMaster
                     for (int j = 1; j <= objFormInfo.CurrentPage.TableRows; j++)
                     {
 
-                        oFormDetails.Row = j;
+                        oNewLoc.Row = j;
 
                         iRowLoc = j;
 
@@ -104,8 +104,8 @@ namespace VelsaLia.FormMaster
                             {
                                 oNode.Value = (i + iPosMove).ToString();
                                 //update details on validators.
-                                oFormDetails.Col = int.Parse(oNode.Value);
-                                objFormCtl.SetValidatorControlsPosition(oControl, oFormDetails);
+                                oNewLoc.Col = int.Parse(oNode.Value);
+                                objFormCtl.SetValidatorControlsPosition(oControl, oNewLoc);
                             }
                         }
 
@@ -124,7 +124,7 @@ namespace VelsaLia.FormMaster
         /// <summary>
         /// Handles the work done during the process of moving a row
         /// </summary>
-        /// <param name="loc">Referenced Controol Loaction</param>
+        /// <param name="loc">Referenced control location</param>
         private void RowManager(ControlLocation loc)
         {
             XElement oControl;
@@ -135,12 +135,12 @@ namespace VelsaLia.FormMaster
             short counter;
             int iRowLoc = 0;
             int iColLoc = 0;
-            var oFormDetails = new ControlLocation();
+            var oNewLoc = new ControlLocation();
 
             tAry = objFormCtl.GetTableMatrix(objFormInfo, objFormInfo.CurrentPage.PageNum);
 
             //convenient place to set this.
-            oFormDetails.Page = objFormInfo.CurrentPage.PageNum;
+            oNewLoc.Page = objFormInfo.CurrentPage.PageNum;
 
             if (rdoInsert.Checked)
             {
@@ -154,7 +154,7 @@ namespace VelsaLia.FormMaster
                     iRowLoc = i;
                     for (int j = 1; j <= objFormInfo.CurrentPage.TableColumns; j++)
                     {
-                        oFormDetails.Col = j;
+                        oNewLoc.Col = j;
 
                         iColLoc = j;
 
@@ -168,8 +168,8 @@ namespace VelsaLia.FormMaster
                                 oNode.Value = (i + iPosMove).ToString();
 
                                 //update details on validators.
-                                oFormDetails.Row = int.Parse(oNode.Value);
-                                objFormCtl.SetValidatorControlsPosition(oControl, oFormDetails);
+                                oNewLoc.Row = int.Parse(oNode.Value);
+                                objFormCtl.SetValidatorControlsPosition(oControl, oNewLoc);
                             }
                         }
 
@@ -188,7 +188,7 @@ namespace VelsaLia.FormMaster
                     iRowLoc = i;
                     for (int j = 1; j <= objFormInfo.CurrentPage.TableColumns; j++)
                     {
-                        oFormDetails.Col = j;
+                        oNewLoc.Col = j;
 
                         iColLoc = j;
 
@@ -201,8 +201,8 @@ namespace VelsaLia.FormMaster
                             {
                                 oNode.Value = (i + iPosMove).ToString();
                                 //update details on validators.
-                                oFormDetails.Row = int.Parse(oNode.Value);
-                                objFormCtl.SetValidatorControlsPosition(oControl, oFormDetails);
+                                oNewLoc.Row = int.Parse(oNode.Value);
+                                objFormCtl.SetValidatorControlsPosition(oControl, oNewLoc);
                             }
                         }
 
@@ -226,18 +226,18 @@ namespace VelsaLia.FormMaster
         protected void ColSpanHandler(object sender, EventArgs e)
         {
             string[] arrValues = null;
-            string strColSpanOld = null;
-            string strColSpanNew = null;
-            string strType = null;
+            string strCol = null;
+            string strRow = null;
+            string strColSpan = null;
             var list = (DropDownList)sender;
             if (list != null)
             {
                 arrValues = list.SelectedValue.Split(new char[] { ';' });
-                strColSpanOld = arrValues[0];
-                strColSpanNew = arrValues[1];
-                strType = arrValues[2];
+                strCol = arrValues[0];
+                strRow = arrValues[1];
+                strColSpan = arrValues[2];
 
-                objFormCtl.UpdateColSpan(xDoc, strColSpanNew, strColSpanOld, strType);
+                objFormCtl.UpdateColSpan(xDoc, strRow, strCol, strColSpan);
 
                 SaveFormDefinition();
                 BindDesignForm();
@@ -254,18 +254,18 @@ namespace VelsaLia.FormMaster
         protected void RowSpanHandler(object sender, EventArgs e)
         {
             string[] arrValues = null;
-            string strRowSpanOld = null;
-            string strRowSpanNew = null;
-            string strType = null;
+            string strCol = null;
+            string strRow = null;
+            string strRowSpan = null;
             var list = (DropDownList)sender;
             if (list != null)
             {
                 arrValues = list.SelectedValue.Split(new char[] { ';' });
-                strRowSpanOld = arrValues[0];
-                strRowSpanNew = arrValues[1];
-                strType = arrValues[2];
+                strCol = arrValues[0];
+                strRow = arrValues[1];
+                strRowSpan = arrValues[2];
 
-                objFormCtl.UpdateRowSpan(xDoc, strRowSpanNew, strRowSpanOld, strType);
+                objFormCtl.UpdateRowSpan(xDoc, strRow, strCol, strRowSpan);
 
                 SaveFormDefinition();
                 BindDesignForm();
@@ -282,18 +282,18 @@ namespace VelsaLia.FormMaster
         protected void TabIndexHandler(object sender, EventArgs e)
         {
             string[] arrValues = null;
-            string strTabIndexOld = null;
-            string strTabIndexNew = null;
-            string strType = null;
+            string strCol = null;
+            string strRow = null;
+            string strTabIndex = null;
             var list = (DropDownList)sender;
             if (list != null)
             {
                 arrValues = list.SelectedValue.Split(new char[] { ';' });
-                strTabIndexOld = arrValues[0];
-                strTabIndexNew = arrValues[1];
-                strType = arrValues[2];
+                strCol = arrValues[0];
+                strRow = arrValues[1];
+                strTabIndex = arrValues[2];
 
-                objFormCtl.UpdateTabIndex(xDoc, strTabIndexNew, strTabIndexOld, strType);
+                objFormCtl.UpdateTabIndex(xDoc, strRow, strCol, strTabIndex);
 
                 SaveFormDefinition();
 
@@ -308,9 +308,9 @@ namespace VelsaLia.FormMaster
         /// </summary>
         /// <param name="col">The col.</param>
         /// <returns>
-        /// 	<c>true</c> if [is colmunt empty] [the specified col]; otherwise, <c>false</c>.
+        /// 	<c>true</c> if [is column empty] [the specified col]; otherwise, <c>false</c>.
         /// </returns>
-        private bool IsColmunEmpty(int col)
+        private bool IsColumnEmpty(int col)
         {
             return (!usedCols.Contains(col));
         }

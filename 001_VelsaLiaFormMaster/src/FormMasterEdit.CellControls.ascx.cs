@@ -457,7 +457,7 @@ namespace VelsaLia.FormMaster
 
                         if (objFormControlInfoChild.Type == ControlType.RequiredFieldValidator)
                         {
-                            _hasRequredFieldValidators = true;
+                            _hasRequiredFieldValidators = true;
                         }
                     }
                 }

@@ -28,7 +28,7 @@ namespace VelsaLia.FormMaster
         {
             tblMoveTo.Rows.Clear();
 
-            Table tblTabl;
+            Table tblPage;
             TableRow tr = null;
             TableCell tc = null;
 
@@ -143,12 +143,12 @@ namespace VelsaLia.FormMaster
             FormPageInfo objCurrentPageInfo = objFormInfo.CurrentPage;
             foreach (FormPageInfo objPageInfo in objFormCtl.Pages)
             {
-                tblTabl = new Table();
-                tblTabl.CssClass = "PELNEREL_movetopage";
-                tblTabl.Width = Unit.Percentage(100);
-                tblTabl.BorderStyle = BorderStyle.None;
-                tblTabl.CellPadding = 0;
-                tblTabl.CellSpacing = 0;
+                tblPage = new Table();
+                tblPage.CssClass = "PELNEREL_movetopage";
+                tblPage.Width = Unit.Percentage(100);
+                tblPage.BorderStyle = BorderStyle.None;
+                tblPage.CellPadding = 0;
+                tblPage.CellSpacing = 0;
 
                 objFormInfo.CurrentPage = objPageInfo;
                 CellInfo[,] tblAry = objFormCtl.GetTableMatrix(objFormInfo, objPageInfo.PageNum);
@@ -217,14 +217,14 @@ namespace VelsaLia.FormMaster
                         }
                         tr.Cells.Add(tc);
                     }
-                    tblTabl.Rows.Add(tr);
+                    tblPage.Rows.Add(tr);
                 }
 
                 tc = new TableCell();
                 tc.BorderStyle = BorderStyle.None;
                 tc.ColumnSpan = objPageInfo.TableColumns;
                 tc.Attributes.Add("style", "margin:0px;padding:0px;border-right:1px solid black;");
-                tc.Controls.Add(tblTabl);
+                tc.Controls.Add(tblPage);
                 tr = new TableRow();
                 tr.ID = "page" + objPageInfo.PageNum;
                 if (objPageInfo.PageNum != objCurrentPageInfo.PageNum)
@@ -315,7 +315,7 @@ namespace VelsaLia.FormMaster
 
             string style = string.Empty;
             string formTableStyle = string.Empty;
-            Dictionary<string, List<string>> d = Utility.GetPageScriptsDictionary();
+            Dictionary<string, List<string>> pageScripts = Utility.GetPageScriptsDictionary();
 
             phForm.Controls.Clear();
 
@@ -474,21 +474,21 @@ namespace VelsaLia.FormMaster
                 }
             }
 
-            int rs = 0;
-            int rl = 0;
+            int firstEmpty = 0;
+            int maxDelete = 0;
 
             for (r = 1; r <= objFormInfo.CurrentPage.TableColumns; r++)
             {
-                rs = 0;
-                rl = 0;
-                if (IsColmunEmpty(r) == true)
+                firstEmpty = 0;
+                maxDelete = 0;
+                if (IsColumnEmpty(r) == true)
                 {
-                    rs = r;
-                    for (int t = rs; t <= objFormInfo.CurrentPage.TableColumns; t++)
+                    firstEmpty = r;
+                    for (int t = firstEmpty; t <= objFormInfo.CurrentPage.TableColumns; t++)
                     {
-                        if (IsColmunEmpty(t) == true)
+                        if (IsColumnEmpty(t) == true)
                         {
-                            ++rl;
+                            ++maxDelete;
                         }
                         else
                         {
@@ -520,7 +520,7 @@ namespace VelsaLia.FormMaster
                 cmdColMgr.TabIndex = 1000;
                 cmdColMgr.Font.Bold = true;
                 cmdColMgr.EnableViewState = false;
-                cmdColMgr.OnClientClick = string.Format("return jQuery().ShowRowColCont('{0}','0','{1}','{2}','{3}');", this._curPage, r, 15 - this.objFormInfo.CurrentPage.TableColumns, rl);
+                cmdColMgr.OnClientClick = string.Format("return jQuery().ShowRowColCont('{0}','0','{1}','{2}','{3}');", this._curPage, r, 15 - this.objFormInfo.CurrentPage.TableColumns, maxDelete);
                 tcL.Attributes.Add("onmouseover", " this.className='RowColMgrON'; ");
                 tcL.Attributes.Add("onmouseout", " this.className='RowColMgrOFF'; ");
                 tcL.Controls.Add(cmdColMgr);
@@ -532,16 +532,16 @@ namespace VelsaLia.FormMaster
 
             for (r = 1; r <= objFormInfo.CurrentPage.TableRows; r++)
             {
-                rs = 0;
-                rl = 0;
+                firstEmpty = 0;
+                maxDelete = 0;
                 if (IsRowEmpty(r) == true)
                 {
-                    rs = r;
-                    for (int t = rs; t <= objFormInfo.CurrentPage.TableRows; t++)
+                    firstEmpty = r;
+                    for (int t = firstEmpty; t <= objFormInfo.CurrentPage.TableRows; t++)
                     {
                         if (IsRowEmpty(t) == true)
                         {
-                            ++rl;
+                            ++maxDelete;
                         }
                         else
                         {
@@ -574,7 +574,7 @@ namespace VelsaLia.FormMaster
                 cmdRowMgr.TabIndex = 1000;
                 cmdRowMgr.Font.Bold = true;
                 cmdRowMgr.EnableViewState = false;
-                cmdRowMgr.OnClientClick = string.Format("return jQuery().ShowRowColCont('{0}','{1}','0','{2}','{3}');", this._curPage, r, 200 - this.objFormInfo.CurrentPage.TableRows, rl);
+                cmdRowMgr.OnClientClick = string.Format("return jQuery().ShowRowColCont('{0}','{1}','0','{2}','{3}');", this._curPage, r, 200 - this.objFormInfo.CurrentPage.TableRows, maxDelete);
                 tcR.Attributes.Add("onmouseover", " this.className='RowColMgrON'; ");
                 tcR.Attributes.Add("onmouseout", " this.className='RowColMgrOFF'; ");
                 tcR.Controls.Add(cmdRowMgr);
@@ -766,7 +766,7 @@ namespace VelsaLia.FormMaster
            
 
             //If the form contains a required field, print a note on the bottom right corner about the required field(s)
-            if (_hasRequredFieldValidators == true)
+            if (_hasRequiredFieldValidators == true)
             {
                 tr = new TableRow();
                 tcL = new TableCell();
@@ -825,7 +825,7 @@ namespace VelsaLia.FormMaster
             ModuleController moduleCtl = new ModuleController();
             ModuleInfo currentModuleInfo = moduleCtl.GetModule(LoaderCtl.ModuleId);
             ModuleControlInfo control = ModuleControlController.GetModuleControlByControlKey("Dispatcher", currentModuleInfo.ModuleDefID);
-            objFormCtl.GeneratePageScripts(phForm, d, true, control.SupportsPartialRendering);
+            objFormCtl.GeneratePageScripts(phForm, pageScripts, true, control.SupportsPartialRendering);
   
         }
         #endregion "Construction"

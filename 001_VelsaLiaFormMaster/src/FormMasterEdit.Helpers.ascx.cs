@@ -88,7 +88,7 @@ namespace VelsaLia.FormMaster
         }
 
         private bool _hasSubmitButton = false;
-        private bool _hasRequredFieldValidators = false;
+        private bool _hasRequiredFieldValidators = false;
         private List<int> usedRows = new List<int>();
         private List<int> usedCols = new List<int>();
 

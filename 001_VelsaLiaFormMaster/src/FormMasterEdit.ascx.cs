@@ -180,7 +180,7 @@ namespace VelsaLia.FormMaster
         protected RangeValidator rvMaxLength;
         protected HtmlGenericControl dshQueryOptions;
         protected HtmlTableRow trFillListItems;
-        protected UserControl lblAboutQquery;
+        protected UserControl lblAboutQuery;
         protected UserControl lblConnection;
         protected TextBox txtConnection;
         protected HtmlGenericControl trCascadingQuery;
@@ -480,8 +480,8 @@ namespace VelsaLia.FormMaster
             try
             {
                 List<FormFieldRulesInfo> rules = null;
-                FormControlInfo formInfo = GetFormControlInfo(oCtlLoc.Row.ToString(), oCtlLoc.Col.ToString());
-                m_fieldToFind = formInfo.ID;
+                FormControlInfo controlInfo = GetFormControlInfo(oCtlLoc.Row.ToString(), oCtlLoc.Col.ToString());
+                m_fieldToFind = controlInfo.ID;
 
                 FormFieldRulesController rulesCtl = new FormFieldRulesController();
                 rules = rulesCtl.GetByFormGeneric(objFormInfo.FormID);
@@ -493,16 +493,16 @@ namespace VelsaLia.FormMaster
                 }
 
                 FormMappingController map = new FormMappingController();
-                List<FormMappingInfo> m = null;
-                m = map.GetByFormGeneric(objFormInfo.FormID);
+                List<FormMappingInfo> mappings = null;
+                mappings = map.GetByFormGeneric(objFormInfo.FormID);
 
-                if (m.Exists(FindFieldMapping))
+                if (mappings.Exists(FindFieldMapping))
                 {
                     // do not allow deletion of fields used in the Field Mapping
                     throw new Exception(Localization.GetString("FieldMapDeleteViolation", LocalResourceFile));
                 }
                 
-                if ((formInfo.IsParentList || formInfo.IsChildList))
+                if ((controlInfo.IsParentList || controlInfo.IsChildList))
                 {
                     // do not allow deletion of fields that are part of an Cascading Drop Down
                     throw new Exception(Localization.GetString("FieldCascadeDeleteViolation", LocalResourceFile));
@@ -524,12 +524,12 @@ namespace VelsaLia.FormMaster
 
         private bool FindFieldMapping(FormMappingInfo mapping)
         {
-            var ruleFound = false;
+            var mappingFound = false;
             if (mapping.FormField == m_fieldToFind)
             {
-                ruleFound = true;
+                mappingFound = true;
             }
-            return ruleFound;
+            return mappingFound;
         }
 
         private bool FindRuleField(FormFieldRulesInfo rule)
