@@ -219,7 +219,7 @@ namespace VelsaLia.FormMaster
         }
 
         /// <summary>
-        /// Handles the ColSpanChanged event of the lstTableColumns control.
+        /// Handles the SelectedIndexChanged event of a cell's lstColSpan list.
         /// </summary>
         /// <param name="sender">The source of the event.</param>
         /// <param name="e">The <see cref="System.EventArgs"/> instance containing the event data.</param>
@@ -247,7 +247,7 @@ namespace VelsaLia.FormMaster
         }
 
         /// <summary>
-        /// Handles the RowSpanChanged event of the lstTableRows control.
+        /// Handles the SelectedIndexChanged event of a cell's lstRowSpan list.
         /// </summary>
         /// <param name="sender">The source of the event.</param>
         /// <param name="e">The <see cref="System.EventArgs"/> instance containing the event data.</param>
@@ -275,7 +275,7 @@ namespace VelsaLia.FormMaster
         }
 
         /// <summary>
-        /// Handles the TabIndxChanged event of the lstTabIndex control.
+        /// Handles the SelectedIndexChanged event of a cell's lstTabIndex list.
         /// </summary>
         /// <param name="sender">The source of the event.</param>
         /// <param name="e">The <see cref="System.EventArgs"/> instance containing the event data.</param>
@@ -570,7 +570,7 @@ namespace VelsaLia.FormMaster
         }
 
         /// <summary>
-        /// Handles the SelectedIndexChanged event of the ddlCtlType control.
+        /// Handles the SelectedIndexChanged event of the lstType control.
         /// </summary>
         /// <param name="sender">The source of the event.</param>
         /// <param name="e">The <see cref="System.EventArgs"/> instance containing the event data.</param>
