@@ -7,10 +7,10 @@ namespace VelsaLia.FormMaster.Business
         private TextBox _textBox;
         private HyperLink _hyperLink;
 
-        public CalendarControls(TextBox txtBox, HyperLink hyprLink)
+        public CalendarControls(TextBox textBox, HyperLink hyperLink)
         {
-            _textBox = txtBox;
-            _hyperLink = hyprLink;
+            _textBox = textBox;
+            _hyperLink = hyperLink;
         }
         public TextBox TextBox
         {

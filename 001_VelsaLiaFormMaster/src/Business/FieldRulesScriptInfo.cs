@@ -16,9 +16,9 @@ namespace VelsaLia.FormMaster.Business
 {
     public class FieldRulesScriptInfo
     {
-        public FieldRulesScriptInfo(FormFieldRulesInfo sourcdInfo)
+        public FieldRulesScriptInfo(FormFieldRulesInfo sourceInfo)
         {
-            _sourceFieldInfo = sourcdInfo;
+            _sourceFieldInfo = sourceInfo;
         }
 
         FormFieldRulesInfo _sourceFieldInfo;

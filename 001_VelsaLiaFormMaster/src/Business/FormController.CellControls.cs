@@ -48,8 +48,8 @@ namespace VelsaLia.FormMaster.Business
             Literal literal = null;
             HtmlGenericControl ValidatorDiv = new HtmlGenericControl("div");
             HtmlGenericControl ValidatorDivField = new HtmlGenericControl("span");
-            string class_Name = null;
-            string seftFormattedClass = string.Empty;
+            string className = null;
+            string selfFormattedClass = string.Empty;
             string style = string.Empty;
             FormFieldRulesInfo sourceField = null;
             FieldRulesScriptInfo frisi = null;
@@ -83,12 +83,12 @@ namespace VelsaLia.FormMaster.Business
 
                 if (classes.Length == 2)
                 {
-                    class_Name = classes[0].Trim();
-                    seftFormattedClass = classes[1].Trim();
+                    className = classes[0].Trim();
+                    selfFormattedClass = classes[1].Trim();
                 }
                 else
                 {
-                    class_Name = objFormControlInfo.CssClass.Trim();
+                    className = objFormControlInfo.CssClass.Trim();
                 }
 
 
@@ -135,9 +135,9 @@ namespace VelsaLia.FormMaster.Business
                         lbl.Attributes.Add("style", style);
                     }
 
-                    if (seftFormattedClass != string.Empty)
+                    if (selfFormattedClass != string.Empty)
                     {
-                        oOutsideDiv.Attributes.Add("class", seftFormattedClass);
+                        oOutsideDiv.Attributes.Add("class", selfFormattedClass);
                     }
                     controlDiv.Controls.Add(lbl);
                 }
@@ -214,7 +214,7 @@ namespace VelsaLia.FormMaster.Business
                     }
 
                     htmlInputFile.Attributes.Add("tabindex", objFormControlInfo.TabIndex);
-                    htmlInputFile.Attributes.Add("class",class_Name);
+                    htmlInputFile.Attributes.Add("class",className);
                     ValidatorDiv.Controls.Add(htmlInputFile);
 
                     //Validator to restrict filetypes
@@ -254,10 +254,10 @@ namespace VelsaLia.FormMaster.Business
                 // if html editor
                 else if (objFormControlInfo.Type == ControlType.HTMLEditor)
                 {
-                    string rawID = "<%@ Control LinePragmas=\"false\" %><%@ Register TagPrefix=\"dnn\" TagName=\"TextEditor\" Src=\"~/controls/TextEditor.ascx\"%>";
-                    rawID += Environment.NewLine;
-                    rawID += string.Format("<dnn:texteditor id=\"{0}\" width=\"{1}\" height=\"{2}\" runat=\"server\" />", objFormControlInfo.ID, objFormControlInfo.Width, objFormControlInfo.Height);
-                    Control result = phForm.Page.ParseControl(rawID);
+                    string editorMarkup = "<%@ Control LinePragmas=\"false\" %><%@ Register TagPrefix=\"dnn\" TagName=\"TextEditor\" Src=\"~/controls/TextEditor.ascx\"%>";
+                    editorMarkup += Environment.NewLine;
+                    editorMarkup += string.Format("<dnn:texteditor id=\"{0}\" width=\"{1}\" height=\"{2}\" runat=\"server\" />", objFormControlInfo.ID, objFormControlInfo.Width, objFormControlInfo.Height);
+                    Control result = phForm.Page.ParseControl(editorMarkup);
                     ValidatorDiv.Controls.Add(result);
                 }
                 else if (objFormControlInfo.Type == ControlType.HiddenField)
@@ -291,7 +291,7 @@ namespace VelsaLia.FormMaster.Business
                     webControl = (WebControl)GetFormControl(objFormControlInfo, false);
                     //Assign Control Attributes
                     webControl.Enabled = objFormControlInfo.Enabled;
-                    webControl.CssClass = class_Name;
+                    webControl.CssClass = className;
 
                     webControl.Width = Unit.Empty;
                     if (!String.IsNullOrWhiteSpace(objFormControlInfo.Width))
@@ -327,7 +327,7 @@ namespace VelsaLia.FormMaster.Business
                             chk.Checked = objFormControlInfo.Checked;
                             chk.TabIndex = Int16.Parse(objFormControlInfo.TabIndex);
                             chk.Attributes.Add("style", "display:inline-block");
-                            chk.CssClass = class_Name;
+                            chk.CssClass = className;
                             
                             if (!objFormControlInfo.HideLabel)
                             {
@@ -462,7 +462,7 @@ namespace VelsaLia.FormMaster.Business
                                     datepicker.SelectedDate = preSelectedDate;
                                 }
 
-                                datepicker.CssClass = class_Name;
+                                datepicker.CssClass = className;
                                 int iWidth;
 
                                 if (!(String.IsNullOrWhiteSpace(objFormControlInfo.Width)))
@@ -613,7 +613,7 @@ namespace VelsaLia.FormMaster.Business
 
                                 case ButtonType.ImageButton:
 
-                                    var _portalSettings = PortalController.GetCurrentPortalSettings();
+                                    var portalSettings = PortalController.GetCurrentPortalSettings();
 
                                     int iImage;
                                     Int32.TryParse(objFormControlInfo.ButtonImage, out iImage);
@@ -621,7 +621,7 @@ namespace VelsaLia.FormMaster.Business
                                     ImageButton imgButton = (ImageButton)webControl;
                                     var file = FileManager.Instance.GetFile(iImage);
                                     if (file != null)
-                                        imgButton.ImageUrl = _portalSettings.HomeDirectory + file.Folder + file.FileName;
+                                        imgButton.ImageUrl = portalSettings.HomeDirectory + file.Folder + file.FileName;
 
                                     imgButton.AlternateText = objFormControlInfo.Label;
                                     imgButton.ValidationGroup = this.FormInfo.ValidationGroup;
@@ -759,9 +759,9 @@ namespace VelsaLia.FormMaster.Business
                     }
                 }
 
-                if (seftFormattedClass != string.Empty)
+                if (selfFormattedClass != string.Empty)
                 {
-                    controlDiv.Attributes.Add("class", seftFormattedClass);
+                    controlDiv.Attributes.Add("class", selfFormattedClass);
                 }
 
                 if (objFormControlInfo.Validators.Count > 0)

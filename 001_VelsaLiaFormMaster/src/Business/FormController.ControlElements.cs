@@ -18,7 +18,7 @@ namespace VelsaLia.FormMaster.Business
         #region Form Controls
             #region ListItems
             ///<summary>Adds a ListItem to the Form Control object</summary>  
-            public FMListItem AddListItem(XDocument xDoc, FormControlInfo objFornControlInfo, string Category, string Text, string Value, bool selected)
+            public FMListItem AddListItem(XDocument xDoc, FormControlInfo objFormControlInfo, string Category, string Text, string Value, bool selected)
             {
                 FMListItem objListItem = null;
                 XElement xControl = null;
@@ -26,7 +26,7 @@ namespace VelsaLia.FormMaster.Business
                 XElement xlistItem = null;
 
                 //get our control
-                xControl = this.GetControlElement(xDoc, objFornControlInfo.TableRow, objFornControlInfo.TableCol);
+                xControl = this.GetControlElement(xDoc, objFormControlInfo.TableRow, objFormControlInfo.TableCol);
 
                 if (xControl != null)
                 {
@@ -51,12 +51,12 @@ namespace VelsaLia.FormMaster.Business
                     objListItem = new FMListItem(Text, Value);
                     objListItem.Category = Category;
                     objListItem.Selected = selected;
-                    objFornControlInfo.ListItems.Add(objListItem);
+                    objFormControlInfo.ListItems.Add(objListItem);
                 }
                 return objListItem;
             }          
             ///<summary>Updates a ListItem in the Form Control object</summary>  
-            public void UpdateListItem(XDocument xDoc, FormControlInfo objFornControlInfo, string Category, string Text, string Value, bool selected, int AtIndex)
+            public void UpdateListItem(XDocument xDoc, FormControlInfo objFormControlInfo, string Category, string Text, string Value, bool selected, int AtIndex)
             {
                 XElement xControl = null;
                 IEnumerable<XElement> xItems = null;
@@ -64,7 +64,7 @@ namespace VelsaLia.FormMaster.Business
                 XAttribute xAttribute = null;
 
                 //get our control
-                xControl = this.GetControlElement(xDoc, objFornControlInfo.TableRow, objFornControlInfo.TableCol);
+                xControl = this.GetControlElement(xDoc, objFormControlInfo.TableRow, objFormControlInfo.TableCol);
 
                 if (xControl != null)
                 {
@@ -108,13 +108,13 @@ namespace VelsaLia.FormMaster.Business
                 }
             }
             ///<summary>Deletes a ListItem in the Form Control object</summary>  
-            public void DeleteListItem(XDocument xDoc, FormControlInfo objFornControlInfo, int AtIndex)
+            public void DeleteListItem(XDocument xDoc, FormControlInfo objFormControlInfo, int AtIndex)
             {
                 XElement xControl = null;
                 IEnumerable<XElement> xItems = null;
 
                 //get our control
-                xControl = this.GetControlElement(xDoc, objFornControlInfo.TableRow, objFornControlInfo.TableCol);
+                xControl = this.GetControlElement(xDoc, objFormControlInfo.TableRow, objFormControlInfo.TableCol);
 
                 if (xControl != null)
                 {
@@ -125,13 +125,13 @@ namespace VelsaLia.FormMaster.Business
                 }
             }            
             ///<summary>Removes all ListItem in the Form Control object</summary>  
-            public void DeleteAllListItems(XDocument xDoc, FormControlInfo objFornControlInfo)
+            public void DeleteAllListItems(XDocument xDoc, FormControlInfo objFormControlInfo)
             {
                 XElement xControl = null;
                 XElement xListItems = null;
 
                 //get our control
-                xControl = this.GetControlElement(xDoc, objFornControlInfo.TableRow, objFornControlInfo.TableCol);
+                xControl = this.GetControlElement(xDoc, objFormControlInfo.TableRow, objFormControlInfo.TableCol);
 
                 if (xControl != null)
                 {
@@ -165,14 +165,14 @@ namespace VelsaLia.FormMaster.Business
             #endregion
             #region Dynamic Controls
             ///<summary>Binds a DropDownList RadComboBox to all controls collection</summary>
-            public void BindDynamicControls(ListControl oListContol, int moduleId, bool excludeHidden = false, bool excludeCommand = true, bool excludeLabels = true, bool excludeUploads = true, bool excludeChildDropdowns = true)
+            public void BindDynamicControls(ListControl oListControl, int moduleId, bool excludeHidden = false, bool excludeCommand = true, bool excludeLabels = true, bool excludeUploads = true, bool excludeChildDropdowns = true)
             {
                 XDocument xDoc = null;
                 List<ListItem> ctrlList = new List<ListItem>();
                 FormController objFormController = new FormController(moduleId);
                 List<FormControlInfo> arrControls = null;
 
-                oListContol.Items.Clear();
+                oListControl.Items.Clear();
                 //loop all pages...
                 if (objFormController.Pages.Count > 0)
                 {
@@ -218,14 +218,14 @@ namespace VelsaLia.FormMaster.Business
                         }
                     }
                     ctrlList.Sort((p1, p2) => p1.Text.CompareTo(p2.Text));
-                    oListContol.DataTextField = "Text";
-                    oListContol.DataValueField = "Value";
-                    oListContol.DataSource = ctrlList;
-                    oListContol.DataBind();
+                    oListControl.DataTextField = "Text";
+                    oListControl.DataValueField = "Value";
+                    oListControl.DataSource = ctrlList;
+                    oListControl.DataBind();
                 }
             }
             ///<summary>Binds all controls on the Selected Page to a list control</summary>
-            public void BindPageDynamicControls(ListControl oListContol, int moduleId, int pageNum, bool excludeHidden = false, bool excludeCommand = true, bool excludeLabels = true, bool excludeUploads = true)
+            public void BindPageDynamicControls(ListControl oListControl, int moduleId, int pageNum, bool excludeHidden = false, bool excludeCommand = true, bool excludeLabels = true, bool excludeUploads = true)
             {
                 XDocument xDoc = null;
                 List<ListItem> ctrlList = new List<ListItem>();
@@ -233,7 +233,7 @@ namespace VelsaLia.FormMaster.Business
                 List<FormControlInfo> arrControls = null;
                 FormPageInfo pInfo = null;
 
-                oListContol.Items.Clear();
+                oListControl.Items.Clear();
                 if (objFormController.Pages.Count > 0)
                 {
                     //find our page
@@ -272,10 +272,10 @@ namespace VelsaLia.FormMaster.Business
                         }
                     }
                     ctrlList.Sort((p1, p2) => p1.Text.CompareTo(p2.Text));
-                    oListContol.DataTextField = "Text";
-                    oListContol.DataValueField = "Value";
-                    oListContol.DataSource = ctrlList;
-                    oListContol.DataBind();
+                    oListControl.DataTextField = "Text";
+                    oListControl.DataValueField = "Value";
+                    oListControl.DataSource = ctrlList;
+                    oListControl.DataBind();
                 }
             }
             #endregion
@@ -286,17 +286,17 @@ namespace VelsaLia.FormMaster.Business
                 DotNetNuke.Common.Lists.ListEntryInfo listEntryInfo = new DotNetNuke.Common.Lists.ListEntryInfo();
                 listEntryInfo.PortalID = -1;
                 listEntryInfo.ListName = "FormMasterExtTableMask";
-                string Name = null;
+                string name = null;
 
                 foreach (string item in tables)
                 {
-                    Name = item;
+                    name = item;
                     if(!item.StartsWith("aspnet_"))
                     {
-                        Name = Data.DataProvider.Instance().ObjectQualifier + item;
+                        name = Data.DataProvider.Instance().ObjectQualifier + item;
                     }
-                    listEntryInfo.Text = Name;
-                    listEntryInfo.Value = Name;
+                    listEntryInfo.Text = name;
+                    listEntryInfo.Value = name;
                     objListController.AddListEntry(listEntryInfo);
                 }
             }

@@ -1064,8 +1064,8 @@ namespace VelsaLia.FormMaster.Business {
 							xPage.Add(xField);
 							xField.Add(new XAttribute("ID", oFormControlInfo.ID));
 							foreach (FormControlInfo validator in oFormControlInfo.Validators) {
-								string ControlID = disabledValidators.Where(d => d.EndsWith(validator.ID)).SingleOrDefault();
-								if (!String.IsNullOrEmpty(ControlID)) {
+								string disabledValidatorId = disabledValidators.Where(d => d.EndsWith(validator.ID)).SingleOrDefault();
+								if (!String.IsNullOrEmpty(disabledValidatorId)) {
 									if (xField.Attributes("DisabledByFieldRule").FirstOrDefault() == null) {
 											xField.Add(new XAttribute("DisabledByFieldRule", "true"));
 									}
@@ -1641,7 +1641,7 @@ namespace VelsaLia.FormMaster.Business {
             FormController oldFormCtl = new FormController(ModuleID);
             FormInfo tmpForm = null;
             FormFieldRulesController ffrCtl = new FormFieldRulesController();
-            HttpContext _context = HttpContext.Current;
+            HttpContext context = HttpContext.Current;
             if (Globals.GetContent(Content, "//Form/FormInfo") != null)
             {
                 tmpForm = Utility.XmlDeserialize<FormInfo>(Globals.GetContent(Content, "//Form/FormInfo").OuterXml); 
@@ -1677,7 +1677,7 @@ namespace VelsaLia.FormMaster.Business {
             Utility.SaveFormSettings(ModuleID, objFormSettings);
             // Remove Cache
 			string cacheKey = "PELNEREL_FormSettings_" + ModuleID.ToString();
-			_context.Cache.Remove(cacheKey);
+			context.Cache.Remove(cacheKey);
 			// Add FieldRules
             FormFieldRulesInfo oFFR = null;
             XmlDocument objXmlDoc = new XmlDocument();
@@ -2000,8 +2000,8 @@ namespace VelsaLia.FormMaster.Business {
             }
             node = Globals.GetContent(Content, "//Form/Encoding");
             if (node != null) {
-                string NodeValue = node.InnerText;
-                switch (NodeValue) {
+                string nodeValue = node.InnerText;
+                switch (nodeValue) {
                     case "ASCII":
                         objFormSettings.Encoding = EmailEncoding.ASCII;
                         break;

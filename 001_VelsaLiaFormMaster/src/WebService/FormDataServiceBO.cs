@@ -67,7 +67,7 @@ namespace VelsaLia.FormMaster.WebService
         private DataSet GetDataSetFromFormResults(string xml)
         {
                           
-            XslCompiledTransform dsToTXT;
+            XslCompiledTransform xslTrans;
             XsltArgumentList argsTransform;
             StringWriter strWriter;
             NameTable nTable = new NameTable();
@@ -78,16 +78,16 @@ namespace VelsaLia.FormMaster.WebService
 
             XmlParserContext context = new XmlParserContext(null, nManager, null, XmlSpace.None);
 
-            dsToTXT = new XslCompiledTransform();
+            xslTrans = new XslCompiledTransform();
             argsTransform = new XsltArgumentList();
-            dsToTXT.Load(HttpContext.Current.Server.MapPath("assets/xslt/FormResultsDataSet.xslt"));
+            xslTrans.Load(HttpContext.Current.Server.MapPath("assets/xslt/FormResultsDataSet.xslt"));
 
             strWriter = new StringWriter(); 
 
             XmlTextReader xmlReader = new XmlTextReader(xml, XmlNodeType.Document, context);
             xmlReader.XmlResolver = null;
 
-            dsToTXT.Transform(xmlReader, argsTransform, XmlWriter.Create(strWriter), null);
+            xslTrans.Transform(xmlReader, argsTransform, XmlWriter.Create(strWriter), null);
                        
             XmlTextReader strReader = new XmlTextReader(strWriter.ToString(), XmlNodeType.Document, context);
             strReader.XmlResolver = null;
