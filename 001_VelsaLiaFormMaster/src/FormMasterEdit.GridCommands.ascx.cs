@@ -531,17 +531,17 @@ namespace VelsaLia.FormMaster
                             break;
                         case "Insert":
                             DropDownList lstNewValType = null;
-                            ControlType otmpControlType = ControlType.None;
+                            ControlType oNewValType = ControlType.None;
                             lstNewValType = (DropDownList)e.Item.Cells[0].FindControl("lstValidatorType");
                             if (lstNewValType != null)
                             {
-                                otmpControlType = (ControlType)int.Parse(lstNewValType.SelectedValue);
+                                oNewValType = (ControlType)int.Parse(lstNewValType.SelectedValue);
                             }
                             if (objFormControlInfo != null)
                             {
                                 objFormControlInfo.Label = txtLabel.Text;
                                 objFormControlInfo.FieldName = txtFieldName.Text;
-                                objCurValidatorControlInfo = objFormCtl.AddValidatorControl(xDoc, objFormControlInfo, otmpControlType);
+                                objCurValidatorControlInfo = objFormCtl.AddValidatorControl(xDoc, objFormControlInfo, oNewValType);
                                 if (objCurValidatorControlInfo != null)
                                 {
                                     SaveFormDefinition();
