@@ -227,7 +227,7 @@ namespace VelsaLia.FormMaster {
             else {
                 dgExcel.Visible = false;
                 pnlNotAuth.Visible = true;
-                lblNotAuthorized.Text = DotNetNuke.Services.Localization.Localization.GetString("AccessDenied", objFormDataCtl.SharedResouceFile);
+                lblNotAuthorized.Text = DotNetNuke.Services.Localization.Localization.GetString("AccessDenied", objFormDataCtl.SharedResourceFile);
                 base.Render(writer);
             }
 

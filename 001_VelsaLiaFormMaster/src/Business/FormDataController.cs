@@ -46,7 +46,7 @@ namespace VelsaLia.FormMaster.Business {
 			_sharedResourceFile = Utility.GetSharedResourceFile();
 		}
 
-		public string SharedResouceFile {
+		public string SharedResourceFile {
 			get { return _sharedResourceFile; }
 		}
 			
