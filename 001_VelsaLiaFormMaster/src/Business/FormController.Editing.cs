@@ -90,7 +90,7 @@ namespace VelsaLia.FormMaster.Business
         public ProfilePropertyDefinitionCollection GetProfileProperties()
         {
             ProfilePropertyDefinitionCollection properties = DotNetNuke.Entities.Profile.ProfileController.GetPropertyDefinitionsByPortal(_formInfo.PortalID);
-            //// Inserting these properties into the collection to give them the proper name ###
+            //// Inserting these properties into the collection to give them the proper name
             string firstName = DotNetNuke.Services.Localization.Localization.GetString("MembershipFirst.Text", _sharedResourceFile) + " ";
             firstName += DotNetNuke.Services.Localization.Localization.GetString("MembershipName.Text", _sharedResourceFile);
 
@@ -127,7 +127,7 @@ namespace VelsaLia.FormMaster.Business
 
         public void CheckDuplicateFieldName(XDocument xDoc, FormControlInfo oFormControlInfo)
         {
-            // Checks the field names of all pages to see if a duplicated field name exists ##
+            // Checks the field names of all pages to see if a duplicated field name exists
             IEnumerable<XElement> elements = null;
 
             string controlID = string.Empty;
@@ -172,7 +172,7 @@ namespace VelsaLia.FormMaster.Business
             // Check for duplicated field names
             CheckDuplicateFieldName(xDoc, oFormControlInfo);
 
-            // Regular controls, except validators - need to call GetValidatorControlElement for validator controls ##
+            // Regular controls, except validators - need to call GetValidatorControlElement for validator controls
             switch (oFormControlInfo.Type)
             {
                 case ControlType.RequiredFieldValidator:
@@ -200,7 +200,7 @@ namespace VelsaLia.FormMaster.Business
             XElement element = null;
             XAttribute att = null;
             XElement label = null;
-            // Regular controls, except validators - need to call GetValidatorControlElement for validator controls but the control type needs to stay the same ##
+            // Regular controls, except validators - need to call GetValidatorControlElement for validator controls but the control type needs to stay the same
             switch (oFormControlInfo.Type)
             {
                 case ControlType.RequiredFieldValidator:
@@ -345,7 +345,7 @@ namespace VelsaLia.FormMaster.Business
                 // Page + Alpha/Num Position - a $ designates a formula reference by position
                 oldAlias = string.Format("${0}{1}{2}", (char)colInt, sourceElement.Attribute("Page").Value, oMoveSource.Row.ToString());
                 int.TryParse(sourceElement.Attribute("Page").Value, out colInt);
-                // Create the "new" alias for patter matching formulas in other pages
+                // Create the "new" alias for pattern matching formulas in other pages
                 if (int.TryParse(oMoveTarget.Col.ToString(), out colInt))
                 {
                     // Converting the column number to its letter in the alphabet
@@ -389,7 +389,7 @@ namespace VelsaLia.FormMaster.Business
                                 row.Value = oMoveTarget.Row.ToString();
                                 col.Value = oMoveTarget.Col.ToString();
 
-                                // Moving Validators with the controls ##
+                                // Moving Validators with the controls
                                 SetValidatorControlsPosition(sourceElement, oMoveTarget);
 
                                 if (oMoveSource.Page != oMoveTarget.Page)
@@ -401,7 +401,7 @@ namespace VelsaLia.FormMaster.Business
                                 FormPageController oPageController = new FormPageController();
                                 oPageController.UpdateFormPage(page1);
 
-                                // Now check page data for any formulas that might contain the moved control reference ##
+                                // Now check page data for any formulas that might contain the moved control reference
                                 foreach (FormPageInfo page2 in Pages)
                                 {
                                     XDocument xDoc2 = XDocument.Parse(page2.PageData);
@@ -412,7 +412,7 @@ namespace VelsaLia.FormMaster.Business
                                         {
                                             // formula contained an old reference to a moved control - need to update with the new position
                                             formula.Value = formula.Value.Replace(oldAlias, newAlias);
-                                            // Now find the correct control displayed on the page and and change it as well ##
+                                            // Now find the correct control displayed on the page and and change it as well
                                             if (page2.PageNum == oFormInfo.CurrentPage.PageNum)
                                             {
                                                 XElement current =
@@ -453,7 +453,7 @@ namespace VelsaLia.FormMaster.Business
                 page = Pages.Where(p => p.PageNum == oCopyTarget.Page).FirstOrDefault();
                 xDoc1 = XDocument.Parse(page.PageData);
 
-                // Start Changing the control info for the copy ##
+                // Start Changing the control info for the copy
                 ctlInfo.Page = oCopyTarget.Page;
                 ctlInfo.TableRow = oCopyTarget.Row.ToString();
                 ctlInfo.TableCol = oCopyTarget.Col.ToString();
@@ -658,8 +658,8 @@ namespace VelsaLia.FormMaster.Business
                         oPageInfo.PageData = "<Form><Heading></Heading><Controls/></Form>";
                     }
                     else
-                    {   // Convert Modules created with version 4  that used older Label tag to new Label tag with CData to be compatible with 5 ##
-                        // Caused issues when the data was saved from v5  and label was updated to the new format but the page data still was the old format. ##
+                    {   // Convert Modules created with version 4  that used older Label tag to new Label tag with CData to be compatible with 5
+                        // Caused issues when the data was saved from v5  and label was updated to the new format but the page data still was the old format.
                         oPageInfo.PageData = Utility.FixLegacyLabels(_formInfo.FormDefinition);
                     }
                     oPageInfo.ExtIdentityColumn = _formInfo.ExtIdentityColumn;
