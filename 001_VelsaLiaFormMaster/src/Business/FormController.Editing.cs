@@ -11,7 +11,6 @@ using DotNetNuke.Entities.Users;
 using DotNetNuke.Services.Localization;
 using VelsaLia.FormMaster.Data;
 using Telerik.Web.UI;
-using VelsaLia.FormMaster.Tools;
 using VelsaLia.FormMaster.Business;
 using System.Linq;
 using System.Xml.XPath;

@@ -10,8 +10,6 @@ namespace VelsaLia.FormMaster.Business
     using System.Web.UI.HtmlControls;
     using System.Web.UI.WebControls;
     using System.Xml.Linq;
-    using VelsaLia.ClientFramework;
-    using VelsaLia.ClientFramework.Classes;
     using DotNetNuke.Framework;
     using DotNetNuke.Services.Localization;
     using Mail = System.Net.Mail;

@@ -20,8 +20,6 @@ using DotNetNuke.Services.FileSystem;
 using Telerik.Web.UI;
 using System.Web;
 using System.Xml.Linq;
-using VelsaLia.FormMaster.Data.Serializer;
-using VelsaLia.FormMaster.Properties;
 using DotNetNuke.Security.Roles;
 
 namespace VelsaLia.FormMaster.Business

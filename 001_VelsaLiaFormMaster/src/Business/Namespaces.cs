@@ -1,21 +1,5 @@
-// Namespaces that using lines of the module name but whose types are not used: declared here so the
-// using lines compile.
-namespace VelsaLia.FormMaster.Data.Serializer
-{
-}
-
-namespace VelsaLia.FormMaster.Properties
-{
-}
-
-namespace VelsaLia.FormMaster.Tools
-{
-}
-
+// A namespace that a using line of the module names but whose types are not used: declared here so the
+// using line compiles.
 namespace VelsaLia.ClientFramework.Business
-{
-}
-
-namespace VelsaLia.ClientFramework.Classes
 {
 }
