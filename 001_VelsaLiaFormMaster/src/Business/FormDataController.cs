@@ -185,28 +185,28 @@ namespace VelsaLia.FormMaster.Business {
 			bool isDataAvailable = false;
 			DataSet dsResults = null;
 			Dictionary<int, int> dIds = new Dictionary<int, int>();
-			StringBuilder sbXmlResults = new StringBuilder();
+			StringBuilder sbQuery = new StringBuilder();
 
 			using (SqlDataReader objReader = (SqlDataReader)DataProvider.Instance().ListFormDataExt(moduleId, dtStart, dtEnd, pageNum, pageSize))
 			{ 
-				sbXmlResults.Append(GetExtTableSelectAll(formInfo.ModuleID.ToString(), true));
-				sbXmlResults.Append(string.Format("WHERE Ext1.[{0}] IN (", formInfo.CurrentPage.ExtIdentityColumn));
+				sbQuery.Append(GetExtTableSelectAll(formInfo.ModuleID.ToString(), true));
+				sbQuery.Append(string.Format("WHERE Ext1.[{0}] IN (", formInfo.CurrentPage.ExtIdentityColumn));
 				while (objReader.Read())
 				{
 					if (!dIds.ContainsKey(objReader.GetInt32(1)))
 					{
 						dIds.Add(objReader.GetInt32(1), objReader.GetInt32(0));
-						sbXmlResults.Append(objReader.GetValue(1).ToString() + ",");
+						sbQuery.Append(objReader.GetValue(1).ToString() + ",");
 					}
 					isDataAvailable = true;
 				}
 				
 				if (!isDataAvailable)
 				{
-					sbXmlResults.Append("0,");
+					sbQuery.Append("0,");
 				}
-				sbXmlResults.Replace(",", "", sbXmlResults.Length - 1, 1);
-				sbXmlResults.Append(")");
+				sbQuery.Replace(",", "", sbQuery.Length - 1, 1);
+				sbQuery.Append(")");
 
 				if (isDataAvailable)
 				{
@@ -218,7 +218,7 @@ namespace VelsaLia.FormMaster.Business {
 				}
 			}
 
-			dsResults = DataProvider.Instance().ExecuteDataSet(formInfo.ExtTableConnStr, sbXmlResults.ToString());
+			dsResults = DataProvider.Instance().ExecuteDataSet(formInfo.ExtTableConnStr, sbQuery.ToString());
 			foreach (DataRow dr in dsResults.Tables[0].Rows)
 			{
 				if (dIds.ContainsKey(Convert.ToInt32(dr[1])))
@@ -978,7 +978,7 @@ namespace VelsaLia.FormMaster.Business {
 			XElement xField = null;
 			XElement xQuestion = null;
 			XElement xAnswers = null;
-			XElement xPostedBy = null;
+			XElement xFormName = null;
 			string strFieldName = "";
 			string strSetPostParams = "";
 			FormSettings settings = Utility.GetFormSettings(moduleId);
@@ -1001,9 +1001,9 @@ namespace VelsaLia.FormMaster.Business {
 
 			xPageRoot = xResultsXml.Root.Elements("Pages").SingleOrDefault();
 			xResultsXml.Root.Add(new XAttribute("Date", System.DateTime.Now.ToString("g")));
-			xPostedBy = xResultsXml.Root.Elements("FormName").SingleOrDefault();
-			if (xPostedBy != null) {
-				xPostedBy.Value = objFormCtl.FormInfo.FormName;
+			xFormName = xResultsXml.Root.Elements("FormName").SingleOrDefault();
+			if (xFormName != null) {
+				xFormName.Value = objFormCtl.FormInfo.FormName;
 			}
 			FormDataInfo oFormDataInfo = null;
 			bool updateExtTable = false;

@@ -26,12 +26,12 @@ namespace VelsaLia.FormMaster.Business
 
              public List<FormMappingInfo> GetByFormGeneric(int formID)
             {
-                List<FormMappingInfo> frrs = new List<FormMappingInfo>();
+                List<FormMappingInfo> mappings = new List<FormMappingInfo>();
                 foreach (FormMappingInfo fmi in GetByForm(formID))
                 {
-                    frrs.Add(fmi);
+                    mappings.Add(fmi);
                 }
-                return frrs; 
+                return mappings; 
             }
 			
 			public void Add(List<FormMappingInfo> mappings, int pageNum = -1)
