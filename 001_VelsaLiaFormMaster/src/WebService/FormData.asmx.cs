@@ -26,19 +26,14 @@ namespace VelsaLia.FormMaster.WebService
             AuthorizeRequest(PortalId, TabId, UserID, Password, ModuleID);
 
             // MAKE REQUEST
-            DataSet ds = null;
             FormDataServiceBO svc = new FormDataServiceBO();
                 // Retrieve the data
-            ds = svc.GetFormPosts(FormDataID, ModuleID, StartDate, EndDate);
-
-            return ds;
+            return svc.GetFormPosts(FormDataID, ModuleID, StartDate, EndDate);
 
         }
 
         private void AuthorizeRequest(int portalId, int tabid, String userId, String password, string moduleIDs)
         {
-            string rtnVal = string.Empty;
-            
             FormSettings fs = null;
             
             string[] arModuleIds = moduleIDs.Split(',');
@@ -65,7 +60,6 @@ namespace VelsaLia.FormMaster.WebService
             bool hasAccess = false;
             // UserController member layer
             DotNetNuke.Entities.Users.UserInfo objUser = null;
-            DotNetNuke.Entities.Users.UserController objUserCtrl = new DotNetNuke.Entities.Users.UserController();
             if (System.Web.Security.Membership.Provider.ValidateUser(userId, password))
             {
 
