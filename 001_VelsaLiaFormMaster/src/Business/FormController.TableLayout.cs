@@ -172,7 +172,6 @@ namespace VelsaLia.FormMaster.Business
             TableCell tabCell = null;
             TableCell tabcellLabel = null;
             byte j = 0;
-            byte m = 0;
             CellInfo[,] objGrid = new CellInfo[2, 2];
             CellInfo currentCell = null;
             bool labelCell = false;
@@ -316,7 +315,6 @@ namespace VelsaLia.FormMaster.Business
             // Loop through each row
             // Loop through each cell
             // Get the control and add it
-            FormControlInfo objControl = null;
             for (int i = 1; i <= objFormInfo.CurrentPage.TableRows; i++)
             {
                 showRow = true;
