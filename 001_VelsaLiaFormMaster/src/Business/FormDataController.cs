@@ -1258,13 +1258,13 @@ namespace VelsaLia.FormMaster.Business {
 												}
 												// **** End DelFileFromFile ***
 												if (fileUpload.PostedFile.FileName != string.Empty) {
-													Guid strGuid = Guid.NewGuid();
+													Guid fileGuid = Guid.NewGuid();
 													fileInfo.ControlId = oFormControlInfo.ID;
 													fileInfo.CreatedByID = userId;
 													fileInfo.PortalId = portalId;
 													fileInfo.ModuleId = moduleId;
 													fileInfo.OrigFileName = strValue;
-													fileInfo.FileName = strGuid.ToString() + strValue;
+													fileInfo.FileName = fileGuid.ToString() + strValue;
 													fileInfo.ContentLegth = fileUpload.PostedFile.ContentLength;
 													fileInfo.ContentType = fileUpload.PostedFile.ContentType;
 													if (string.IsNullOrEmpty(settings.GlobalUploadPath)) {
@@ -1306,8 +1306,8 @@ namespace VelsaLia.FormMaster.Business {
 															Utility.AddElement(xPageData, oAttachElement, "FileDataId", fileInfo.FileDataId.ToString());
 														}
 														else {
-															strGuid = Guid.NewGuid();
-															string strAttachFilePath = HttpContext.Current.Server.MapPath(fileInfo.AttachFilePath + strGuid.ToString() + strValue);
+															fileGuid = Guid.NewGuid();
+															string strAttachFilePath = HttpContext.Current.Server.MapPath(fileInfo.AttachFilePath + fileGuid.ToString() + strValue);
 															fileUpload.PostedFile.SaveAs(strAttachFilePath);
 															XElement oAttachElement = new XElement("AttachFile");
 															xPage.Add(oAttachElement);
